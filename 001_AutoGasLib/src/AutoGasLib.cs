@@ -1,7 +1,6 @@
 using System.Management;
 using System.Windows.Forms;
 
-using AForge.Video.DirectShow;
 
 using System.Drawing.Imaging;
 
@@ -14,7 +13,8 @@ namespace AutoGasLib
     {
         UNKNOWN = 0,
         FIVEGAS = 0x2F,
-        FOURGAS = 0x1F
+        FOURGAS = 0x1F,
+        TYPE_UNDEF_0 = UNKNOWN
     }
     
     /// <summary>
@@ -68,7 +68,10 @@ namespace AutoGasLib
         RC_VDB_CORRUPTED,         // 41 DB CRC check sum failed
         RC_VDB_READ_ERR,          // 42 Read error from the bank
         RC_VDB_DB_LOCKED,         // 43 Fingerprint key failed,
-        RC_RUN_SMOKE_TEST         // 44
+        RC_RUN_SMOKE_TEST,         // 44
+        rcAckCommandAccepted = RC_SUCCESS,
+        rcPartialCommandAccepted = RC_BUSY,
+        rcAckAccessGranted = RC_LOGIN_PASS
 
     }
     public enum GASPOWERMODE: byte
@@ -128,7 +131,13 @@ namespace AutoGasLib
         ZIGBEE = 2,
         BLUETOOTH = 3,
         SIMULATOR = 4,
-        WIFI = 5
+        WIFI = 5,
+        CHANNEL_IDLE = UNKNOWN, CHANNEL_RS232 = RS232, CHANNEL_ZIGBEE = ZIGBEE,
+        CHANNEL_BLUETOOTH = BLUETOOTH, CHANNEL_SIM = SIMULATOR, CHANNEL_WIFI = WIFI,
+        SERIAL_RAW = RS232,
+        CANBUS_USB_DONGLE = 6,
+        Obd2 = 7,
+        chWiFi = WIFI, chRS232 = RS232, COM = RS232
     }
 
     public enum FIRMWARE_SEL_MODE
@@ -143,6 +152,7 @@ namespace AutoGasLib
         NotLoggedIn = 0,
         LoginOK = 1,
         LoginFailed = 2,
-        ConnectionError = 3
+        ConnectionError = 3,
+        loggedIn = LoginOK, loggedFailed = LoginFailed, connectionLost = ConnectionError
     }
 }

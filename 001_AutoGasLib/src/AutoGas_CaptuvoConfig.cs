@@ -167,7 +167,7 @@ namespace AutoGasLib
         /// </summary>
         static public GTLimit NewOpacityToAbsorp(GTLimit opacity)
         {
-            GTLimit l = new GTLimit(GasFields.OPAC_M2);
+            GTLimit l = new GTLimit(GasFields.SMOKEABSORPTION);
             l.MinLimit = opacity.MinLimit;
             l.MaxLimit = opacity.MaxLimit;
             if (l.MinLimit != UNDEFINED)

@@ -19,7 +19,8 @@ namespace AutoGasLib {
             DIRECTORY_ERROR          = 7,
             INVALID_CERTIFICATE      = 8,
             INVALID_SIGNATURE        = 9,
-            NOT_SUPPORTED            = 10
+            NOT_SUPPORTED            = 10,
+            CALIBDB_SUCCESS = OK, CALIBDB_DUPLICATED_FILE = CERT_FILE_ALREADY_EXISTS
         }
 
         private const string cert_path_root = @"\\fileserver.example\share\AutoTest\Databases\AutoGas\";

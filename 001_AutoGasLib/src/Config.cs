@@ -12,9 +12,14 @@ namespace AutoGasLib
     {
         //  ==============================================
         //  IMPORTANT!!!
-        //    Change this data as needs
+        //    Change this data as needs, or choose it when building:
+        //    -p:Procedure=UK -p:Simulator=true -p:AutoGasAppType=Calibrator (see Directory.Build.props)
         //  ==============================================
+#if PROCEDURE_UK
+        public static readonly APP_BUILD_PROCEDURE PROCEDURE = APP_BUILD_PROCEDURE.BUILD_UK;
+#else
         public static readonly APP_BUILD_PROCEDURE PROCEDURE = APP_BUILD_PROCEDURE.BUILD_AU;
+#endif
         /// <summary>
         /// Has effect only in UK builds; see IsCorrelationEnabled.
         /// </summary>
@@ -22,11 +27,27 @@ namespace AutoGasLib
         public static readonly bool FLAG_ALLOW_SMOKE_TEST = true;
         public const APPMODE APP_RUNMODE = APPMODE.RELEASED;
         public const APPTYPE APP_TYPE = APPTYPE.PC_SOFTWARE;
+#if SIMULATOR
+        public static readonly bool FLAG_SIMULATOR = true;
+#else
         public static readonly bool FLAG_SIMULATOR = false;
+#endif
         public static readonly bool FLAG_HIDE_NONSMOKEMETER_SETTINGS = false;
         public static readonly FIRMWARE_SEL_MODE FLAG_FIRMWARE_SELECTION_MODE =  FIRMWARE_SEL_MODE.ByRegion;
 
+#if APPTYPE_Calibrator
+        private static AutoGasAppType autoGasAppType = AutoGasAppType.Calibrator;
+#elif APPTYPE_FirmwareUpdator
+        private static AutoGasAppType autoGasAppType = AutoGasAppType.FirmwareUpdator;
+#elif APPTYPE_DatabaseUpdator
+        private static AutoGasAppType autoGasAppType = AutoGasAppType.DatabaseUpdator;
+#elif APPTYPE_LicenserCodeGen
+        private static AutoGasAppType autoGasAppType = AutoGasAppType.LicenserCodeGen;
+#elif APPTYPE_RpmTestApp
+        private static AutoGasAppType autoGasAppType = AutoGasAppType.RpmTestApp;
+#else
         private static AutoGasAppType autoGasAppType = AutoGasAppType.GasAnalyser;
+#endif
 
         // this must match with smoke meter
         public const string DEVICE_MODEL = "AutoGas \\ AutoSmoke";

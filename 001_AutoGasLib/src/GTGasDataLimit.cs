@@ -33,17 +33,17 @@ namespace AutoGasLib
         }
         private void Init()
         {
-            Oil = new GTLimit(GasFields.Oil);
-            Rpm = new GTLimit(GasFields.Rpm);
-            Co = new GTLimit(GasFields.Co);
-            Co2 = new GTLimit(GasFields.Co2);
+            Oil = new GTLimit(GasFields.OIL);
+            Rpm = new GTLimit(GasFields.RPM);
+            Co = new GTLimit(GasFields.CO);
+            Co2 = new GTLimit(GasFields.CO2);
             O2 = new GTLimit(GasFields.O2);
-            Hc = new GTLimit(GasFields.Hc);
-            Nox = new GTLimit(GasFields.Nox);
-            Lambda = new GTLimit(GasFields.Lambda);
+            Hc = new GTLimit(GasFields.HC);
+            Nox = new GTLimit(GasFields.NOX);
+            Lambda = new GTLimit(GasFields.LAMBDA);
 
-            SmokeOpacity = new GTLimit(GasFields.SmokeOpacity);
-            ATQ = new GTLimit(GasFields.ATQ);
+            SmokeOpacity = new GTLimit(GasFields.SMOKEOPACITY);
+            ATQ = new GTLimit(GasFields.ATQ_NUMBER);
         }
 
         /// <summary>

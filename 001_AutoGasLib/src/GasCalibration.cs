@@ -1,5 +1,4 @@
 using System;
-using AForge.Video;
 
 namespace AutoGasLib
 {

@@ -13,7 +13,8 @@ namespace AutoGasLib
         /// </summary>
         KM,
         MILE,
-        HOURS
+        HOURS,
+        Mi = MILE, OdometerUnit_Miles = MILE, OdometerUnit_EngineHours = HOURS
     };
 
     /// <summary>
@@ -45,7 +46,8 @@ namespace AutoGasLib
     public enum WiFiModes : byte
     {
         STA = 0,
-        AP = 1
+        AP = 1,
+        ViaAP = STA, wifiWPA2 = STA, wifiAd = AP
     };
 
     public enum REGION_CODE : byte

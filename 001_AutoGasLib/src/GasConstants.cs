@@ -6,7 +6,7 @@ namespace AutoGasLib
      * Metric   - (0) m/s/s/s or L/100km
      * Imperial - (1) ft/s/s/s or mpg
      */
-    public enum UnitType : byte {Metric, Imperial } ;
+    public enum UnitType : byte {Metric, Imperial, Celsius = Metric } ;
     
     /*
      * IDLE    - Idle state - printer, gasmeter and smokemeter not performing any function
@@ -24,6 +24,7 @@ namespace AutoGasLib
         /// Unknown is 0xFF rather than 0, so a zeroed byte reads as FreshAir.
         /// </summary>
         Unknown = 0xFF,
+        FF = Unknown,
         FreshAir = 0,
         ExhaustGas = 1,
         CalibrationGas = 2
@@ -38,11 +39,15 @@ namespace AutoGasLib
         /// and support errors are negative.
         /// </summary>
         Success = 1,
+        OK = Success, GAS_OK = Success, GC_OK = Success, R_OK = Success, COMMS_OK = Success,
         Failure = 0,
+        NOT_OK = Failure, Failed = Failure, GAS_NOP = Failure,
         ConnectionLost = -10,
         NotConnected = -11,
         Busy = -12,
-        NotSupported = -30
+        MessagesWaiting = Busy, CONNECTION_BUSY = Busy, WAITING_ANSWER = Busy, COMM_INPROGRESS = Busy, GC_COMMERR = Busy,
+        NotSupported = -30,
+        Accepted = Success, GAS_CODE_OK = Success, GASCODE_SUCCESS = Success, GAS_SUCCESS = Success, Rejected = Failure, GASCODE_CANT_COMM_WITH_MCU = ConnectionLost
     };
 
     /// <summary>
@@ -54,6 +59,8 @@ namespace AutoGasLib
         /// </summary>
         GasAnalyser = 1,
         SmokeMeter = 2,
+        GT = GasAnalyser, SM = SmokeMeter,
+        mtGasAnalyser = GasAnalyser, mtSmokeMeter = SmokeMeter,
     }
 
     /// <summary>
@@ -213,6 +220,18 @@ namespace AutoGasLib
         REMOTE_CMD_LOCK_KEYPAD = 215,
         REMOTE_CMD_UNLOCK_KEYPAD = 216,
         REMOTE_CMD_CONF_TEMP_CHANNEL = 217,
+        CMD_DATABASE_UPLOAD = REMOTE_CMD_UPDATE_EMISSIONDB,
+        CMD_FIRMWARE_UPLOAD = REMOTE_CMD_UPLOAD_FIRMWARE,
+        CMD_GETINFORECORD_VEHICLE_TESTSTATION = REMOTE_CMD_INFO_VTS,
+        CMD_GET_DEV_MODEL_TYPE = REMOTE_CMD_CONF_MODELTYPE,
+        CMD_GET_SMOKEMETER_MODEL_TYPE = REMOTE_CMD_CONF_MODELTYPE2,
+        CMD_SMOKEMETER_SERIAL_ACCESS = REMOTE_CMD_SMOKEMETER_SERIALNO,
+        GAS_BENCH_OFFSET_FORMULA = REMOTE_CMD_GASBENCH_OFFSET_FORMULA,
+        GAS_BENCH_OTHER_SETTINGS = REMOTE_CMD_GASBENCH_O2_VOLT_THRESHOLD,
+        GET_INFO = REMOTE_CMD_INFO_CALIBRATION,
+        REQ_DEVICE_HW_VERSION = REMOTE_CMD_CONF_BOARD_VERSION,
+        CMD_CONN_ID = 0xFD,
+        CMD_PING = 0xFE,
     }
 
 }

@@ -44,7 +44,9 @@ namespace AutoGasLib
         Finished = 1,
         Aborted = 2,
         Passed = 3,
-        Failed = 4
+        Failed = 4,
+        GET = Started, CLEAR = Finished,
+        EVENT_INPROGRESS = Started, EVENT_ABORTED = Aborted, EVENT_PASSED = Passed, EVENT_FAILED = Failed
     }
 
     /// <summary>
@@ -75,7 +77,9 @@ namespace AutoGasLib
         DPM_AVG = 16,
         DPM_OPACITY = 17,
         DPM_ABSORP = 18,
-        ATQ_NUMBER = 19
+        ATQ_NUMBER = 19,
+        SN_CO = CO, SN_CO2 = CO2, SN_HC = HC,
+        SMOKE = SMOKEABSORPTION, COCOR = CO, COASPPM = CO_PPM, OPACITY = SMOKEOPACITY
     };
 
     /// <summary>
@@ -216,6 +220,7 @@ namespace AutoGasLib
         STARTED = 1,
         FINISHED = 2,
         TRANSFER = 3,
+        Init = IDLE, Run = STARTED, Cancel = FINISHED,
     }
 
     /// <summary>
@@ -247,7 +252,8 @@ namespace AutoGasLib
         /// </summary>
         LOCKED = 0,
         ACTIVATED = 1,
-        UnknownError = 2
+        UnknownError = 2,
+        UNKNOWN = UnknownError
     }
 
     /// <summary>

@@ -148,6 +148,7 @@ namespace AutoGasLib
         TIMEOUT_ERR = 0x08,
         CHECKSUM_ERR = 0x10,
         TESTDATA_AVAIL = 0x20,
-        BUSY = 0x40
+        BUSY = 0x40,
+        ABORT_REQ = 0x80
     }
 }

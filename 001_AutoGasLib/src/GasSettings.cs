@@ -152,6 +152,8 @@ namespace AutoGasLib
         /// Pre-test engine response and stabilise seconds for initial idle and fast idle stages (before measurements)
         public int testParamPreludeTimeInitIdle;
         public int testParamPreludeTimeFastIdle;
+        public int testParamPreludeTime { get { return testParamPreludeTimeInitIdle; } set { testParamPreludeTimeInitIdle = value; } }
+        public bool enableGasTestForDiesel;
 
         // Skip first idle test at initial idle, after Fast Idle if have
         public bool testParamSkipFirstIdleTest;

@@ -63,6 +63,8 @@ namespace AutoGasLib
         BLACK = 0,
         BLUE = 1,
         NONE = 2,
+        NORMAL = 3,
+        NOT_NORMAL = 4,
         UNDEF = 255
     };
 
@@ -74,7 +76,8 @@ namespace AutoGasLib
         AustralianBasic = 1,
         EuropeanVosa = 2,
         SmokeTest = 3,
-        Combo = 4
+        Combo = 4,
+        Smoke = SmokeTest, Idle = EuropeanVosa, TEST_METHOD_OPACITY = SmokeTest, TEST_METHOD_GAS_AND_OPACITY = Combo
     };
 
     /// <summary>
@@ -89,6 +92,7 @@ namespace AutoGasLib
         VOID = 2,
         ABORT = 3,
         UNKNOWN = 255,
+        FAILED = FAIL, UNDEFINED = UNKNOWN,
     };
 
     /// <summary>
@@ -128,7 +132,8 @@ namespace AutoGasLib
         /// Manual is 0x80 and ManualPrompt is 0x81, so both carry the 0x80 bit.
         /// </summary>
         Manual = 0x80,
-        ManualPrompt = 0x81
+        ManualPrompt = 0x81,
+        Auto = Unknown
     };
 
     /// <summary>
@@ -153,6 +158,7 @@ namespace AutoGasLib
         RUNNING = 2,
         ABORT = 1,
         ABORT_KEEP_RESULT = 4,
+        TEST_RECORD_SUBMITTED = 5, TEST_STATUS_PUBLISHED = TEST_RECORD_SUBMITTED,
     };
 
     /// <summary>
@@ -202,7 +208,8 @@ namespace AutoGasLib
         /// SmokeVisual is 40, outside the 30 to 36 run of the other smoke procedures.
         /// </summary>
         SmokeVisual = 40,
-        Unknown = 0xFF
+        Unknown = 0xFF,
+        Idle = NonCatalyst, BspokeVin = SmokeNonTurbo, SmokeDiesel = SmokeVisual
     };
 
     /// <summary>
@@ -256,6 +263,7 @@ namespace AutoGasLib
         PIPEHOT = 2,
         SENSOR = 3,
         UNDEF = 0xFF,
+        None = UNDEF,
     }
 
 }

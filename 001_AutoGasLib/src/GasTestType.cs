@@ -1868,7 +1868,7 @@ namespace AutoGasLib
         public string GenerateHtmlReport(GasSettings settings,
         ref string gasResult, ref string smokeResult)
         {
-            bool isMetric = (settings.units == MeasurementUnit.Metric) ? true : false;
+            bool isMetric = (settings.units == UnitType.Metric) ? true : false;
             // A PC-based procedure goes to the combo layout for every method except smoke.
             if (Procedure == GTProcedure.PCBased && Method != GTMethod.SmokeTest)
             {
@@ -1971,7 +1971,7 @@ namespace AutoGasLib
         {
             string strBegin, strEnd;
             string sResult;
-            bool isMetric = (settings.units == MeasurementUnit.Metric) ? true : false;
+            bool isMetric = (settings.units == UnitType.Metric) ? true : false;
             SmokeUnit smokeUnit = settings.unitSmoke;
             GTGasData idleData;
             string beginHtml =

@@ -65,16 +65,16 @@ namespace AutoGasLib
         {
             switch(input)
             {
-                case GTEngineType.ONE: return "One Cyl.";
-                case GTEngineType.TWO: return "Two Cyl.";
-                case GTEngineType.THREE: return "Three Cyl.";
-                case GTEngineType.FOUR: return "Four Cyl.";
-                case GTEngineType.FIVE: return "Five Cyl.";
-                case GTEngineType.SIX: return "Six Cyl.";
-                case GTEngineType.SEVEN: return "Seven Cyl.";
-                case GTEngineType.EIGHT: return "Eight Cyl.";
-                case GTEngineType.NINE: return "Nine Cyl.";
-                case GTEngineType.TEN: return "Ten Cyl.";
+                case GTEngineType.ONE_CYLINDER: return "One Cyl.";
+                case GTEngineType.TWO_CYLINDER: return "Two Cyl.";
+                case GTEngineType.THREE_CYLINDER: return "Three Cyl.";
+                case GTEngineType.FOUR_CYLINDER: return "Four Cyl.";
+                case GTEngineType.FIVE_CYLINDER: return "Five Cyl.";
+                case GTEngineType.SIX_CYLINDER: return "Six Cyl.";
+                case GTEngineType.SEVEN_CYLINDER: return "Seven Cyl.";
+                case GTEngineType.EIGHT_CYCLINDER: return "Eight Cyl.";
+                case GTEngineType.NINE_CYCLINDER: return "Nine Cyl.";
+                case GTEngineType.TEN_CYCLINDER: return "Ten Cyl.";
                 default:
                     return "Unknown";
             }
@@ -138,8 +138,8 @@ namespace AutoGasLib
                 case GTRpmType.Accelerometer: return "Accelerometer";
                 case GTRpmType.OBD_Engine: return "OBD Engine";
                 // Both manual and just-before-test sources show the same label.
-                case GTRpmType.ManualCheck:
-                case GTRpmType.JustBeforeTest:
+                case GTRpmType.Manual:
+                case GTRpmType.ManualPrompt:
                     return "Manual Check";
                 default:
                     return "Unknown";

@@ -1,5 +1,4 @@
 using System;
-using UiResources;
 
 namespace AutoGasLib
 {

@@ -29,6 +29,7 @@ namespace AutoGasLib
         GAS_TEMP_TOO_COLD       = 0x00002000u,
         UNUSED                  = 0x00004000u,
         TEMP_SENSOR_DEAD        = 0x00008000u,
+        SMOKEMTR_STATUS_REQ_SMOKE_TOKEN = UNUSED,
     }
 
     public enum SmokeBatteryStatusType : uint
@@ -43,6 +44,7 @@ namespace AutoGasLib
         LOW_BATTERY = 0x00000004u,
         AC_ERROR = 0x00000008u,
         AC_PLUG = 0x00000010u,
+        NO_BATTERY = 0x00000020u,
     }
 
     /// <summary>
@@ -108,6 +110,7 @@ namespace AutoGasLib
         SI_RTN_OK                   = 0x01,
         SI_RTN_ERROR                = 0x00,
         SI_RTN_NOT_CONNECTED        = 0x02,
+        SMOKEMTR_RTN_NONE = 0xFF, SMOKEMTR_RTN_OK = SM_RTN_OK,
     };
 
     /// <summary>
@@ -142,7 +145,8 @@ namespace AutoGasLib
         InsertFilter3,
         Result,
         ApplyCalibration,
-        PrintReport
+        PrintReport,
+        SMOKECALIB_FILTER_INS = CleanSmokeBench, SMOKECALIB_FILTER1 = InsertFilter1, SMOKECALIB_FILTER2 = InsertFilter2, SMOKECALIB_FILTER3 = InsertFilter3
     };
 
     /// <summary>
@@ -152,7 +156,8 @@ namespace AutoGasLib
     {
         Undefined = 0,
         Opacity = 1,
-        Absorption = 2
+        Absorption = 2,
+        SmokeUnitOpacity = Opacity, SmokeUnitAbsorp = Absorption, Coefficient = Absorption
     };
 
     /// <summary>

@@ -106,7 +106,7 @@ namespace AutoGasLib
                 test.Limits.FastIdle.Oil.MinLimit = 60.0F;
 
             }
-            else if (test.Procedure == GTProcedure.EuroNoncatalyst)
+            else if (test.Procedure == GTProcedure.NonCatalyst)
             {
                 // Only the 1975 to 1986 year band takes the looser 4.5 CO limit; every other band
                 // takes 3.5.

@@ -963,6 +963,11 @@ namespace EmissionsDb
         /// Accepts a TreeView and returns a tree view populated with the database information.
         /// </summary>
         /// <param name="tv">The TreeViewe to populate</param>
+		public void SortAphabetical() {
+			makes.Sort((x, y) => string.Compare(x.Key, y.Key, StringComparison.Ordinal));
+			foreach (VehicleMake make in makes) make.Sort();
+		}
+
 		public TreeView PopulateTreeView(TreeView tv) {
 			if (tv == null)
 				return null;
