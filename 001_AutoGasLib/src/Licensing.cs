@@ -71,6 +71,12 @@ namespace AutoGasLib
         /// True when a stored code is valid for this software and serial number and has not
         /// expired; a clock set back past the last run date counts as expired.
         /// </summary>
+        public static bool IsDeviceRegistered(string serialNo)
+        {
+            int n;
+            return int.TryParse(serialNo, out n) && IsDeviceRegistered(n);
+        }
+
         public static bool IsDeviceRegistered(int serialNo)
         {
             LicenseItems list = GetRegisteredDevices();

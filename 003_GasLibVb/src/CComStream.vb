@@ -1,6 +1,7 @@
 Option Explicit On
 Imports System.IO.Ports
-Imports System.Threading
+Imports Thread = System.Threading.Thread
+Imports Semaphore = System.Threading.Semaphore
 Imports AutoGasLib
 
 Public Class CComStream
@@ -200,7 +201,7 @@ Public Class CComStream
                 DebugOut("PkData: (cmd:" & PacketHistory(PacketPtr).Cmd.ToString & ", len:" & PacketLen.ToString & ")", strPacket)
 
                 With PacketHistory(PacketPtr)
-                    If .Cmd = GasCommand.CMD_TESTDATA Then
+                    If .Cmd = GasCommand.REMOTE_CMD_TESTDATA Then
                         ' The handler receives the slot's own 256-byte array, and only the first
                         ' DataLen bytes belong to this packet. The slot is reused after
                         ' GASPACKET_MAX more packets.
@@ -489,10 +490,12 @@ Public Class CComStream
                 InitSimulator()
                 ' The result of Demo.Open is not checked on this path.
                 Demo.Open()
+                testDev = "Gas Analyser"
         End Select
 
         Try
             thProcessing = New Thread(AddressOf ProcessingThread)
+            thProcessing.IsBackground = True
         Catch ex As Exception
             Close()
             Return -1
@@ -873,7 +876,7 @@ ERR:
         bytes(1) = Command
 
         'Calculate checksum
-        ChkSum = bytes(0) + bytes(1)
+        ChkSum = CUShort(bytes(0)) + bytes(1)
 
         For ind = 0 To DataLength - 1
             bytes(2 + ind) = Data(ind)

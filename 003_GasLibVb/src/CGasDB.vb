@@ -71,7 +71,7 @@ Public Class CGasDB
    Dim bsWriter As IO.BinaryWriter
    Dim bsReader As IO.BinaryReader
    Dim dbFileName As String
-   Dim ascEncoding As Text.Encoding
+   Dim ascEncoding As System.Text.Encoding
 
    Public IsDatabaseConnected As Boolean
    Public IsDatabaseReadOnly As Boolean
@@ -83,7 +83,7 @@ Public Class CGasDB
    ''' characters.
    ''' </summary>
    Sub New(DataBaseFile As String)
-      ascEncoding = Text.Encoding.GetEncoding(1252)
+      ascEncoding = System.Text.Encoding.GetEncoding(1252)
       dbFileName = DataBaseFile
       LoadDatabase(DataBaseFile)
    End Sub
@@ -243,7 +243,7 @@ OpenDB:
 
       ' Smoke tests copy their data into the gas fields before writing, so the same layout holds
       ' them.
-      If Test.Method = GTMethod.Tp Then Test.MapSmokeDataToGasVars()
+      If Test.Method = GTMethod.SmokeTest Then Test.MapSmokeDataToGasVars()
 
       ' Clamps to the end of the file so the write never leaves a gap.
       If pos > bsWriter.BaseStream.Length Then pos = bsWriter.BaseStream.Length
@@ -641,10 +641,10 @@ WriteErr:
          ReadGasData(bsReader, .Meas.FastIdle2Data)
          ReadGasData(bsReader, .Meas.FinalData)
 
-         ' With the smoke-probe method, a mean of -100 or 0 is replaced by the first recorded
+         ' With the oil temperature sensor method, a mean of -100 or 0 is replaced by the first recorded
          ' smoke item, if there is one.
          .Meas.OilTempFinalValue = .Meas.SmokeOilTemp.MeanSmoke
-         If .TempCheckMethod = GTTempCheckType.SmokeProbe Then
+         If .TempCheckMethod = GTTempCheckType.SENSOR Then
             If .Meas.OilTempFinalValue = -100 Or .Meas.OilTempFinalValue = 0 Then
                If .Meas.SmokeOilTemp.Count > 0 Then
                   Dim vals() As Single = .Meas.SmokeOilTemp.SmokeItems

@@ -167,7 +167,7 @@ delayRoute:
         outpos = outpos + 1
 
 resend:
-        rcode = SendCommand(AutoGasLib.GasCommand.loginReq, Outbuff, outpos, resp)
+        rcode = SendCommand(AutoGasLib.GasCommand.REMOTE_CMD_LOGIN, Outbuff, outpos, resp)
         ' There is no retry limit here. The request repeats as long as SendCommand returns
         ' MessagesWaiting.
         If (rcode = AutoGasLib.GasCode.MessagesWaiting) Then GoTo resend
@@ -191,7 +191,7 @@ resend:
         ElseIf (Me.LoginState = AutoGasLib.GALoginState.loggedFailed) Then
             rcode = AutoGasLib.GasCode.Failed
         Else
-            rcode = AutoGasLib.GasCode.Timeout
+            rcode = AutoGasLib.GasCode.Busy
         End If
 
         Me.BusyFlag = False
@@ -207,7 +207,7 @@ resend:
 
 resend:
         ' The one-byte buffer is not used: zero bytes are sent as payload.
-        rcode = SendCommand(AutoGasLib.GasCommand.testDataReq, Outbuff, 0, resp)
+        rcode = SendCommand(AutoGasLib.GasCommand.REMOTE_CMD_TESTDATA, Outbuff, 0, resp)
         If (rcode = AutoGasLib.GasCode.MessagesWaiting) Then GoTo resend
         If (rcode = AutoGasLib.GasCode.Success) Then
             If (IsValidResponse(resp) = True) Then
@@ -231,7 +231,7 @@ resend:
 resend:
         ' Memory format sends the single byte 1 and succeeds on an echoed 1 in Data(0).
         Outbuff(0) = &H1
-        rcode = SendCommand(AutoGasLib.GasCommand.memoryFormat, Outbuff, 1, resp)
+        rcode = SendCommand(AutoGasLib.GasCommand.REMOTE_CMD_MEMORY_FORMAT, Outbuff, 1, resp)
         If (rcode = AutoGasLib.GasCode.MessagesWaiting) Then GoTo resend
         If (rcode = AutoGasLib.GasCode.Success) Then
             If (IsValidResponse(resp) = True) Then
@@ -319,7 +319,7 @@ resend:
 resend:
         ' The whole 21-byte buffer is sent. So two zero bytes follow the 19 filled ones: 1 + 3 ×
         ' (5 + 1).
-        rcode = SendCommand(AutoGasLib.GasCommand.runCalibration, inbuffer, inbuffer.Length, resp)
+        rcode = SendCommand(AutoGasLib.GasCommand.REMOTE_CMD_CALIBRATION_RUN, inbuffer, inbuffer.Length, resp)
         If (rcode = AutoGasLib.GasCode.MessagesWaiting) Then GoTo resend
         If (rcode = AutoGasLib.GasCode.Success) Then
             ' A completed exchange counts as Success only if the device answers with Data(0) = 1.
@@ -368,7 +368,7 @@ Resend:
         ' requestCount is always below the block count, which comes from one byte. So the index is
         ' at most 254 and always fits a byte.
         Outbuff(0) = Convert.ToByte(requestCount)
-        rcode = SendCommand(AutoGasLib.GasCommand.testDataDetailed, Outbuff, 1, resp)
+        rcode = SendCommand(AutoGasLib.GasCommand.REMOTE_CMD_TESTDATA_DETAILED, Outbuff, 1, resp)
         If (rcode = AutoGasLib.GasCode.MessagesWaiting) Then GoTo Resend
         If (rcode = AutoGasLib.GasCode.Success) Then
             If (IsValidResponse(resp) = True) Then
@@ -488,7 +488,7 @@ resend:
         ' resendCount counts every send, including the retries below. Once it reaches 10,
         ' MessagesWaiting no longer causes another send.
         resendCount = resendCount + 1
-        rcode = SendCommand(AutoGasLib.GasCommand.testStartReq, databuff, mlen + 1, resp)
+        rcode = SendCommand(AutoGasLib.GasCommand.REMOTE_CMD_TEST_START, databuff, mlen + 1, resp)
         If (rcode = AutoGasLib.GasCode.MessagesWaiting And resendCount < 10) Then GoTo resend
 
         'Try a few times...
@@ -523,7 +523,7 @@ resend:
         resendCount = resendCount + 1
         ' The payload is empty. The request is sent at most 10 times while the device reports
         ' MessagesWaiting.
-        rcode = SendCommand(AutoGasLib.GasCommand.testStopReq, Outbuff, 0, resp)
+        rcode = SendCommand(AutoGasLib.GasCommand.REMOTE_CMD_TEST_STOP, Outbuff, 0, resp)
         If (rcode = AutoGasLib.GasCode.MessagesWaiting And resendCount < 10) Then GoTo resend
 
         If (rcode = AutoGasLib.GasCode.Success) Then
@@ -545,7 +545,7 @@ resend:
         On Error Resume Next
         outbuffer(0) = 1
 resend:
-        rcode = SendCommand(AutoGasLib.GasCommand.performZeroing, outbuffer, outbuffer.Length, resp)
+        rcode = SendCommand(AutoGasLib.GasCommand.REMOTE_CMD_ZEROTEST_RUN, outbuffer, outbuffer.Length, resp)
         If (rcode = AutoGasLib.GasCode.MessagesWaiting) Then GoTo resend
         If (rcode = AutoGasLib.GasCode.Success) Then
             rcode = AutoGasLib.GasCode.Failed
@@ -572,7 +572,7 @@ resend:
         On Error Resume Next
         outbuffer(0) = 1
 resend:
-        rcode = SendCommand(AutoGasLib.GasCommand.performWeeklyCheck, _
+        rcode = SendCommand(AutoGasLib.GasCommand.REMOTE_CMD_WEEKLY_CHECK_RUN, _
             outbuffer, outbuffer.Length, resp)
         If (rcode = AutoGasLib.GasCode.MessagesWaiting) Then GoTo resend
         If (rcode = AutoGasLib.GasCode.Success) Then
@@ -600,7 +600,7 @@ resend:
         On Error Resume Next
         outbuffer(0) = 1
 resend:
-        rcode = SendCommand(AutoGasLib.GasCommand.peformZeroSmoke, _
+        rcode = SendCommand(AutoGasLib.GasCommand.REMOTE_CMD_ZEROSMOKE_RUN, _
             outbuffer, outbuffer.Length, resp)
         If (rcode = AutoGasLib.GasCode.MessagesWaiting) Then GoTo resend
         If (rcode = AutoGasLib.GasCode.Success) Then
@@ -627,7 +627,7 @@ resend:
         On Error Resume Next
         outbuffer(0) = 1
 resend:
-        rcode = SendCommand(AutoGasLib.GasCommand.performRpmCalibration, _
+        rcode = SendCommand(AutoGasLib.GasCommand.REMOTE_CMD_RPM_CALIBRATE, _
             outbuffer, outbuffer.Length, resp)
         If (rcode = AutoGasLib.GasCode.MessagesWaiting) Then GoTo resend
         If (rcode = AutoGasLib.GasCode.Success) Then
@@ -654,7 +654,7 @@ resend:
         On Error Resume Next
         outbuff(0) = 1
 resend:
-        rcode = SendCommand(AutoGasLib.GasCommand.smokeMeterStatusReq, _
+        rcode = SendCommand(AutoGasLib.GasCommand.REMOTE_CMD_SMOKEMETER_STATUS, _
             outbuff, outbuff.Length, resp)
         If (rcode = AutoGasLib.GasCode.MessagesWaiting) Then GoTo resend
         If (rcode = AutoGasLib.GasCode.Success) Then
@@ -695,7 +695,7 @@ resend:
         HaltBackgroundProcess = prevStopBackgroundProcess
 
 resend:
-        rcode = SendCommand(AutoGasLib.GasCommand.smokeMeterPeakTracking, _
+        rcode = SendCommand(AutoGasLib.GasCommand.REMOTE_CMD_SMOKEMETER_TRACK_PEAK, _
             outbuff, outbuff.Length, resp)
         If (rcode = AutoGasLib.GasCode.MessagesWaiting) Then GoTo resend
         If (rcode = AutoGasLib.GasCode.Success) Then
@@ -715,6 +715,38 @@ resend:
         Return rcode
     End Function
 
+    ''' <summary>
+    ''' Sends one command byte to the smoke meter through the gas analyser. The reply carries the
+    ''' analyser's acknowledge in byte 0 and the smoke meter's return code in byte 1; rtn is left
+    ''' as it was unless the command is acknowledged.
+    ''' </summary>
+    Public Function ReqSmokeMeterCommand(ByVal cmd As AutoGasLib.SmokemeterCmd, ByRef rtn As AutoGasLib.SmokemeterRtn) As AutoGasLib.GasCode
+        Dim resp As CComStream.GASPACKET = New CComStream.GASPACKET
+        Dim outbuff(1) As Byte
+        Dim rcode As AutoGasLib.GasCode
+
+        On Error Resume Next
+        outbuff(0) = 1
+        outbuff(1) = cmd
+resend:
+        rcode = SendCommand(AutoGasLib.GasCommand.REMOTE_CMD_SMOKEMETER_REQ_CMD, _
+            outbuff, outbuff.Length, resp)
+        If (rcode = AutoGasLib.GasCode.MessagesWaiting) Then GoTo resend
+        If (rcode = AutoGasLib.GasCode.Success) Then
+            rcode = AutoGasLib.GasCode.Failed
+            If (IsValidResponse(resp) = True) Then
+                If (resp.DataLen > 1) Then
+                    If (CType(resp.Data(0), AutoGasLib.GAReturnCode) = AutoGasLib.GAReturnCode.rcAckCommandAccepted) Then
+                        rtn = CType(resp.Data(1), AutoGasLib.SmokemeterRtn)
+                        rcode = AutoGasLib.GasCode.Success
+                    End If
+                End If
+            End If
+        End If
+
+        Return rcode
+    End Function
+
     Public Function ReqPerformLeakTest() As AutoGasLib.GasCode
         Dim resp As CComStream.GASPACKET = New CComStream.GASPACKET
         Dim outbuffer(0) As Byte
@@ -723,7 +755,7 @@ resend:
         On Error Resume Next
         outbuffer(0) = 1
 resend:
-        rcode = SendCommand(AutoGasLib.GasCommand.performLeakTest, _
+        rcode = SendCommand(AutoGasLib.GasCommand.REMOTE_CMD_LEAKTEST_RUN, _
             outbuffer, outbuffer.Length, resp)
         If (rcode = AutoGasLib.GasCode.MessagesWaiting) Then GoTo resend
         If (rcode = AutoGasLib.GasCode.Success) Then
@@ -752,7 +784,7 @@ resend:
         On Error Resume Next
         outbuffer(0) = 1
 resend:
-        rcode = SendCommand(AutoGasLib.GasCommand.performHCtest, _
+        rcode = SendCommand(AutoGasLib.GasCommand.REMOTE_CMD_HCTEST_RUN, _
             outbuffer, outbuffer.Length, resp)
         If (rcode = AutoGasLib.GasCode.MessagesWaiting) Then GoTo resend
         If (rcode = AutoGasLib.GasCode.Success) Then
@@ -783,7 +815,7 @@ resend:
         outbuffer(0) = 1
         outbuffer(1) = checkStartedByte
 resend:
-        rcode = SendCommand(AutoGasLib.GasCommand.IcalInstallCheckO2, _
+        rcode = SendCommand(AutoGasLib.GasCommand.REMOTE_CMD_ICAL_INSTALL_NEW_O2_SENSOR, _
             outbuffer, outbuffer.Length, resp)
         If (rcode = AutoGasLib.GasCode.MessagesWaiting) Then GoTo resend
         If (rcode = AutoGasLib.GasCode.Success) Then
@@ -820,7 +852,7 @@ resend:
         outbuffer(0) = 1
         outbuffer(1) = checkStartedByte
 resend:
-        rcode = SendCommand(AutoGasLib.GasCommand.IcalInstallCheckNox, _
+        rcode = SendCommand(AutoGasLib.GasCommand.REMOTE_CMD_ICAL_INSTALL_NEW_NOX_SENSOR, _
             outbuffer, outbuffer.Length, resp)
         If (rcode = AutoGasLib.GasCode.MessagesWaiting) Then GoTo resend
         If (rcode = AutoGasLib.GasCode.Success) Then
@@ -857,7 +889,7 @@ resend:
         outbuffer(0) = 1
         outbuffer(1) = checkStartedByte
 resend:
-        rcode = SendCommand(AutoGasLib.GasCommand.IcalRestoreEepromToDefault, _
+        rcode = SendCommand(AutoGasLib.GasCommand.REMOTE_CMD_ICAL_RESTORE_EEPROM_DEFAULT, _
             outbuffer, outbuffer.Length, resp)
         If (rcode = AutoGasLib.GasCode.MessagesWaiting) Then GoTo resend
         If (rcode = AutoGasLib.GasCode.Success) Then
@@ -946,7 +978,7 @@ resend:
 
 
 resend:
-        rcode = SendCommand(AutoGasLib.GasCommand.printLine, outbuff, outBuffLen, resp)
+        rcode = SendCommand(AutoGasLib.GasCommand.REMOTE_CMD_PRINT_LINE, outbuff, outBuffLen, resp)
 
         If (rcode = AutoGasLib.GasCode.MessagesWaiting) Then GoTo resend
         If (rcode = AutoGasLib.GasCode.Success) Then
@@ -987,7 +1019,7 @@ resend:
         End If
 
 resend:
-        rcode = SendCommand(AutoGasLib.GasCommand.obd2ConnectReq, outbuff, outbuff.Length, resp)
+        rcode = SendCommand(AutoGasLib.GasCommand.REMOTE_CMD_RPM_BTOBD2, outbuff, outbuff.Length, resp)
 
         If (rcode = AutoGasLib.GasCode.MessagesWaiting) Then GoTo resend
         If (rcode = AutoGasLib.GasCode.Success) Then

@@ -1,6 +1,4 @@
 Imports AutoGasLib
-Imports AutoGasLib.ComStream
-Imports AutoGasLib.Scripting
 Partial Public Class CGasMeter
 
 
@@ -453,7 +451,7 @@ skip_userwarn:
         params(0) = 1
         params(1) = &HA
 Snd_Again:
-        retCode = SendCommand(GasCommand.BOOTLOADER_ENABLE, params, 2, PacketResp)
+        retCode = SendCommand(GasCommand.REMOTE_CMD_LAUNCH_BOOTLOADER, params, 2, PacketResp)
         If retCode = GasCode.CONNECTION_BUSY Then
             GoTo Snd_Again
         End If
@@ -491,7 +489,7 @@ Snd_Again:
             ReqInfoSmokeCalibration()
         End If
         Dim params() As Byte = {}
-        ret = SendCommand(GasCommand.CMD_GETGASBENCHDATA, params, 0, tmp)
+        ret = SendCommand(GasCommand.REMOTE_CMD_GASBENCH_DATA, params, 0, tmp)
 
         ' Any result other than GAS_OK or CONNECTION_BUSY is returned as is after a 10 ms pause.
         If ret = GasCode.GAS_OK OrElse ret = GasCode.CONNECTION_BUSY Then
@@ -536,7 +534,7 @@ Snd_Again:
                 f.Close()
 
 
-                ret = SendCommand(GasCommand.CMD_GETGASBENCHSTATUS, params, 0, tmp)
+                ret = SendCommand(GasCommand.REMOTE_CMD_GASBENCH_STATUS, params, 0, tmp)
 
                 If ret = GasCode.GAS_OK AndAlso (IsValidResponse(tmp) And tmp.DataLen > 33) Then
 
@@ -659,7 +657,7 @@ exito:
                 ' A reset result below 1 becomes GAS_CONNECTION_FAILED; otherwise the call still
                 ' returns GAS_NOP.
                 If Not CommObj.IsClientConnected Then
-                    If CommObj.GetCurrentChannel = Channels.TCPIP_SERIAL Then
+                    If CommObj.GetCurrentChannel = Channels.WIFI Then
                         Threading.Thread.Sleep(5000)
                     End If
                     If CommObj.GetCurrentChannel = Channels.CANBUS_USB_DONGLE Then
@@ -667,7 +665,7 @@ exito:
                     End If
                     x = CommObj.ResetConnection()
                     If x < 1 Then
-                        SendCommand = GasCode.GAS_CONNECTION_FAILED
+                        SendCommand = GasCode.ConnectionLost
                     End If
                 Else
                     ' The send failed but the link is still up, so this is reported as
@@ -682,7 +680,7 @@ exito:
                 PacketResp = CommObj.PacketHistory(x)
             End If
         Else
-            SendCommand = GasCode.GAS_NOT_CONNECTED
+            SendCommand = GasCode.NotConnected
         End If
 
         ' lastStatus and lastLastStatus still hold the two previous results here, so this fires on
@@ -755,7 +753,7 @@ exito:
         Dim Packetresp As CComStream.GASPACKET
         On Error Resume Next
         Dim thisName As String = ""
-        x = ReqCommand(GasCommand.CMD_GETINFORECORD_BLUETOOTHNAME, Packetresp)
+        x = ReqCommand(GasCommand.REMOTE_CMD_CONF_BLUETOOTH_NAME, Packetresp)
         If x = GasCode.GAS_OK Then
             thisName = EvalString(Packetresp)
         End If
@@ -840,7 +838,7 @@ Snd_Again:
         Dim Packetresp As CComStream.GASPACKET
         On Error Resume Next
         Dim thisName As String = ""
-        x = ReqCommand(GasCommand.CMD_GETINFORECORD_BUILDDATE, Packetresp)
+        x = ReqCommand(GasCommand.REMOTE_CMD_INFO_BUILDDATE, Packetresp)
         If x = GasCode.GAS_OK Then
             thisName = EvalString(Packetresp)
             GasDeviceInfo.buildDate = thisName
@@ -852,7 +850,7 @@ Snd_Again:
         Dim Packetresp As CComStream.GASPACKET
         On Error Resume Next
         Dim thisName As String = ""
-        x = ReqCommand(GasCommand.CMD_GETINFORECORD_MANUFACTURER, Packetresp)
+        x = ReqCommand(GasCommand.REMOTE_CMD_INFO_MANUFACTURER, Packetresp)
         If x = GasCode.GAS_OK Then
             thisName = EvalString(Packetresp)
             GasDeviceInfo.manufacturer = thisName
@@ -864,7 +862,7 @@ Snd_Again:
         Dim Packetresp As CComStream.GASPACKET
         On Error Resume Next
         Dim thisName As String = ""
-        x = ReqCommand(GasCommand.CMD_GETINFORECORD_MODELNAME, Packetresp)
+        x = ReqCommand(GasCommand.REMOTE_CMD_INFO_MODELNAME, Packetresp)
         If x = GasCode.GAS_OK Then
             thisName = EvalString(Packetresp)
             GasDeviceInfo.modelName = thisName
@@ -876,7 +874,7 @@ Snd_Again:
         Dim Packetresp As CComStream.GASPACKET
         On Error Resume Next
         Dim thisName As String = ""
-        x = ReqCommand(GasCommand.CMD_GETINFORECORD_PRODUCTNAME, Packetresp)
+        x = ReqCommand(GasCommand.REMOTE_CMD_INFO_PRODUCTNAME, Packetresp)
         If x = GasCode.GAS_OK Then
             thisName = EvalString(Packetresp)
             GasDeviceInfo.productName = thisName
@@ -897,7 +895,7 @@ Snd_Again:
         ' read, while a failed read retries at once. Each GAS_OK value, even an empty one, is
         ' stored in GasDeviceInfo.
         For r = 1 To 3
-            x = ReqCommand(GasCommand.CMD_GETINFORECORD_SERIALNO, Packetresp)
+            x = ReqCommand(GasCommand.REMOTE_CMD_INFO_SERIALNO, Packetresp)
             If x = GasCode.GAS_OK Then
                 thisName = EvalString(Packetresp)
                 GasDeviceInfo.serialNo = thisName
@@ -912,7 +910,7 @@ Snd_Again:
         Dim Packetresp As CComStream.GASPACKET
         Dim thisName As String = ""
 
-        x = Me.ReqCommand(GasCommand.CMD_GETINFORECORD_FIRMWARE, Packetresp)
+        x = Me.ReqCommand(GasCommand.REMOTE_CMD_INFO_VERSION, Packetresp)
         If x = GasCode.GAS_OK Then
             thisName = EvalString(Packetresp)
             Try
@@ -930,23 +928,23 @@ Snd_Again:
     Function ToString(ByVal code As REGION_CODE) As String
         ToString = "Undefined"
         Select Case code
-            Case REGION_CODE.AUSTRALIA
+            Case REGION_CODE.REGION_AU
                 ToString = "Australia"
-            Case REGION_CODE.FIJI
+            Case REGION_CODE.REGION_FIJI
                 ToString = "Fiji"
-            Case REGION_CODE.UK
+            Case REGION_CODE.REGION_UK
                 ToString = "UK"
-            Case REGION_CODE.AUS_MINING
+            Case REGION_CODE.REGION_AUMINING
                 ToString = "AU Mining"
         End Select
     End Function
     Public Function ReqInfoRegionCode() As REGION_CODE
         Dim x As GasCode
         Dim Packetresp As CComStream.GASPACKET
-        Dim regionCode As REGION_CODE = REGION_CODE.UNDEFINED
+        Dim regionCode As REGION_CODE = REGION_CODE.REGION_UNDEFINED
 
         Do
-            x = Me.ReqCommand(GasCommand.CMD_GETINFORECORD_REGIONCODE, Packetresp)
+            x = Me.ReqCommand(GasCommand.REMOTE_CMD_INFO_REGION_CODE, Packetresp)
             If x = GasCode.GAS_OK Then
                 ' A GAS_OK reply without status 1 or without a code byte stores UNDEFINED. Other
                 ' failures leave GasDeviceInfo untouched and return UNDEFINED.
@@ -1102,7 +1100,7 @@ Snd_Again:
     Public Function ReqSmokeMeterFwVersion(ByRef fwVersion() As Byte) As GasCode
         Dim PacketResp As CComStream.GASPACKET
         fwVersion(0) = 0 : fwVersion(1) = 0
-        Dim ret As GasCode = ReqCommand(GasCommand.CMD_SMOKEMETER_SW_VERSION, PacketResp)
+        Dim ret As GasCode = ReqCommand(GasCommand.REMOTE_CMD_SMOKEMETER_FW_VERSION, PacketResp)
         If ret = GasCode.GAS_OK AndAlso PacketResp.DataLen >= 3 Then
             Dim codeOK As Boolean = (PacketResp.Data(0) = 1)
             If codeOK Then

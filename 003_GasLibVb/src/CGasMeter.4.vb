@@ -75,7 +75,7 @@ Partial Public Class CGasMeter
 
         Dim ResponsePacket As New CComStream.GASPACKET
 
-        Dim returncode As GasCode = ReqCommand(GasCommand.REQ_INFO_DATETIME, ResponsePacket)
+        Dim returncode As GasCode = ReqCommand(GasCommand.REMOTE_CMD_INFO_DATETIME, ResponsePacket)
 
         If returncode = GasCode.SUCCESS Then
             If ResponsePacket.DataLen > 0 Then
@@ -105,7 +105,7 @@ Partial Public Class CGasMeter
 
     End Function
 
-    Public Function ReqGAWiFiSettings(ByVal wifisettings As WiFiConfig, ByVal isGas As Boolean, ByVal IsWrite As Boolean) As GasCode
+    Public Function ReqGAWiFiSettings(ByVal wifisettings As WiFiConfig, ByVal isGas As Boolean, Optional ByVal IsWrite As Boolean = False) As GasCode
         Dim arbytPacket(107) As Byte
         Dim ResponsePacket As New CComStream.GASPACKET
         Dim retCode As GasCode
@@ -162,10 +162,10 @@ Partial Public Class CGasMeter
             If isGas Then
                 ' Any command here resends while the device reports WAITING_ANSWER, and there
                 ' is no limit on how many times.
-                retCode = SendCommand(GasCommand.REQ_GAWIFI_SETTINGS, DataBuffer, DataBuffer.Length, ResponsePacket)
+                retCode = SendCommand(GasCommand.REMOTE_CMD_WIFI_SETTING_GA, DataBuffer, DataBuffer.Length, ResponsePacket)
             Else
                 ' oxy
-                retCode = SendCommand(GasCommand.REQ_OXIWIFI_SETTINGS, DataBuffer, DataBuffer.Length, ResponsePacket)
+                retCode = SendCommand(GasCommand.REMOTE_CMD_WIFI_SETTING_SM, DataBuffer, DataBuffer.Length, ResponsePacket)
             End If
         Loop While retCode = GasCode.WAITING_ANSWER
 
@@ -207,7 +207,7 @@ Partial Public Class CGasMeter
         Return retCode
 
     End Function
-    Public Function ReqGATCPIPSettings(ByVal tcpipsettings As TCPIPConfig, ByVal isGas As Boolean, ByVal IsWrite As Boolean) As GasCode
+    Public Function ReqGATCPIPSettings(ByVal tcpipsettings As TCPIPConfig, ByVal isGas As Boolean, Optional ByVal IsWrite As Boolean = False) As GasCode
         Dim arbytPacket(107) As Byte
         Dim tempdata() As Byte
         Dim retCode As GasCode
@@ -286,10 +286,10 @@ Partial Public Class CGasMeter
 
         Do
             If isGas Then
-                retCode = SendCommand(GasCommand.REQ_GATCP_SETTINGS, DataBuffer, DataBuffer.Length, ResponsePacket)
+                retCode = SendCommand(GasCommand.REMOTE_CMD_WIFI_TCPIP_GA, DataBuffer, DataBuffer.Length, ResponsePacket)
             Else
                 ' oxy
-                retCode = SendCommand(GasCommand.REQ_OXITCP_SETTINGS, DataBuffer, DataBuffer.Length, ResponsePacket)
+                retCode = SendCommand(GasCommand.REMOTE_CMD_WIFI_TCPIP_SM, DataBuffer, DataBuffer.Length, ResponsePacket)
             End If
         Loop While retCode = GasCode.WAITING_ANSWER
 
@@ -362,9 +362,9 @@ Partial Public Class CGasMeter
         BusyFlag = True
         Do
             If isGas Then
-                returncode = SendCommand(GasCommand.REQ_GAWIFI_RESTART, arbyt, 0, ResponsePacket)
+                returncode = SendCommand(GasCommand.REMOTE_CMD_WIFI_RESTART_GA, arbyt, 0, ResponsePacket)
             Else
-                returncode = SendCommand(GasCommand.REQ_OXIWIFI_RESTART, arbyt, 0, ResponsePacket)
+                returncode = SendCommand(GasCommand.REMOTE_CMD_WIFI_RESTART_SM, arbyt, 0, ResponsePacket)
             End If
         Loop While returncode = GasCode.WAITING_ANSWER
 
@@ -387,9 +387,9 @@ Partial Public Class CGasMeter
         BusyFlag = True
         Do
             If isGas Then
-                returncode = SendCommand(GasCommand.REQ_GAWIFI_RESET, arbyt, 0, ResponsePacket)
+                returncode = SendCommand(GasCommand.REMOTE_CMD_WIFI_DEFAULT_GA, arbyt, 0, ResponsePacket)
             Else
-                returncode = SendCommand(GasCommand.REQ_OXIWIFI_RESET, arbyt, 0, ResponsePacket)
+                returncode = SendCommand(GasCommand.REMOTE_CMD_WIFI_DEFAULT_SM, arbyt, 0, ResponsePacket)
             End If
         Loop While returncode = GasCode.WAITING_ANSWER
 
@@ -505,9 +505,9 @@ Partial Public Class CGasMeter
     End Property
     Public Overloads Property FuelType() As GTFuelType
         Get
-            ' Ethanol is returned when the request fails. It cannot be told apart from a real
-            ' Ethanol reading.
-            Dim ft As GTFuelType = GTFuelType.Ethanol
+            ' OTHER is returned when the request fails. It cannot be told apart from a real
+            ' OTHER reading.
+            Dim ft As GTFuelType = GTFuelType.OTHER
             ReqSetFuelType(ft, False)
             Return ft
         End Get
@@ -596,7 +596,7 @@ Partial Public Class CGasMeter
             End If
         End If
         Do
-            returncode = SendCommand(GasCommand.REQ_GA_FASTPASS, DataBuffer, DataBuffer.Length, ResponsePacket)
+            returncode = SendCommand(GasCommand.REMOTE_CMD_SET_SMOKE_FASTPASS, DataBuffer, DataBuffer.Length, ResponsePacket)
         Loop While returncode = GasCode.WAITING_ANSWER
 
         If returncode = GasCode.SUCCESS Then
@@ -621,7 +621,7 @@ Partial Public Class CGasMeter
 
     End Function
 
-    Public Function ReqSmokeConfig(ByVal value As GTSmokeConfig, ByVal IsWrite As Boolean) As GasCode
+    Public Function ReqSmokeConfig(ByVal value As GTSmokeConfig, Optional ByVal IsWrite As Boolean = False) As GasCode
         Dim returncode As GasCode
         Dim ResponsePacket As New CComStream.GASPACKET
         Dim DataBuffer() As Byte
@@ -659,7 +659,7 @@ Partial Public Class CGasMeter
             ms.Close()
         End If
         Do
-            returncode = SendCommand(GasCommand.REQ_GT_SMOKECONFIG, DataBuffer, DataBuffer.Length, ResponsePacket)
+            returncode = SendCommand(GasCommand.REMOTE_CMD_SET_SMOKE_LIMITS, DataBuffer, DataBuffer.Length, ResponsePacket)
         Loop While returncode = GasCode.WAITING_ANSWER
 
         If returncode = GasCode.SUCCESS Then
@@ -772,7 +772,7 @@ Partial Public Class CGasMeter
             DataBuffer(1) = device
         End If
         Do
-            retCode = SendCommand(GasCommand.REQ_CALIBDATE, DataBuffer, DataBuffer.Length, ResponsePacket)
+            retCode = SendCommand(GasCommand.REMOTE_CMD_SET_CALIB_DATE, DataBuffer, DataBuffer.Length, ResponsePacket)
         Loop While retCode = GasCode.WAITING_ANSWER
 
         If retCode = GasCode.SUCCESS Then
@@ -855,7 +855,7 @@ Partial Public Class CGasMeter
         End If
 
         Do
-            retCode = SendCommand(GasCommand.REQ_LOCKUNIT, DataBuffer, DataBuffer.Length, ResponsePacket)
+            retCode = SendCommand(GasCommand.REMOTE_CMD_SET_LOCK_UNIT, DataBuffer, DataBuffer.Length, ResponsePacket)
         Loop While retCode = GasCode.WAITING_ANSWER
         ' On a read, the state is reset to UNKNOWN first. If the request fails, the caller
         ' gets UNKNOWN rather than the value passed in.
@@ -906,7 +906,7 @@ Partial Public Class CGasMeter
         End If
 
         Do
-            retCode = SendCommand(GasCommand.REQ_PUMP, DataBuffer, DataBuffer.Length, ResponsePacket)
+            retCode = SendCommand(GasCommand.REMOTE_CMD_CTRL_PUMP, DataBuffer, DataBuffer.Length, ResponsePacket)
         Loop While retCode = GasCode.WAITING_ANSWER
         ' On a read, the pump reports off unless the device returns a nonzero state byte.
         If IsWriteNew = False Then
@@ -951,7 +951,7 @@ Partial Public Class CGasMeter
             DataBuffer(1) = widevalue
         End If
         Do
-            retCode = SendCommand(GasCommand.REQ_GASVALVE_POS, DataBuffer, DataBuffer.Length, ResponsePacket)
+            retCode = SendCommand(GasCommand.REMOTE_CMD_CTRL_GASINLETPORT, DataBuffer, DataBuffer.Length, ResponsePacket)
         Loop While retCode = GasCode.WAITING_ANSWER
         ' On a read, the inlet starts as FF, so a failed request returns FF.
         If IsWriteNew = False Then
@@ -1006,7 +1006,7 @@ Partial Public Class CGasMeter
         HaltBackgroundProcess = True
 
         Do
-            returncode = SendCommand(GasCommand.REQ_CHANGE_BAUDRATE, DataBuffer, DataBuffer.Length, ResponsePacket)
+            returncode = SendCommand(GasCommand.REMOTE_CMD_CHANGE_BAUDRATE, DataBuffer, DataBuffer.Length, ResponsePacket)
 
             If returncode = GasCode.SUCCESS Then
                 If ResponsePacket.DataLen > 0 Then

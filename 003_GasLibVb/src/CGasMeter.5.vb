@@ -53,7 +53,7 @@ Partial Public Class CGasMeter
         Do
             ' This repeats for as long as SendCommand returns -12, with no count limit. The same
             ' loop shape appears in the other requests here.
-            myCode = SendCommand(GasCommand.REQ_SET_WEEKLYFILTER, sent_data, sent_data.Length, pkt)
+            myCode = SendCommand(GasCommand.REMOTE_CMD_SET_CALIB_WCFILTER, sent_data, sent_data.Length, pkt)
         Loop While (myCode = -12)
         '
         If (Not IsWriteNew) Then
@@ -123,7 +123,7 @@ Partial Public Class CGasMeter
         End If
         ' 
         Do
-            myCode = SendCommand(GasCommand.REQ_SET_WEEKLYCHECK, sendData, sendData.Length, gaspkt)
+            myCode = SendCommand(GasCommand.REMOTE_CMD_SET_WEEKLYCHECK, sendData, sendData.Length, gaspkt)
         Loop While (myCode = -12)
         '
         If (myCode = GasCode.OK) Then
@@ -217,7 +217,7 @@ Partial Public Class CGasMeter
         End If
         ' 
         Do
-            myCode = SendCommand(GasCommand.REQ_SET_SMOKECALIB, sendData, sendData.Length, gaspkt)
+            myCode = SendCommand(GasCommand.REMOTE_CMD_SET_SMOKECALIB, sendData, sendData.Length, gaspkt)
         Loop While (myCode = -12)
         '
         If (myCode = GasCode.OK) Then
@@ -252,7 +252,7 @@ Partial Public Class CGasMeter
         sendData(0) = 1
         ' 
         Do
-            myCode = SendCommand(GasCommand.REQ_SMOKECALIB_RETRIEVE, sendData, sendData.Length, gaspkt)
+            myCode = SendCommand(GasCommand.REMOTE_CMD_SMOKEMETER_REQ_CALREAD, sendData, sendData.Length, gaspkt)
         Loop While (myCode = -12)
         '
         If (myCode = GasCode.OK) Then
@@ -288,7 +288,7 @@ Partial Public Class CGasMeter
         sendData(0) = 1
         ' 
         Do
-            myCode = SendCommand(GasCommand.REQ_SMOKECALIB_FLUSH, sendData, sendData.Length, gaspkt)
+            myCode = SendCommand(GasCommand.REMOTE_CMD_SMOKEMETER_REQ_CALFLUSH, sendData, sendData.Length, gaspkt)
         Loop While (myCode = -12)
         '
         If (myCode = GasCode.OK) Then
@@ -356,7 +356,7 @@ Partial Public Class CGasMeter
         End If
         '
         Do
-            myCode = SendCommand(GasCommand.REQ_SET_CALIBPERIOD, sent_data, sent_data.Length, pkt)
+            myCode = SendCommand(GasCommand.REMOTE_CMD_SET_CALIB_EXPIRYPERIOD, sent_data, sent_data.Length, pkt)
         Loop While (myCode = -12)
         '
         If (Not IsWriteNew) Then
@@ -413,7 +413,7 @@ Partial Public Class CGasMeter
         End If
 
         Do
-            myCode = SendCommand(GasCommand.REQ_SET_FUELTYPE, sent_data, sent_data.Length, pkt)
+            myCode = SendCommand(GasCommand.REMOTE_CMD_SET_FUEL_TYPE, sent_data, sent_data.Length, pkt)
         Loop While (myCode = -12)
 
         If (Not IsWriteNew) Then
@@ -448,14 +448,13 @@ Partial Public Class CGasMeter
 
     Public Function ReqInfoRPMChannel() As GTRpmType
         'Returns current SolleLin RPMChannel setting
-        'NOTE: DEV_GENERIC == RPM_NONE
         Dim myCode As GasCode
         Dim pkt As CComStream.GASPACKET
         '
         On Error Resume Next
         '
-        ReqInfoRPMChannel = DEV_GENERIC
-        If (ReqCommand(GasCommand.REQ_GET_RPM_CHANNEL, pkt) = GasCode.OK) Then
+        ReqInfoRPMChannel = GTRpmType.Unknown
+        If (ReqCommand(GasCommand.REMOTE_CMD_CONF_RPM_CHANNEL, pkt) = GasCode.OK) Then
             If (pkt.DataLen > 1) Then
                 If (pkt.Data(0) = 1) Then
                     ReqInfoRPMChannel = CType(pkt.Data(1), GTRpmType)
@@ -471,10 +470,10 @@ Partial Public Class CGasMeter
         '
         On Error Resume Next
         '
-        ReqRPMCylinders = GTEngineType.CYLINDER_2
+        ReqRPMCylinders = GTEngineType.TWO_CYLINDER
         ' A failed request or a short reply also yields CYLINDER_2, so it is indistinguishable
         ' from a real setting.
-        If (ReqCommand(GasCommand.REQ_GET_RPM_CYLINDERS, pkt) = GasCode.OK) Then
+        If (ReqCommand(GasCommand.REMOTE_CMD_RPM_CYLINDERS, pkt) = GasCode.OK) Then
             If (pkt.DataLen > 1) Then
                 If (pkt.Data(0) = 1) Then
                     ReqRPMCylinders = CType(pkt.Data(1), GTEngineType)
@@ -494,7 +493,7 @@ Partial Public Class CGasMeter
         ReqRPMStroke = GTEngineStroke.FOUR_STROKE
         ' A failed request or a short reply also yields FOUR_STROKE, so it is indistinguishable
         ' from a real setting.
-        If (ReqCommand(GasCommand.REQ_GET_RPM_STROKE, pkt) = GasCode.OK) Then
+        If (ReqCommand(GasCommand.REMOTE_CMD_CONF_STROKES, pkt) = GasCode.OK) Then
             If (pkt.DataLen > 1) Then
                 If (pkt.Data(0) = 1) Then
                     ReqRPMStroke = CType(pkt.Data(1), GTEngineStroke)
@@ -522,7 +521,7 @@ Partial Public Class CGasMeter
         HaltBackgroundProcess = True
         '
         While (True)
-            myCode = SendCommand(GasCommand.REQ_GET_RPM_CALIBRATE, sendBuf, sendBuf.Length, pkt)
+            myCode = SendCommand(GasCommand.REMOTE_CMD_RPM_CALIBRATE, sendBuf, sendBuf.Length, pkt)
             If (myCode <> GasCode.OK) Then
                 ' A -12 result is retried without bound and does not count toward the limit. Any
                 ' other failure is retried three times, so at most four such attempts are made.
@@ -558,7 +557,7 @@ Partial Public Class CGasMeter
             ' The reply code is not checked, so a failed write goes unreported.
             sent_data(1) = RChan
             Do
-                myCode = SendCommand(GasCommand.REQ_SET_RPM_CHANNEL, sent_data, 2, pkt)
+                myCode = SendCommand(GasCommand.REMOTE_CMD_RPM_SETCHANNEL, sent_data, 2, pkt)
 
             Loop While (myCode = -12)
             '
@@ -584,7 +583,7 @@ Partial Public Class CGasMeter
             ' The reply code is not checked, so a failed write goes unreported.
             sent_data(1) = RChan
             Do
-                myCode = SendCommand(GasCommand.REQ_SET_RPM_CYLINDERS, sent_data, 2, pkt)
+                myCode = SendCommand(GasCommand.REMOTE_CMD_RPM_CYLINDERS, sent_data, 2, pkt)
 
             Loop While (myCode = -12)
             '
@@ -609,7 +608,7 @@ Partial Public Class CGasMeter
             sent_data(0) = 1
             sent_data(1) = RChan
             Do
-                myCode = SendCommand(GasCommand.REQ_SET_RPM_STROKE, sent_data, 2, pkt)
+                myCode = SendCommand(GasCommand.REMOTE_CMD_RPM_STROKE, sent_data, 2, pkt)
 
             Loop While (myCode = -12)
             '
@@ -634,7 +633,7 @@ Partial Public Class CGasMeter
         On Error Resume Next
         '
         Do
-            myCode = SendCommand(GasCommand.REQ_GET_RPM_FFTINITIALTEST, emptybuf, emptybuf.Length, pkt)
+            myCode = SendCommand(GasCommand.REMOTE_CMD_RPM_INITDATA, emptybuf, emptybuf.Length, pkt)
         Loop While (myCode = -12)
 
         If (myCode = GasCode.OK) Then
@@ -661,7 +660,7 @@ Partial Public Class CGasMeter
         On Error Resume Next
         '
         Do
-            myCode = SendCommand(GasCommand.REQ_GET_RPM_FFTTEST, emptybuf, emptybuf.Length, pkt)
+            myCode = SendCommand(GasCommand.REMOTE_CMD_RPM_FFTDATA, emptybuf, emptybuf.Length, pkt)
         Loop While (myCode = -12)
 
         If (myCode = GasCode.OK) Then
@@ -707,7 +706,7 @@ Partial Public Class CGasMeter
             End If
 
             Do
-                myCode = SendCommand(GasCommand.REQ_SET_DEVTIME, sent_data, 7, pkt)
+                myCode = SendCommand(GasCommand.REMOTE_CMD_CONF_DATETIME, sent_data, 7, pkt)
 
             Loop While (myCode = -12)
             '
@@ -733,7 +732,7 @@ Partial Public Class CGasMeter
         On Error Resume Next
 
         Do
-            myCode = SendCommand(GasCommand.REQ_GET_SENSORTEMPCALIB, emptybuf, emptybuf.Length, pkt)
+            myCode = SendCommand(GasCommand.REMOTE_CMD_SENSOR_TEMPERATURE, emptybuf, emptybuf.Length, pkt)
         Loop While (myCode = -12)
 
         If (myCode = GasCode.OK) Then
@@ -812,7 +811,7 @@ Partial Public Class CGasMeter
         calArr(17) = cksum
 
         Do
-            myCode = SendCommand(GasCommand.REQ_SET_SENSORTEMPCALIB, calArr, calArr.Length, pkt)
+            myCode = SendCommand(GasCommand.REMOTE_CMD_SENSOR_TEMPERATURE, calArr, calArr.Length, pkt)
         Loop While (myCode = -12)
 
         If (myCode = GasCode.OK) Then
@@ -856,7 +855,7 @@ Partial Public Class CGasMeter
                 sent_data(sent_data.Length - 1) = 0 'terminator
 
                 Do
-                    myCode = SendCommand(GasCommand.REQ_SET_DEVNUMBER, sent_data, sent_data.Length, pkt)
+                    myCode = SendCommand(GasCommand.REMOTE_CMD_CONF_SERIAL, sent_data, sent_data.Length, pkt)
                 Loop While (myCode = -12)
                 '
                 If (myCode = GasCode.NOT_OK) Then
@@ -887,7 +886,7 @@ Partial Public Class CGasMeter
         sent_data(2) = 0
 
         Do
-            myCode = SendCommand(GasCommand.REQ_TESTDATA_DEL, sent_data, sent_data.Length, pkt)
+            myCode = SendCommand(GasCommand.REMOTE_CMD_DELETE_ALL_TESTS, sent_data, sent_data.Length, pkt)
         Loop While (myCode = -12)
 
         If (myCode = GasCode.OK) Then
@@ -912,7 +911,7 @@ Partial Public Class CGasMeter
 
         On Error Resume Next
 
-        myCode = ReqCommand(GasCommand.REQ_TESTDATA_COUNT, pkt)
+        myCode = ReqCommand(GasCommand.REMOTE_CMD_INFO_TOTALTESTSAVAIL, pkt)
 
         If (myCode = GasCode.OK) Then
             If (pkt.DataLen > 4) Then
@@ -960,7 +959,7 @@ Partial Public Class CGasMeter
             sent_data(sent_data.Length - 1) = 0 'terminator
 
             Do
-                myCode = SendCommand(GasCommand.REQ_TESTDATA_UPLOAD, sent_data, sent_data.Length, pkt)
+                myCode = SendCommand(GasCommand.REMOTE_CMD_UPLOAD_TESTS, sent_data, sent_data.Length, pkt)
             Loop While (myCode = -12)
 
             If (myCode = GasCode.OK) Then
@@ -987,7 +986,7 @@ Partial Public Class CGasMeter
         ReqInfoZigbeeMac = ""
         '
         'Get Fixed MAC
-        myCode = ReqCommand(GasCommand.GET_ZIGBEE_V31_MAC, pkt)
+        myCode = ReqCommand(GasCommand.REMOTE_CMD_INFO_ZIGBEEMAC, pkt)
         If (myCode = GasCode.OK) Then
             ReqInfoZigbeeMac = EvalString(pkt)
         End If
@@ -999,7 +998,7 @@ Partial Public Class CGasMeter
         Dim pkt As CComStream.GASPACKET
 
         On Error Resume Next
-        myCode = ReqCommand(GasCommand.REQ_GET_GBDEVINF, pkt)
+        myCode = ReqCommand(GasCommand.REMOTE_CMD_INFO_GASBENCH_DEVINFO, pkt)
         If (myCode = GasCode.OK) Then
             myCode = GasCode.NOT_OK
             ' The reply needs 31 bytes: one leading byte that is skipped and not checked, then

@@ -4,19 +4,6 @@ Imports AutoGasLib
 
 Partial Public Class CGasMeter
 
-    ''' <summary>
-    ''' Every event except InstructionChanged is raised from ProcessMessages. InstructionChanged is
-    ''' raised from ReqGetInstruction. All of them run on the thread that made the call.
-    ''' </summary>
-    Public Event HCTest As HCTestEventEventHandler
-    Public Event LeakTest As LeakTestEventEventHandler
-    Public Event PowerMode As PowerModeEventEventHandler
-    Public Event Print As PrintEventEventHandler
-    Public Event Pump As PumpEventEventHandler
-    Public Event Test As TestEventEventHandler
-    Public Event TestResult As TestResultEventEventHandler
-    Public Event WarmUp As WarmUpEventEventHandler
-    Public Event ZeroTest As ZeroTestEventEventHandler
 
     ''' <summary>
     ''' Fills CalibCertGas from the stored gas certificate. Returns False on a communication failure
@@ -410,7 +397,7 @@ Partial Public Class CGasMeter
         TempByte(1) = GasStatus.instructionId
         ' Sent once, not repeated while in progress. An in-progress code still goes on to the
         ' response checks below.
-        moduleCode = Me.SendCommand(GasCommand.GET_TESTRESULTS, TempByte, 2, MyPacket)
+        moduleCode = Me.SendCommand(GasCommand.REMOTE_CMD_SENDSTATUS, TempByte, 2, MyPacket)
 
         If moduleCode <> GasCode.COMMS_OK And moduleCode <> GasCode.COMM_INPROGRESS Then
             ' Blocks the calling thread for 2 s on a communication failure, which spaces out the
@@ -462,58 +449,58 @@ Partial Public Class CGasMeter
             ' While bit &H10 is clear, CLEAR is raised only when TestRunning is set, whether or
             ' not bit 32 is set.
             If tempTestStatus And &H10 Then
-                RaiseEvent Test(GasEventType.GET)
+                RaiseEvent TestEvent(GasEventType.GET)
             ElseIf tempTestStatus And 32 Then
-                If GasStatus.TestRunning Then RaiseEvent Test(GasEventType.CLEAR)
+                If GasStatus.TestRunning Then RaiseEvent TestEvent(GasEventType.CLEAR)
             Else
-                If GasStatus.TestRunning Then RaiseEvent Test(GasEventType.CLEAR)
+                If GasStatus.TestRunning Then RaiseEvent TestEvent(GasEventType.CLEAR)
             End If
         End If
         If MatchBits(tempTestStatus, gasmeter_teststatus, 1, GasStatus.WarmingUp) = False Then
             If GasStatus.WarmingUp Then
-                RaiseEvent WarmUp(GasEventType.GET)
+                RaiseEvent WarmUpEvent(GasEventType.GET)
             Else
-                RaiseEvent WarmUp(GasEventType.CLEAR)
+                RaiseEvent WarmUpEvent(GasEventType.CLEAR)
             End If
         End If
         If MatchBits(tempTestStatus, gasmeter_teststatus, 2, GasStatus.LeakTest) = False Then
             If GasStatus.LeakTest Then
-                RaiseEvent LeakTest(GasEventType.GET)
+                RaiseEvent LeakTestEvent(GasEventType.GET)
             Else
-                RaiseEvent LeakTest(GasEventType.CLEAR)
+                RaiseEvent LeakTestEvent(GasEventType.CLEAR)
             End If
         End If
         If MatchBits(tempTestStatus, gasmeter_teststatus, &H4, GasStatus.Zeroing) = False Then
             If GasStatus.Zeroing Then
-                RaiseEvent ZeroTest(GasEventType.GET)
+                RaiseEvent ZeroTestEvent(GasEventType.GET)
             Else
-                RaiseEvent ZeroTest(GasEventType.CLEAR)
+                RaiseEvent ZeroTestEvent(GasEventType.CLEAR)
             End If
         End If
         If MatchBits(tempTestStatus, gasmeter_teststatus, &H8, GasStatus.HCTest) = False Then
             If GasStatus.HCTest Then
-                RaiseEvent HCTest(GasEventType.GET)
+                RaiseEvent HCTestEvent(GasEventType.GET)
             Else
-                RaiseEvent HCTest(GasEventType.CLEAR)
+                RaiseEvent HCTestEvent(GasEventType.CLEAR)
             End If
         End If
         If MatchBits(tempTestStatus, gasmeter_teststatus, &H80, GasStatus.PumpStarted) = False Then
             If GasStatus.PumpStarted Then
-                RaiseEvent Pump(GasEventType.GET)
+                RaiseEvent PumpEvent(GasEventType.GET)
             Else
-                RaiseEvent Pump(GasEventType.CLEAR)
+                RaiseEvent PumpEvent(GasEventType.CLEAR)
             End If
         End If
         If MatchBits(tempTestStatus, gasmeter_teststatus, &H100, GasStatus.Printing) = False Then
             If GasStatus.Printing Then
-                RaiseEvent Print(GasEventType.GET)
+                RaiseEvent PrintEvent(GasEventType.GET)
             Else
-                RaiseEvent Print(GasEventType.CLEAR)
+                RaiseEvent PrintEvent(GasEventType.CLEAR)
             End If
         End If
         If MatchBits(CInt(tempTestStatus), CInt(gasmeter_teststatus), &H200, GasStatus.PowerMode) = False Then
             ' The new power-mode flag is passed, not GET or CLEAR.
-            RaiseEvent PowerMode(GasStatus.PowerMode)
+            RaiseEvent PowerModeEvent(GasStatus.PowerMode)
         End If
 
         'compare tests complete and tests passed
@@ -526,10 +513,10 @@ Partial Public Class CGasMeter
         ' without a completed test.
         If MatchBits(tempTestStatus, gasmeter_teststatus, 64, GasStatus.TestPassed) = False Then
             If GasStatus.TestPassed Then
-                RaiseEvent TestResult(GasEventType.PASSED)
+                RaiseEvent TestResultEvent(GasEventType.PASSED)
             Else
                 'test failed for some reason
-                RaiseEvent TestResult(GasEventType.FAILED)
+                RaiseEvent TestResultEvent(GasEventType.FAILED)
             End If
         End If
         Me.GasErrors.Value = tempTestErrors
@@ -588,7 +575,7 @@ Partial Public Class CGasMeter
         Dim TempByte(1) As Byte
         TempByte(0) = 1
         TempByte(1) = GasStatus.instructionId
-        moduleCode = SendCommand(GasCommand.GET_INSTRUCTION, TempByte, 2, MyPacket)
+        moduleCode = SendCommand(GasCommand.REMOTE_CMD_PROMPT, TempByte, 2, MyPacket)
 
         If moduleCode = GasCode.COMMS_OK Or moduleCode = GasCode.COMM_INPROGRESS Then
             'only process result if entire message received
@@ -726,12 +713,12 @@ Partial Public Class CGasMeter
                     .Idle.Overall = GTResult.FAILED
                 End If
             End With
-            ' Bit &H80 marks an abort. Otherwise the status is PASSED whatever the result bits
+            ' Bit &H80 marks an abort. Otherwise the status is COMPLETE whatever the result bits
             ' say.
             If (TestData(107) And &H80) Then
-                .TestStatus = GTTestStatus.ABORTED
+                .TestStatus = GTTestStatus.ABORT
             Else
-                .TestStatus = GTTestStatus.PASSED
+                .TestStatus = GTTestStatus.COMPLETE
             End If
         End With
     End Sub

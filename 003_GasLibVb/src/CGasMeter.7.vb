@@ -372,10 +372,10 @@ gdt_end:
         If value = -32000 Then
             Return False
         End If
-        If gastype = GasFields.SN_NOX Then
+        If gastype = GasFields.NOX Then
             If value = -100 Then Return False
             If value > 130 Then Return False
-        ElseIf gastype = GasFields.SN_WAT Then
+        ElseIf gastype = GasFields.OIL Then
             If value = -100 Then Return False
         End If
         Return True
@@ -422,7 +422,7 @@ gdt_end:
         On Error Resume Next
         Me.CalibCertSmoke.deviceInfo = Me.GasDeviceInfo
         ' On failure certOut is left unchanged.
-        If Not Me.ReqInfoSmokeCalibration() Then Return GasCode.R_Fail
+        If Not Me.ReqInfoSmokeCalibration() Then Return GasCode.Failure
 
         certOut = Me.CalibCertSmoke
 
@@ -514,8 +514,8 @@ gdt_end:
             htmlDoc.Append("<tr><td bgColor=" & rowColor & ">Installation Date</td><td>" & .o2SensorInstallDate.InstallDate.ToShortDateString & "</td></tr>" & Chr(13) & Chr(10))
             htmlDoc.Append("</table>" & Chr(13) & Chr(10) & Chr(13) & Chr(10))
             htmlDoc.Append("</td>")
-            ' The NOx sensor column is left out for the EX200 model.
-            If .model <> DEV_MODELTYPE.EX200 Then
+            ' The NOx sensor column is left out for the four-gas model.
+            If .model <> DEV_MODELTYPE.FOURGAS Then
                 htmlDoc.Append("<td valign=" & Chr(34) & "top" & Chr(34) & ">")
                 htmlDoc.Append("<table border=" & Chr(34) & "0" & Chr(34) & ">")
                 htmlDoc.Append("<tr><td bgColor=" & rowColor & ">Sensor</td><td>" & "NOx Sensor" & "</td></tr>" & Chr(13) & Chr(10))

@@ -93,8 +93,8 @@ Partial Public Class CGasMeter
                 ' Each point is shown as opacity with its absorption in brackets, derived from the
                 ' same opacity through Units.GetAbsorption with EOPL_215_UNFILTERED. The measured
                 ' column below uses correctedOpacity the same way.
-                htmlDoc.Append("<td>" & PrintGas(GasFields.OPACITY, point.referenceOpacity) & " (" & PrintGas(GasFields.ABSORPTION, CSng(Units.GetAbsorption(point.referenceOpacity, Units.EOPL_215_UNFILTERED))) & ")</td>")
-                htmlDoc.Append("<td>" & PrintGas(GasFields.OPACITY, point.correctedOpacity) & " (" & PrintGas(GasFields.ABSORPTION, CSng(Units.GetAbsorption(point.correctedOpacity, Units.EOPL_215_UNFILTERED))) & ")</td>")
+                htmlDoc.Append("<td>" & PrintGas(GasFields.SMOKEOPACITY, point.referenceOpacity) & " (" & PrintGas(GasFields.SMOKEABSORPTION, CSng(Units.GetAbsorption(point.referenceOpacity, Units.EOPL_215_UNFILTERED))) & ")</td>")
+                htmlDoc.Append("<td>" & PrintGas(GasFields.SMOKEOPACITY, point.correctedOpacity) & " (" & PrintGas(GasFields.SMOKEABSORPTION, CSng(Units.GetAbsorption(point.correctedOpacity, Units.EOPL_215_UNFILTERED))) & ")</td>")
                 htmlDoc.Append("</tr>")
             Next
 
@@ -121,15 +121,15 @@ Partial Public Class CGasMeter
     Private Shared Function GetCalibResultStr(calResult As GasCalibResult) As String
         Select Case calResult
             Case GasCalibResult.PASS : Return "PASS"
-            Case GasCalibResult.FAIL : Return "FAIL"
+            Case GasCalibResult.Failed : Return "FAIL"
             Case Else : Return "Unknown"
         End Select
     End Function
 
     Private Shared Function GetModelTypeStr([field] As DEV_MODELTYPE) As String
         Select Case [field]
-            Case DEV_MODELTYPE.DEV_MODELTYPE_AUTOGAS : Return "Auto Gas"
-            Case DEV_MODELTYPE.DEV_MODELTYPE_AUTOGAS_NOX : Return "Auto Gas (with NOx)"
+            Case DEV_MODELTYPE.FOURGAS : Return "Auto Gas"
+            Case DEV_MODELTYPE.FIVEGAS : Return "Auto Gas (with NOx)"
             Case Else : Return "Undefined model"
         End Select
     End Function
@@ -151,7 +151,7 @@ Partial Public Class CGasMeter
 
         'SendCommand method will soft-except instead of returning with Serial port local error code
         Do
-            rc = SendCommand(GasCommand.UI_GETMSG, capturedBytes, 3, returnPkt)
+            rc = SendCommand(GasCommand.REMOTE_CMD_UI_STATUS, capturedBytes, 3, returnPkt)
         Loop Until rc <> GasCode.GC_COMMERR
 
         If rc <> GasCode.GC_OK Then
@@ -193,7 +193,7 @@ Partial Public Class CGasMeter
 
         'SendCommand method will soft - except instead of returning with Serial port local error code
         Do
-            rc = SendCommand(GasCommand.UI_ENTRY, OutBytes, OutBytes.Length, returnPkt)
+            rc = SendCommand(GasCommand.REMOTE_CMD_UI_SETENTRY, OutBytes, OutBytes.Length, returnPkt)
         Loop Until rc <> GasCode.GC_COMMERR
 
         If rc <> GasCode.GC_OK Then
@@ -323,7 +323,7 @@ Partial Public Class CGasMeter
 
         'SendCommand method will soft-except instead of returning Serial port local error code
         Do
-            rc = SendCommand(GasCommand.CHANGEOILSOURCE, OutBytes, 2, emptyPack)
+            rc = SendCommand(GasCommand.REMOTE_CMD_CONF_TEMP_CHANNEL, OutBytes, 2, emptyPack)
         Loop Until rc <> GasCode.GC_COMMERR
 
         Return rc

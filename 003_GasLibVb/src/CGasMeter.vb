@@ -192,7 +192,7 @@ Partial Public Class CGasMeter
             ' other result ends the loop.
             Dim Retries As Integer = 0
             Do
-                Result = SendCommand(GasCommand.Logout, Nothing, 0, Packet)
+                Result = SendCommand(GasCommand.REMOTE_CMD_LOGOUT, Nothing, 0, Packet)
                 System.Threading.Thread.Sleep(1)
                 Retries += 1
             Loop While Result = GasCode.Busy And Retries < 3

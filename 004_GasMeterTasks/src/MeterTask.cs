@@ -95,7 +95,7 @@ namespace GasMeterTasks
         {
             isRunning = true;
             state = GasEventType.EVENT_INPROGRESS;
-            meter.GasInlet = GasInletType.SAMPLING_PROBE;
+            meter.GasInlet = GasInletType.ExhaustGas;
             meter.Pump = true;
             long lookTime = -1;
             countdown = -1;
