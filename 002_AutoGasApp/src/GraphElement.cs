@@ -85,7 +85,7 @@ namespace AutoGasApp
             {
                 if (field == GasFields.SMOKE || field == GasFields.OPACITY)
                 {
-                    if (settings.unitSmoke == SmokeUnit.BOSCH)
+                    if (settings.unitSmoke == SmokeUnit.Absorption)
                     {
                         if (field == GasFields.OPACITY)
                         {
@@ -134,7 +134,7 @@ namespace AutoGasApp
         }
 
         /// <summary>
-        /// The limit is null when there is no current procedure step. Under the PEF method, only
+        /// The limit is null when there is no current procedure step. Under the smoke test method, only
         /// opacity, smoke, NOx and PEF get a limit. The listed idle steps use the Idle limits;
         /// every other step uses FastIdle.
         /// </summary>
@@ -144,14 +144,14 @@ namespace AutoGasApp
 
             if (test.procedureManager != null && test.procedureManager.Current != null)
             {
-                if (test.Method != GTMethod.PEF || field == GasFields.OPACITY || field == GasFields.SMOKE || field == GasFields.NOX || field == GasFields.PEF)
+                if (test.Method != GTMethod.SmokeTest || field == GasFields.OPACITY || field == GasFields.SMOKE || field == GasFields.NOX || field == GasFields.PEF)
                 {
                     GTGasDataLimit gdl;
                     TestStepType step = test.procedureManager.Current.Value;
-                    if (step == TestStepType.CF_IDLE_WAIT ||
-                        step == TestStepType.CF_CURRENT_READ_DISPLAY ||
-                        step == TestStepType.OPACITY_IDLE_BENCH_MEAS ||
-                        step == TestStepType.OPACITY_IDLE_BENCH_CALIBRATE)
+                    if (step == TestStepType.InitIdleTest ||
+                        step == TestStepType.IdleTest ||
+                        step == TestStepType.EuSmokeIdleTest ||
+                        step == TestStepType.IdleTest2)
                         gdl = test.Limits.Idle;
                     else
                         gdl = test.Limits.FastIdle;

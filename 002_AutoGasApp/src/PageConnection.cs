@@ -1798,19 +1798,19 @@ namespace AutoGasApp
             if (foundDevice)
             {
                 isConnected = true;
-                // Overwrites the "00000" placeholder stored at connect time, so saveConSettiings
+                // Overwrites the "00000" placeholder stored at connect time, so saveConSettings
                 // below persists the real serial.
                 settings.serialNo = globalMod.gGasMeter.DeviceSerialNo;
 
                 // Any region other than the UK AutoGas code ends the whole application, not just
                 // this attempt.
-                if (globalMod.gGasMeter.ReqInfoRegionCode() != REGION_CODE.rcUK_Autogas)
+                if (globalMod.gGasMeter.ReqInfoRegionCode() != REGION_CODE.REGION_UK)
                 {
                     Misc.MsgBox("This software supports UK AutoGas only.", MsgBoxStyle.Exclamation);
                     Application.Exit();
                 }
 
-                settings.saveConSettiings();
+                settings.saveConSettings();
             }
             // Cleared on both outcomes. With isConnected still false, the next tick treats the
             // attempt as failed.
@@ -1839,7 +1839,7 @@ namespace AutoGasApp
         {
             // Reset before anything reads it. In the disconnect branch below, only connectionType
             // can therefore match WiFi.
-            settings.connectionType2 = Channels.chNone;
+            settings.connectionType2 = Channels.UNKNOWN;
 
             // The LightGreen back colour is the only record of which device button is selected.
             // Combo is treated as a gas analyser with isCombo set.

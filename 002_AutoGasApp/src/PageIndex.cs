@@ -363,7 +363,7 @@ namespace AutoGasApp
                     item.SubItems.Add(gasTest.Vehicle.rego);
                     item.SubItems.Add(gasTest.Examiner.Name);
                     item.SubItems.Add(gasTest.TestDateTime.ToString());
-                    item.SubItems.Add(GasTypes.GetResultOverall(gasTest));
+                    item.SubItems.Add(GasTypes.GetResultOverall(gasTest, false));
                     frm.lvIdxReports.Items.Add(item);
                 }
             }

@@ -597,7 +597,7 @@ namespace AutoGasApp
                 }
             }
 
-            if (settings.testRegoType == GTRegoType.rtRegoNo)
+            if (settings.testRegoType == GTRegoType.NumberPlate)
             {
                 mainForm.lblNtVdRego.Text = "Vehicle Reg. No (VRN)";
             }
@@ -660,7 +660,7 @@ namespace AutoGasApp
             // nothing is locked. testInfo.fuelType must already be set, because it is copied into
             // the global test before UpdateYearDiv runs.
             bool isUK_Gas = (this.testInfo.testType == TestType.GasTest);
-            AutoGasLib.GTProcedure procUK = AutoGasLib.GTProcedure.SizeUnknown;
+            AutoGasLib.GTProcedure procUK = AutoGasLib.GTProcedure.Unknown;
             if (isUK_Gas)
             {
                 // Get Year & Month from the screen.
@@ -678,7 +678,7 @@ namespace AutoGasApp
             cbNtVdSeries.Enabled = !lockDetails;
             cbNtVdBody.Enabled = !lockDetails;
             cbNtVdColor.Enabled = !lockDetails;
-            cbNtVdCylinders.Enabled = ((testInfo.rpmType == AutoGasLib.GTRpmType.Accel) || !lockDetails);   // always enabled if using accelerometer
+            cbNtVdCylinders.Enabled = ((testInfo.rpmType == AutoGasLib.GTRpmType.Accelerometer) || !lockDetails);   // always enabled if using accelerometer
             txtNtVdOdo.Enabled = !lockDetails;
             cbNtVdOdoType.Enabled = !lockDetails;
 
@@ -874,7 +874,7 @@ namespace AutoGasApp
                 // ###
                 if (cbNtVdOdoType.SelectedIndex < 0)
                 {
-                    veh.odometerType = OdometerUnit.Km;
+                    veh.odometerType = OdometerUnit.KM;
                 }
                 else
                 {
@@ -940,7 +940,7 @@ namespace AutoGasApp
                 // ###
                 // ### Accel rpm sensing requires a valid # cylinders
                 // ###
-                if (testInfo.rpmType == GTRpmType.Accel)
+                if (testInfo.rpmType == GTRpmType.Accelerometer)
                 {
                     // Index 0 is not a cylinder count, so accelerometer RPM sensing needs index 1
                     // or more. Other RPM sources accept 0.
@@ -1246,11 +1246,11 @@ namespace AutoGasApp
             // Test object - RPM source
             test.RpmSource = testInfo.rpmType;
 
-            test.IdleSpeedCheck = GTIdleSpeedCheck.Default;     // Initial check by default
-            test.SmokeType = GTSmokeType.DirectShowing;         // Set by default; WINV1-4295 updated on SmokeTestProc()
+            test.IdleSpeedCheck = GTIdleSpeedCheck.UNDEF;     // Initial check by default
+            test.SmokeType = GTSmokeType.UNDEF;         // Set by default; WINV1-4295 updated on SmokeTestProc()
             test.TempCheckMethod = GTTempCheckType.None;
             if (Config.IsBuildAU()){
-                test.TempCheckMethod = GTTempCheckType.FluidSample; // Initialize the default value for YD Range
+                test.TempCheckMethod = GTTempCheckType.SENSOR; // Initialize the default value for YD Range
             }
             test.Duration = 0;
             
@@ -1281,7 +1281,7 @@ namespace AutoGasApp
             test.Vehicle.photo = testInfo.vehicleDetail.image;
             test.Vehicle.rego = testInfo.vehicleDetail.rego;
             test.Vehicle.regoState = "";
-            test.Vehicle.strokes = GTEngineStroke.FourStroke;
+            test.Vehicle.strokes = GTEngineStroke.FOUR_STROKE;
             test.Vehicle.vin = testInfo.vehicleDetail.vin;
             test.Vehicle.year = testInfo.vehicleDetail.year;
             test.Vehicle.month = testInfo.vehicleDetail.month;
@@ -1330,20 +1330,20 @@ namespace AutoGasApp
             }
             else if( testInfo.testType == TestType.GasTest)
             {
-                // Gas tests whose procedure is Combo1, NSW94Manual, Idle or BScheme run as idle
+                // Gas tests whose procedure is Catalyst, Visual, Idle or BasicEmissionTest run as idle
                 // tests; every other procedure runs as acceleration/cruise.
                 GTProcedure proc = test.Procedure;
-                if ((proc == GTProcedure.Combo1)
-                    || (proc == GTProcedure.NSW94Manual)
+                if ((proc == GTProcedure.Catalyst)
+                    || (proc == GTProcedure.Visual)
                     || (proc == GTProcedure.Idle)
-                    || (proc == GTProcedure.BScheme)
+                    || (proc == GTProcedure.BasicEmissionTest)
                     )
                 {
                     test.Method = GTMethod.Idle;
                 }
                 else
                 {
-                    test.Method = GTMethod.AccelCruise;
+                    test.Method = GTMethod.AustralianBasic;
                 }
             }
             else
@@ -1361,7 +1361,7 @@ namespace AutoGasApp
                         }
                         else
                         {
-                            test.Procedure = GTProcedure.Adr3Low;
+                            test.Procedure = GTProcedure.SmokeTurbo;
                         }
                     }
                     else
@@ -1373,7 +1373,7 @@ namespace AutoGasApp
             // WINV1-4239 and #117 -- AU only supports "MTEC Diesel Smoke"
             if (AutoGasLib.Config.IsBuildAU())
             {
-                test.Procedure = GTProcedure.MtecDieselSmoke;
+                test.Procedure = GTProcedure.AUBasic;
             }
 
             // Correlation mode
@@ -1381,11 +1381,11 @@ namespace AutoGasApp
             {
                 if (test.Method == GTMethod.Smoke)
                 {
-                    test.correlation = GTCorrelationMode.DUALSPEED;
+                    test.correlation = GTCorrelationMode.SmokeCorrelation;
                 }
                 else if (test.Method == GTMethod.Idle)
                 {
-                    test.correlation = GTCorrelationMode.ACCELERATION;
+                    test.correlation = GTCorrelationMode.GasCorrelation;
                 }
             }
 
@@ -1404,9 +1404,9 @@ namespace AutoGasApp
             if (test.Limits.FastIdle.Rpm.MaxLimit == GTLimit.UNDEFINED)
                 test.Limits.FastIdle.Rpm.MaxLimit = 7000.0f;
 
-            // The coolant temperature minimum is forced to 0 whichever source the limits came
+            // The engine (oil) temperature minimum is forced to 0 whichever source the limits came
             // from.
-            test.Limits.Idle.CoolantTemp.MinLimit = 0;
+            test.Limits.Idle.Oil.MinLimit = 0;
             
             // Response and prelude times have a floor of 15, and lower values are raised in
             // settings, so 10 becomes 15. They are not saved here.
@@ -1471,10 +1471,10 @@ namespace AutoGasApp
                             test.vosaSmokeTestParam = testParam;
                             GTProcedure proc = (GTProcedure)testParam.testType;
                             // A procedure from the service is accepted only when it falls between
-                            // BspokeVin and Adr3Hsu, which relies on the declaration order of
+                            // BspokeVin and SmokeRPC4, which relies on the declaration order of
                             // GTProcedure, or when it is SmokeDiesel. Anything else keeps the
                             // procedure computed above.
-                            if (((uint)proc >= (uint)GTProcedure.BspokeVin) && ((uint)proc <= (uint)GTProcedure.Adr3Hsu))
+                            if (((uint)proc >= (uint)GTProcedure.BspokeVin) && ((uint)proc <= (uint)GTProcedure.SmokeRPC4))
                             {
                                 test.Procedure = proc;
                             }
@@ -1489,7 +1489,7 @@ namespace AutoGasApp
 
             // The status is reset and the test is stored last, so the saved copy holds every value
             // set above.
-            test.TestStatus = GTTestStatus.Default;
+            test.TestStatus = GTTestStatus.UNKNOWN;
             
             storeTestObject( test );
             return true;
@@ -1885,25 +1885,25 @@ namespace AutoGasApp
 
         private void btnNtFtPetrol_Click(System.Object sender, System.EventArgs e)
         {
-            testInfo.fuelType = GTFuelType.Petrol;
+            testInfo.fuelType = GTFuelType.PETROL;
             selectNextTabAfterFuel();
         }
 
         private void btnNtFtDiesel_Click(System.Object sender, System.EventArgs e)
         {
-            testInfo.fuelType = GTFuelType.Diesel;
+            testInfo.fuelType = GTFuelType.DIESEL;
             selectNextTabAfterFuel();
         }
 
         private void btnNtFtLPG_Click(System.Object sender, System.EventArgs e)
         {
-            testInfo.fuelType = GTFuelType.Lpg;
+            testInfo.fuelType = GTFuelType.LPG;
             selectNextTabAfterFuel();
         }
 
         private void btnNtFtCNG_Click(System.Object sender, System.EventArgs e)
         {
-            testInfo.fuelType = GTFuelType.Natural;
+            testInfo.fuelType = GTFuelType.CNG;
             selectNextTabAfterFuel();
         }
 
@@ -1959,7 +1959,7 @@ namespace AutoGasApp
 
             // Start reconnect
 
-            if (settings.connectionType == Channels.WiFi && settings.wifimode == WiFiModes.STA && !Config.IsSimulator())
+            if (settings.connectionType == Channels.WIFI && settings.wifimode == WiFiModes.STA && !Config.IsSimulator())
             {
                 Wifi wifi = new Wifi();
                 string selectedNetwork = null;
@@ -2009,7 +2009,7 @@ namespace AutoGasApp
                     globalMod.gIsOffline = true;
                 }
             }
-            else if (settings.connectionType == Channels.WiFi && settings.wifimode == WiFiModes.AP && !Config.IsSimulator())
+            else if (settings.connectionType == Channels.WIFI && settings.wifimode == WiFiModes.AP && !Config.IsSimulator())
             {
                 Wifi wifi = new Wifi();
                 string selectedNetwork = null;
@@ -2247,7 +2247,7 @@ namespace AutoGasApp
                 {
                     // WINV1-4239 -- never asks for fuel choices in the UK, assumes diesel until further notice
                     // Because the forthcoming predetermineMotProcedure() will have "testInfo.fuelType"
-                    testInfo.fuelType = GTFuelType.Diesel;
+                    testInfo.fuelType = GTFuelType.DIESEL;
                     selectNextTabAfterFuel();
                 }
                 else
@@ -2271,7 +2271,7 @@ namespace AutoGasApp
                 {
                     // WINV1-4239 -- never asks for fuel choices in the UK, assumes diesel until further notice
                     // Because the forthcoming predetermineMotProcedure() will have "testInfo.fuelType"
-                    testInfo.fuelType = GTFuelType.Diesel;
+                    testInfo.fuelType = GTFuelType.DIESEL;
                     selectNextTabAfterFuel();
                 }
                 else
@@ -2295,13 +2295,13 @@ namespace AutoGasApp
 
         private void btnNtRtObd_Click(System.Object sender, System.EventArgs e)
         {
-            testInfo.rpmType = GTRpmType.OBD;
+            testInfo.rpmType = GTRpmType.OBD_Engine;
             this.ShowVehicleDetailTab();
         }
 
         private void btnNtRtInductive_Click(System.Object sender, System.EventArgs e)
         {
-            testInfo.rpmType = GTRpmType.Inductive;
+            testInfo.rpmType = GTRpmType.InductivePickup;
             this.ShowVehicleDetailTab();
         }
 
@@ -2317,7 +2317,7 @@ namespace AutoGasApp
             meter = mainForm.getMeter();
             if (meter != null)
             {
-                if (meter.GasStatus.PowerMode != AutoGasLib.GASPOWERMODE.POWERMODE_AC)
+                if (meter.GasStatus.PowerMode != AutoGasLib.GASPOWERMODE.Ac)
                 {
                     if (settings.isGasAnalyser)
                     {
@@ -2343,7 +2343,7 @@ namespace AutoGasApp
 
         private void btnNtRtAccel_Click(System.Object sender, System.EventArgs e)
         {
-            testInfo.rpmType = GTRpmType.Accel;
+            testInfo.rpmType = GTRpmType.Accelerometer;
             ShowVehicleDetailTab();
         }
 

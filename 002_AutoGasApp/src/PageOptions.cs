@@ -330,14 +330,14 @@ namespace AutoGasApp
                 settings.reportShowYearOfManufacture = false;
                 settings.smokeRefFilter = 37;
                 settings.testConditions.loadDefaults();
-                settings.testMethod = GTMethod.METHOD_A;
-                settings.testMethodLoading = GTMethodOfLoading.EUROPEAN_LIMIT;
-                settings.testMethodSampling = GTMethodOfSampling.PC;
+                settings.testMethod = GTMethod.AustralianBasic;
+                settings.testMethodLoading = GTMethodOfLoading.TorqueStall;
+                settings.testMethodSampling = GTMethodOfSampling.Direct;
                 settings.testParamPerform2ndFastIdle = false;
                 settings.testParamPreludeTime = 30;
                 settings.testParamSkipFirstIdleTest = false;
                 settings.testParamSkipOilTempCheck = true;
-                settings.testRegoType = GTRegoType.MotRegoBHT;
+                settings.testRegoType = GTRegoType.PlantNumber;
                 settings.testResponseTimeInitIdle = 15;
                 settings.testResponseTimeFastIdle = 15;
                 settings.testResponseTimeIdle = 15;
@@ -764,12 +764,12 @@ namespace AutoGasApp
         {
             // CO is shown in ppm when settings.coAsPpm is set, and an opacity limit is shown as
             // absorption when the smoke unit is absorption.
-            if (idle.type == GasFields.Co && settings.coAsPpm)
+            if (idle.type == GasFields.CO && settings.coAsPpm)
             {
                 idle = GTLimit.NewCoToCoPPM(idle);
                 fastidle = GTLimit.NewCoToCoPPM(fastidle);
             }
-            else if (idle.type == GasFields.Opacity && settings.unitSmoke == SmokeUnit.SmokeUnitAbsorp)
+            else if (idle.type == GasFields.SMOKEOPACITY && settings.unitSmoke == SmokeUnit.SmokeUnitAbsorp)
             {
                 idle = GTLimit.NewOpacityToAbsorp(idle);
                 fastidle = GTLimit.NewOpacityToAbsorp(fastidle);
@@ -1532,12 +1532,12 @@ namespace AutoGasApp
             set { tabPage = value; }
         }
 
-        public override string getTitle()
+        public virtual string getTitle()
         {
             return title;
         }
 
-        public override System.Windows.Forms.TabPage getTabPage()
+        public virtual System.Windows.Forms.TabPage getTabPage()
         {
             return tabPage;
         }
@@ -1548,7 +1548,7 @@ namespace AutoGasApp
         /// connected meter or meters. While disconnected, the WiFiConfig and TCPIPConfig objects
         /// keep their defaults and only the default-value paths below run.
         /// </summary>
-        public override void onPageInit()
+        public virtual void onPageInit()
         {
             int[] tBaudrate = new int[] { 1200, 2400, 4800, 9600, 14400, 28800, 36000, 115000 };
             // This local shadows the globalMod field, so onPageInit never sets the field that
@@ -1858,7 +1858,7 @@ namespace AutoGasApp
                         // While the PC is linked to the device over WiFi, the WiFi settings are
                         // shown read-only and lblstaticMsg is displayed. The save and reset
                         // handlers also refuse unless the connection is COM.
-                        if (settings.connectionType == Channels.WiFi)
+                        if (settings.connectionType == Channels.WIFI)
                         {
                             mainForm.cbWCWiFiMode.Enabled = false;
                             mainForm.btnWCResetDefault.Enabled = false;
@@ -1894,7 +1894,7 @@ namespace AutoGasApp
                             
                             mainForm.chkSmokeAdvancedS.Enabled = true;
 
-                            if (settings.connectionType == Channels.WiFi)
+                            if (settings.connectionType == Channels.WIFI)
                             {
                                 mainForm.cbSmokeWiFiMode.Enabled = false;
                                 mainForm.btnSmokeWiFiDefault.Enabled = false;
@@ -2286,7 +2286,7 @@ namespace AutoGasApp
                 control.TabPages.Remove(tab);
         }
 
-        public override void onPageShow()
+        public virtual void onPageShow()
         {
             settings = mainForm.getSettings();
 
@@ -2320,7 +2320,7 @@ namespace AutoGasApp
         /// Refreshes the vehicle database, saves the settings and pushes the smoke configuration to
         /// the meter. It always returns true, so closing is never refused.
         /// </summary>
-        public override bool onPageClose(bool forceClose)
+        public virtual bool onPageClose(bool forceClose)
         {
             if (mainForm != null)
             {
@@ -2339,7 +2339,7 @@ namespace AutoGasApp
         /// Left 10, Top 10 gives a tree 770 wide and 510 high (600 − 10 − 10 − 70). The buttons sit
         /// 6 px below the tree, and the update button is aligned to its right edge.
         /// </summary>
-        public override void onPageResize()
+        public virtual void onPageResize()
         {
             if (mainForm == null)
                 return;
@@ -2363,44 +2363,44 @@ namespace AutoGasApp
             mainForm.btnOptUpdateVehicleDb.Left = view.Right - mainForm.btnOptUpdateVehicleDb.Width;
         }
 
-        public override void onButtonNext()
+        public virtual void onButtonNext()
         {
 
         }
 
-        public override void onButtonPrev()
+        public virtual void onButtonPrev()
         {
         }
 
-        public override void onButtonCancel()
+        public virtual void onButtonCancel()
         {
         }
 
-        public override void onButtonHome()
+        public virtual void onButtonHome()
         {
         }
 
-        public override void onButtonPrint()
+        public virtual void onButtonPrint()
         {
         }
 
-        public override void onButtonPageSetup()
+        public virtual void onButtonPageSetup()
         {
         }
 
-        public override void onButtonReports()
+        public virtual void onButtonReports()
         {
         }
 
-        public override void onButtonMTSSub()
+        public virtual void onButtonMTSSub()
         {
         }
 
-        public override void onButtonMTSPub()
+        public virtual void onButtonMTSPub()
         {
         }
 
-        public override void onButtonEngineSpeed()
+        public virtual void onButtonEngineSpeed()
         {
         }
 
@@ -3007,7 +3007,7 @@ namespace AutoGasApp
                 if (globalMod.IsDeviceConnected())
                 {
                     globalMod.gGasMeter.ReqRestartGAWiFiModule(settings.isGasAnalyser);
-                    if (settings.connectionType == Channels.WiFi)
+                    if (settings.connectionType == Channels.WIFI)
                     {
                         Misc.DisplayInfoMsg("Wifi module is restarting. Please wait for few seconds and " +
                             "reconnect.");
@@ -3848,7 +3848,7 @@ namespace AutoGasApp
                 if (globalMod.IsDeviceConnected())
                 {
                     globalMod.gGasMeter2.ReqRestartGAWiFiModule(!settings.isGasAnalyser);
-                    if (settings.connectionType == Channels.WiFi)
+                    if (settings.connectionType == Channels.WIFI)
                     {
                         Misc.DisplayInfoMsg("Wifi module is restarting. Please wait for few seconds and reconnect.");
                         globalMod.Disconnect();
@@ -4559,7 +4559,7 @@ namespace AutoGasApp
 
                         mainForm.chkWCAdvancedS.Enabled = true;
 
-                        if (settings.connectionType == Channels.WiFi)
+                        if (settings.connectionType == Channels.WIFI)
                         {
                             mainForm.cbWCWiFiMode.Enabled = false;
                             mainForm.btnWCResetDefault.Enabled = false;
@@ -4592,7 +4592,7 @@ namespace AutoGasApp
                             
                             mainForm.chkSmokeAdvancedS.Enabled = true;
 
-                            if (settings.connectionType == Channels.WiFi)
+                            if (settings.connectionType == Channels.WIFI)
                             {
                                 mainForm.cbSmokeWiFiMode.Enabled = false;
                                 mainForm.btnSmokeWiFiDefault.Enabled = false;

@@ -84,9 +84,6 @@ namespace AutoGasApp
 
                 // Set report print options
                 IePrintSettingsModify();
-                // This opens the print dialog each time a report page object is created with a
-                // main form.
-                main.wbRptView.ShowPrintDialog();
             }
 
             // Restore print settings
@@ -270,7 +267,7 @@ namespace AutoGasApp
             }
 
             // In case the test's aborted, do not send it to MTS
-            if (globalMod.gGasTest.TestStatus == GTTestStatus.TEST_RECORD_ABORTED)
+            if (globalMod.gGasTest.TestStatus == GTTestStatus.ABORT)
             {
                 Misc.MsgBox("This is an aborted test. Aborted tests cannot be sent to the MTS.", MsgBoxStyle.OkOnly);
                 return;
@@ -611,33 +608,33 @@ namespace AutoGasApp
                 zgRptSmokeCurve.Width = 800;
                 zgRptSmokeCurve.Height = 229;
 
-                if ((test.Method == GTMethod.TEST_METHOD_EEPROM) ||
-                    (test.Method == GTMethod.TEST_METHOD_SAMPLING) ||
+                if ((test.Method == GTMethod.AustralianBasic) ||
+                    (test.Method == GTMethod.EuropeanVosa) ||
                     (test.Method == GTMethod.TEST_METHOD_GAS_AND_OPACITY))
                 {
                     // coAsPpm chooses which CO field is plotted. Both choices write the same file
                     // name.
                     if (settings.coAsPpm)
                     {
-                        tempGraphList.Add(DrawBarGraph(zgRptGasBar, GasFields.FIELD_CO_PPM, test, dataWriteDir + "test_co.png"));
+                        tempGraphList.Add(DrawBarGraph(zgRptGasBar, GasFields.CO_PPM, test, dataWriteDir + "test_co.png"));
                     }
                     else
                     {
-                        tempGraphList.Add(DrawBarGraph(zgRptGasBar, GasFields.FIELD_CO, test, dataWriteDir + "test_co.png"));
+                        tempGraphList.Add(DrawBarGraph(zgRptGasBar, GasFields.CO, test, dataWriteDir + "test_co.png"));
                     }
 
-                    tempGraphList.Add(DrawBarGraph(zgRptGasBar, GasFields.FIELD_HC, test, dataWriteDir + "test_hc.png"));
+                    tempGraphList.Add(DrawBarGraph(zgRptGasBar, GasFields.HC, test, dataWriteDir + "test_hc.png"));
 
-                    // A NOx bar is added only for the HermesGPi meter, so other meters show one
+                    // A NOx bar is added only for the 5-gas (NOx) meter, so other meters show one
                     // graph fewer.
-                    if (test.Meter.meterModel == DEV_MODELTYPE.DeviceHermesGPi)
+                    if (test.Meter.meterModel == DEV_MODELTYPE.FIVEGAS)
                     {
-                        tempGraphList.Add(DrawBarGraph(zgRptGasBar, GasFields.FIELD_NOX, test, dataWriteDir + "test_nox.png"));
+                        tempGraphList.Add(DrawBarGraph(zgRptGasBar, GasFields.NOX, test, dataWriteDir + "test_nox.png"));
                     }
 
-                    tempGraphList.Add(DrawBarGraph(zgRptGasBar, GasFields.FIELD_O2, test, dataWriteDir + "test_o2.png"));
-                    tempGraphList.Add(DrawBarGraph(zgRptGasBar, GasFields.FIELD_CO2, test, dataWriteDir + "test_co2.png"));
-                    tempGraphList.Add(DrawBarGraph(zgRptGasBar, GasFields.FIELD_RPM, test, dataWriteDir + "test_rpm.png"));
+                    tempGraphList.Add(DrawBarGraph(zgRptGasBar, GasFields.O2, test, dataWriteDir + "test_o2.png"));
+                    tempGraphList.Add(DrawBarGraph(zgRptGasBar, GasFields.CO2, test, dataWriteDir + "test_co2.png"));
+                    tempGraphList.Add(DrawBarGraph(zgRptGasBar, GasFields.RPM, test, dataWriteDir + "test_rpm.png"));
 
                     for (int i = 0; i < tempGraphList.Count; i++)
                     {
@@ -661,7 +658,7 @@ namespace AutoGasApp
                     // The limit line is shown in the unit the graph uses. For absorption, the
                     // opacity limit is converted with the EOPL_215_UNFILTERED setting, and
                     // GTLimit.UNDEFINED is passed when the setting hides limits.
-                    if (settings.unitSmoke == SmokeUnit.SMOKE_UNIT_OPACITY)
+                    if (settings.unitSmoke == SmokeUnit.Opacity)
                     {
                         if (settings.reportShowLimitOnGraph)
                         {
@@ -671,7 +668,7 @@ namespace AutoGasApp
                         {
                             limitValue = GTLimit.UNDEFINED;
                         }
-                        DrawSmokeCurve(zgRptSmokeCurve, GasFields.FIELD_OPACITY, test, dataDir, limitValue);
+                        DrawSmokeCurve(zgRptSmokeCurve, GasFields.SMOKEOPACITY, test, dataDir, limitValue);
                     }
                     else
                     {
@@ -683,7 +680,7 @@ namespace AutoGasApp
                         {
                             limitValue = GTLimit.UNDEFINED;
                         }
-                        DrawSmokeCurve(zgRptSmokeCurve, GasFields.FIELD_ABSORPTION, test, dataDir, limitValue);
+                        DrawSmokeCurve(zgRptSmokeCurve, GasFields.SMOKEABSORPTION, test, dataDir, limitValue);
                     }
 
                     // Test Graph on second page
@@ -797,13 +794,13 @@ namespace AutoGasApp
 
             switch (settings.unitOdometer)
             {
-                case OdometerUnit.ODO_UNIT_MILE:
+                case OdometerUnit.MILE:
                     // The stored value is always in km. For miles it is converted and rounded to a
-                    // whole number, and for ODO_UNET_HOUR the stored number is shown unchanged
+                    // whole number, and for HOURS the stored number is shown unchanged
                     // with "hours".
                     vehicleOdoMeter = Strings.Format(Math.Round(Units.KmToMile((double)test.Vehicle.odometerKm)), "0,0") + " mile";
                     break;
-                case OdometerUnit.ODO_UNET_HOUR:
+                case OdometerUnit.HOURS:
                     vehicleOdoMeter = Strings.Format(test.Vehicle.odometerKm, "0,0") + " hours";
                     break;
                 default:

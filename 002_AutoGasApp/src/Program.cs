@@ -51,19 +51,19 @@ namespace AutoGasApp
             // Any mode other than the five tools falls through to the main testing screen.
             switch (appType)
             {
-                case AutoGasAppType.CALIBRATION:
+                case AutoGasAppType.Calibrator:
                     appForm = new frmCalib(null, null);
                     break;
-                case AutoGasAppType.FIRMWARE:
+                case AutoGasAppType.FirmwareUpdator:
                     appForm = new frmFirmwareUpload(null, null, "2.05", false);
                     break;
-                case AutoGasAppType.DATABASE:
+                case AutoGasAppType.DatabaseUpdator:
                     appForm = new frmDatabaseUpdater(null, null, "19");
                     break;
-                case AutoGasAppType.ACTIVATION:
+                case AutoGasAppType.LicenserCodeGen:
                     appForm = new frmActivationCode();
                     break;
-                case AutoGasAppType.ENGINE_SPEED:
+                case AutoGasAppType.RpmTestApp:
                     appForm = new frmRpmTest(null, null);
                     break;
                 default:
@@ -95,7 +95,7 @@ namespace AutoGasApp
 
             Thread.Sleep(1000);
 
-            gasServe.RequestCmd(MotGasCommand.GetIDLE);
+            gasServe.RequestCmd(MotGasCommand.SEND_STATUS);
 
             // Stays in a ten-second window, checking the clock every millisecond, before both
             // ports are closed.

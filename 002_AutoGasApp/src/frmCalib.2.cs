@@ -469,14 +469,14 @@ namespace AutoGasApp
             catch (Exception x)
             {
                 Misc.DisplayErrorMsg("Could not run calibration.", x);
-                gRet = GasCode.ClrError;
+                gRet = GasCode.Failure;
             }
 
             DateTime gasLastCalibratedDateTime = gasMeter.GasCalibrationDate;
 
             DateTime gasCurrentDateTime = gasMeter.DeviceDateTime;
 
-            if (gRet != GasCode.Ok)
+            if (gRet != GasCode.Success)
             {
                 Misc.MsgBox("Error occurred while running calibration.", MsgBoxStyle.Critical);
                 return;
@@ -537,9 +537,9 @@ namespace AutoGasApp
                 try
                 {
                     if (cbModelType.SelectedIndex == 1)
-                        gasMeter.DevModelType = DEV_MODELTYPE.AV1HA;
+                        gasMeter.DevModelType = DEV_MODELTYPE.FOURGAS;
                     else if (cbModelType.SelectedIndex == 2)
-                        gasMeter.DevModelType = DEV_MODELTYPE.AV1HB;
+                        gasMeter.DevModelType = DEV_MODELTYPE.FIVEGAS;
                 }
                 catch
                 {
@@ -623,7 +623,7 @@ namespace AutoGasApp
             inCalib.point1.adc = Convert.ToSingle(lblTempPoint1.Text);
             inCalib.point2.adc = Convert.ToSingle(lblTempPoint2.Text);
 
-            if (gasMeter.ReqSensorTempCalibrate(ref inCalib) == GasCode.Ok)
+            if (gasMeter.ReqSensorTempCalibrate(ref inCalib) == GasCode.Success)
             {
                 Misc.MsgBox("Successfully calibrated temperature sensor.", MsgBoxStyle.Information);
             }
@@ -644,7 +644,7 @@ namespace AutoGasApp
 
             lblTempPoint1.Text = "Loading...";
             lblTempPoint1.Refresh();
-            if (gasMeter.ReqSensorTempRead(ref inCalib) == GasCode.Ok)
+            if (gasMeter.ReqSensorTempRead(ref inCalib) == GasCode.Success)
             {
                 lblTempPoint1.Text = Strings.Format(inCalib.current.adc, "0000");
                 return;
@@ -662,7 +662,7 @@ namespace AutoGasApp
 
             lblTempPoint2.Text = "Loading...";
             lblTempPoint2.Refresh();
-            if (gasMeter.ReqSensorTempRead(ref inCalib) == GasCode.Ok)
+            if (gasMeter.ReqSensorTempRead(ref inCalib) == GasCode.Success)
             {
                 lblTempPoint2.Text = Strings.Format(inCalib.current.adc, "0000");
             }
@@ -679,7 +679,7 @@ namespace AutoGasApp
             if (Misc.MsgBox("This will erase all stored test data on gas analyser." + "\r\nAre you sure you want to erase all data and format dataflash?", MsgBoxStyle.YesNo | MsgBoxStyle.Question | MsgBoxStyle.DefaultButton2) == MsgBoxResult.No)
                 return;
 
-            if (gasMeter.ReqMemoryFormat() == GasCode.Ok)
+            if (gasMeter.ReqMemoryFormat() == GasCode.Success)
                 Misc.MsgBox("Successfully formated dataflash.", MsgBoxStyle.Information);
             else
                 Misc.MsgBox("Error formating dataflash.", MsgBoxStyle.Critical);
@@ -690,7 +690,7 @@ namespace AutoGasApp
             if (!IsDeviceConnected())
                 return;
 
-            if (gasMeter.ReqLaunchBootloader() == GasCode.Ok)
+            if (gasMeter.ReqLaunchBootloader() == GasCode.Success)
                 Misc.MsgBox("Successfully launched bootloader.", MsgBoxStyle.Information);
             else
                 Misc.MsgBox("Error launching bootloader.", MsgBoxStyle.Critical);
@@ -754,8 +754,8 @@ namespace AutoGasApp
             try
             {
                 byte byteMonths = (byte)nMonths;
-                var gRet = gasMeter.ReqSetCalibPeriod(MeterType.Gas, ref byteMonths, true);
-                if (gRet == GasCode.Ok)
+                var gRet = gasMeter.ReqSetCalibPeriod(MeterType.GasAnalyser, ref byteMonths, true);
+                if (gRet == GasCode.Success)
                     Misc.MsgBox("Successfully set gas calibration period to " + nMonths.ToString() + " months.", MsgBoxStyle.Information);
                 else
                     Misc.MsgBox("Could not set gas calibration period.", MsgBoxStyle.Critical);
@@ -893,15 +893,15 @@ namespace AutoGasApp
             switch (cbCalibCtrlInlsets.SelectedIndex)
             {
                 case 1:
-                    gasInlet = GasInletType.ProbeTip;
+                    gasInlet = GasInletType.FreshAir;
                     break;
 
                 case 2:
-                    gasInlet = GasInletType.DirectGas;
+                    gasInlet = GasInletType.ExhaustGas;
                     break;
 
                 case 3:
-                    gasInlet = GasInletType.ZeroAir;
+                    gasInlet = GasInletType.CalibrationGas;
                     break;
 
                 default:
@@ -928,8 +928,8 @@ namespace AutoGasApp
             try
             {
                 // install new NOx sensor, once it has been registered, we run zeroing new
-                bSuccess = gasMeter.ReqIcalInstallCheckNewNOx() == GasCode.Ok
-                        && gasMeter.ReqPerformZeroing() == GasCode.Ok;
+                bSuccess = gasMeter.ReqIcalInstallCheckNewNOx() == GasCode.Success
+                        && gasMeter.ReqPerformZeroing() == GasCode.Success;
             }
             catch
             {
@@ -956,7 +956,7 @@ namespace AutoGasApp
 
             try
             {
-                bSuccess = gasMeter.ReqIcalRestoreEepromToDefault() == GasCode.Ok;
+                bSuccess = gasMeter.ReqIcalRestoreEepromToDefault() == GasCode.Success;
             }
             catch
             {
@@ -980,7 +980,7 @@ namespace AutoGasApp
 
             try
             {
-                bSuccess = gasMeter.ReqPerformZeroing() == GasCode.Ok;
+                bSuccess = gasMeter.ReqPerformZeroing() == GasCode.Success;
             }
             catch
             {
@@ -1004,7 +1004,7 @@ namespace AutoGasApp
 
             try
             {
-                bSuccess = gasMeter.ReqPerformLeakTest() == GasCode.Ok;
+                bSuccess = gasMeter.ReqPerformLeakTest() == GasCode.Success;
             }
             catch
             {

@@ -35,7 +35,7 @@ namespace AutoGasApp
 				else
 				{
 					string fileSavedName;
-					CalibrationDb.CalibDbReturnCodes calibDbReturnCodes = CalibrationDb.SaveCertificate(gasMeter.CalibCertGas, overWrite: false, out fileSavedName);
+					CalibrationDb.CalibDbReturnCodes calibDbReturnCodes = CalibrationDb.SaveCertificate(gasMeter.CalibCertGas, forceOverride: false, out fileSavedName);
 					// A duplicated file counts as success. A certificate that is already in the
 					// database folder is still opened and shown, not reported as an error.
 					if (calibDbReturnCodes != CalibrationDb.CalibDbReturnCodes.CALIBDB_SUCCESS && calibDbReturnCodes != CalibrationDb.CalibDbReturnCodes.CALIBDB_DUPLICATED_FILE)
@@ -135,7 +135,7 @@ namespace AutoGasApp
 			try
 			{
 				period = (byte)num;
-				gasCode = gasMeter.ReqSetCalibPeriod(MeterType.METERTYPE_SMOKEMETER, ref period, true);
+				gasCode = gasMeter.ReqSetCalibPeriod(MeterType.SmokeMeter, ref period, true);
 			}
 			catch (Exception ex)
 			{
@@ -267,7 +267,7 @@ namespace AutoGasApp
 				else
 				{
 					string fileSavedName;
-					CalibrationDb.CalibDbReturnCodes calibDbReturnCodes = CalibrationDb.SaveCertificate(gasMeter.CalibCertSmoke, overWrite: false, out fileSavedName);
+					CalibrationDb.CalibDbReturnCodes calibDbReturnCodes = CalibrationDb.SaveCertificate(gasMeter.CalibCertSmoke, forceOverride: false, out fileSavedName);
 					// A duplicated file counts as success, as in the gas certificate handler, so
 					// an already stored smoke certificate is still opened and shown.
 					if (calibDbReturnCodes != CalibrationDb.CalibDbReturnCodes.CALIBDB_SUCCESS && calibDbReturnCodes != CalibrationDb.CalibDbReturnCodes.CALIBDB_DUPLICATED_FILE)
@@ -435,15 +435,15 @@ namespace AutoGasApp
 			try
 			{
 				// The selected item's text is parsed as the engine type's numeric value. A missing
-				// or non-numeric item falls to ENGINE_INVALID, and the handler returns without a
+				// or non-numeric item falls to UNKNOWN, and the handler returns without a
 				// message.
 				engineType = (GTEngineType)(byte)System.Convert.ToInt32((string)this.cbRPMCylinders.SelectedItem);
 			}
 			catch
 			{
-				engineType = GTEngineType.ENGINE_INVALID;
+				engineType = GTEngineType.UNKNOWN;
 			}
-			if (engineType == GTEngineType.ENGINE_INVALID)
+			if (engineType == GTEngineType.UNKNOWN)
 			{
 				return;
 			}
@@ -467,7 +467,7 @@ namespace AutoGasApp
 			}
 			// This relies on the list order: index 0 is two-stroke, and every other index is
 			// four-stroke.
-			GTEngineStroke gTEngineStroke = ((cbRPMStroke.SelectedIndex != 0) ? GTEngineStroke.ENGINE_STROKE_FOUR : GTEngineStroke.ENGINE_STROKE_TWO);
+			GTEngineStroke gTEngineStroke = ((cbRPMStroke.SelectedIndex != 0) ? GTEngineStroke.FOUR_STROKE : GTEngineStroke.TWO_STROKE);
 			try
 			{
 				gasMeter.RPMStroke = gTEngineStroke;
@@ -571,7 +571,7 @@ namespace AutoGasApp
 			{
 				// The same button connects or disconnects, depending on the OBD state the meter
 				// last reported.
-				gasCode = ((!gasMeter.GasStatus.Obd2Connected) ? gasMeter.ReqObd2Connection(bConnect: true) : gasMeter.ReqObd2Connection(bConnect: false));
+				gasCode = ((!gasMeter.GasStatus.Obd2Connected) ? gasMeter.ReqObd2Connection(isReqStart: true) : gasMeter.ReqObd2Connection(isReqStart: false));
 			}
 			catch
 			{
@@ -710,25 +710,25 @@ namespace AutoGasApp
 			}
 			else
 			{
-				SmokeMeterStatusType status = gasMeter.SmokeData.status;
+				SmokeMeterStatus status = gasMeter.SmokeData.status;
 				SmokeDataType smokeData = gasMeter.SmokeData;
 				liveStatusIndex = 0;
 				// Each line tests one flag in the smoke status, so several can be True at once.
-				AddLiveStatusItem("Ambient Temp Invalid", smokeData.HasStatusFlag(SmokeMeterStatusType.ambientTempInvalid));
-				AddLiveStatusItem("Detector Temp Invalid", smokeData.HasStatusFlag(SmokeMeterStatusType.detectorTempInvalid));
-				AddLiveStatusItem("Tube Temp Invalid", smokeData.HasStatusFlag(SmokeMeterStatusType.tubeTempInvalid));
-				AddLiveStatusItem("Supply Volt OOR", smokeData.HasStatusFlag(SmokeMeterStatusType.supplyVoltageOOR));
-				AddLiveStatusItem("Fan Stopped", smokeData.HasStatusFlag(SmokeMeterStatusType.fanStopped));
-				AddLiveStatusItem("Opacity OOR", smokeData.HasStatusFlag(SmokeMeterStatusType.opacityOOR));
-				AddLiveStatusItem("Opacity N/A", smokeData.HasStatusFlag(SmokeMeterStatusType.opacityNA));
-				AddLiveStatusItem("Transducer Standby", smokeData.HasStatusFlag(SmokeMeterStatusType.transducerStandBy));
-				AddLiveStatusItem("Zeroing", smokeData.HasStatusFlag(SmokeMeterStatusType.zeroing));
-				AddLiveStatusItem("Dirty Window", smokeData.HasStatusFlag(SmokeMeterStatusType.dirtyWindow));
-				AddLiveStatusItem("Sampling", smokeData.HasStatusFlag(SmokeMeterStatusType.sampling));
-				AddLiveStatusItem("Trig Activated", smokeData.HasStatusFlag(SmokeMeterStatusType.trigActivated));
-				AddLiveStatusItem("Faulty Fans", smokeData.HasStatusFlag(SmokeMeterStatusType.fanFaulty));
-				AddLiveStatusItem("Gas too Cold", smokeData.HasStatusFlag(SmokeMeterStatusType.gasTooCold));
-				AddLiveStatusItem("Detector sensor dead", smokeData.HasStatusFlag(SmokeMeterStatusType.detectorSensorDead));
+				AddLiveStatusItem("Ambient Temp Invalid", smokeData.HasStatusFlag(SmokeMeterStatusType.AMBIENT_TEMP_INVALID));
+				AddLiveStatusItem("Detector Temp Invalid", smokeData.HasStatusFlag(SmokeMeterStatusType.DET_TEMP_INVALID));
+				AddLiveStatusItem("Tube Temp Invalid", smokeData.HasStatusFlag(SmokeMeterStatusType.TUBE_TEMP_INVALID));
+				AddLiveStatusItem("Supply Volt OOR", smokeData.HasStatusFlag(SmokeMeterStatusType.SUPPLY_VOLT_OOR));
+				AddLiveStatusItem("Fan Stopped", smokeData.HasStatusFlag(SmokeMeterStatusType.FAN_STOPPED));
+				AddLiveStatusItem("Opacity OOR", smokeData.HasStatusFlag(SmokeMeterStatusType.OPACITY_OOR));
+				AddLiveStatusItem("Opacity N/A", smokeData.HasStatusFlag(SmokeMeterStatusType.OPACITY_NON_AVAIL));
+				AddLiveStatusItem("Transducer Standby", smokeData.HasStatusFlag(SmokeMeterStatusType.TRANSDUCER_IN_STANDBY));
+				AddLiveStatusItem("Zeroing", smokeData.HasStatusFlag(SmokeMeterStatusType.ZERO_RUNNING));
+				AddLiveStatusItem("Dirty Window", smokeData.HasStatusFlag(SmokeMeterStatusType.DIRTY_WINDOWS));
+				AddLiveStatusItem("Sampling", smokeData.HasStatusFlag(SmokeMeterStatusType.SAMPLE_IN_PROGRESS));
+				AddLiveStatusItem("Trig Activated", smokeData.HasStatusFlag(SmokeMeterStatusType.TRIG_ACTIVATED));
+				AddLiveStatusItem("Faulty Fans", smokeData.HasStatusFlag(SmokeMeterStatusType.FAULTY_FANS));
+				AddLiveStatusItem("Gas too Cold", smokeData.HasStatusFlag(SmokeMeterStatusType.GAS_TEMP_TOO_COLD));
+				AddLiveStatusItem("Detector sensor dead", smokeData.HasStatusFlag(SmokeMeterStatusType.TEMP_SENSOR_DEAD));
 			}
 		}
 

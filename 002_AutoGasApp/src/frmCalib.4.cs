@@ -95,7 +95,7 @@ namespace AutoGasApp
 				return;
 			}
 
-			if (GasCode.GAS_SUCCESS != gasMeter.ReqSmokeMeterSerialChange(sn, SMOKEMETER_SERIALNO.SMOKEMTR_MAIN_SN))
+			if (GasCode.GAS_SUCCESS != gasMeter.ReqSmokeMeterSerialChange(sn, SMOKEMETER_SERIALNO.WRITE_TO_SMOKE_METER))
 			{
 				Misc.DisplayErrorMsg("Could not set Smoke Meter serial number.");
 				return;
@@ -149,7 +149,7 @@ namespace AutoGasApp
 
 			// Pairing uses the same call as setting the serial number and differs only in the PAIR
 			// selector.
-			if (GasCode.GAS_SUCCESS != gasMeter.ReqSmokeMeterSerialChange(sn, SMOKEMETER_SERIALNO.SMOKEMTR_MAIN_SN_PAIR)) {
+			if (GasCode.GAS_SUCCESS != gasMeter.ReqSmokeMeterSerialChange(sn, SMOKEMETER_SERIALNO.WRITE_TO_GA_CACHE)) {
 				Misc.DisplayErrorMsg("Could not pair the Smoke Meter");
 				return;
 			}
@@ -176,7 +176,7 @@ namespace AutoGasApp
 
 			wc.checkDate = dtCalibWCDate.Value;
 			// The chosen date is sent as a completed check.
-			wc.status = WeeklyCheckStatus.WEEKLY_CHECK_STATUS_DONE;
+			wc.status = WeeklyCheckStatus.PASS;
 
 			if (GasCode.GAS_SUCCESS != gasMeter.ReqSetWeeklyCheck(wc, true))
 			{
@@ -434,7 +434,7 @@ namespace AutoGasApp
 
 			switch (step.Value)
 			{
-				case SmokeCalibStepType.SMOKECALIB_INIT:
+				case SmokeCalibStepType.UserInputs:
 					// After more than one second, the points are built from the checked filter
 					// boxes. Each value must lie in (0, 100] %.
 					if (step.SecElapsed > 1)
@@ -466,14 +466,14 @@ namespace AutoGasApp
 					}
 
 					break;
-				case SmokeCalibStepType.SMOKECALIB_CONNECT:
+				case SmokeCalibStepType.ConnectionCheck:
 					if (step.SecElapsed > 0 && gasMeter.IsConnected() && gasMeter.GasStatus.SmokeMeterConnected)
 						{
 							proc.Increment();
 						}
 
 						break;
-				case SmokeCalibStepType.SMOKECALIB_RDY:
+				case SmokeCalibStepType.MeterReadyCheck:
 
 					// Waits until the meter stops reporting the smoke-token request flag.
 					if (step.SecElapsed > 0 && !(gasMeter.SmokeData.status.HasError(SmokeMeterStatusType.SMOKEMTR_STATUS_REQ_SMOKE_TOKEN)))
@@ -488,7 +488,7 @@ namespace AutoGasApp
 					break;
 				// Below 1 % the step advances by itself; otherwise the operator confirms with
 				// Next.
-				case SmokeCalibStepType.SMOKECALIB_FILTER_CHK:
+				case SmokeCalibStepType.RemoveFilter:
 					if (gasMeter.SmokeData.opacity.val < 1.0F)
 					{
 						proc.Increment();
@@ -499,9 +499,9 @@ namespace AutoGasApp
 					}
 
 					break;
-				case SmokeCalibStepType.SMOKECALIB_ZERO:
-				case SmokeCalibStepType.SMOKECALIB_ZERO2:
-				case SmokeCalibStepType.SMOKECALIB_ZERO3:
+				case SmokeCalibStepType.ZeroSmoke1:
+				case SmokeCalibStepType.ZeroSmoke2:
+				case SmokeCalibStepType.ZeroSmoke3:
 					// Zero is requested once, on the first pass after one second. SecElapsed is
 					// not reset, so the 6 seconds count from the start of the step.
 					if (step.SecElapsed > 0)
@@ -518,7 +518,7 @@ namespace AutoGasApp
 					}
 
 					break;
-				case SmokeCalibStepType.SMOKECALIB_CALIB1:
+				case SmokeCalibStepType.CmdDetectorInitialise:
 					if (step.SecElapsed > 0)
 					{
 						if (step.State == TestStepState.Init)
@@ -527,7 +527,7 @@ namespace AutoGasApp
 							// Then SecElapsed is reset, so the 5 seconds count from that
 							// acceptance.
 							SmokemeterRtn rtn = SmokemeterRtn.SMOKEMTR_RTN_NONE;
-							gasMeter.ReqSmokeMeterCommand(SmokemeterCmd.SMOKEMTR_CMD_CALIB1, ref rtn);
+							gasMeter.ReqSmokeMeterCommand(SmokemeterCmd.SM_CMD_INIT_DETECTOR, ref rtn);
 
 							if (rtn == SmokemeterRtn.SMOKEMTR_RTN_OK)
 							{
@@ -542,13 +542,13 @@ namespace AutoGasApp
 					}
 
 					break;
-				case SmokeCalibStepType.SMOKECALIB_CALIB2:
+				case SmokeCalibStepType.CmdSetReference:
 					if (step.SecElapsed > 0)
 					{
 						if (step.State == TestStepState.Init)
 						{
 							SmokemeterRtn rtn = SmokemeterRtn.SMOKEMTR_RTN_NONE;
-							gasMeter.ReqSmokeMeterCommand(SmokemeterCmd.SMOKEMTR_CMD_CALIB2, ref rtn);
+							gasMeter.ReqSmokeMeterCommand(SmokemeterCmd.SM_CMD_SET_CLEAN_REF, ref rtn);
 
 							if (rtn == SmokemeterRtn.SMOKEMTR_RTN_OK)
 							{
@@ -565,7 +565,7 @@ namespace AutoGasApp
 					break;
 				// The window factor must be at least 90, and the step must have run for more than
 				// 4 seconds.
-				case SmokeCalibStepType.SMOKECALIB_WINDOW_CHK:
+				case SmokeCalibStepType.CheckDirtiness:
 					if (step.SecElapsed > 4 && gasMeter.SmokeData.windowFactor >= 90)
 					{
 						proc.Increment();
@@ -655,7 +655,7 @@ namespace AutoGasApp
 
 					break;
 
-				case SmokeCalibStepType.SMOKECALIB_CALC:
+				case SmokeCalibStepType.Result:
 
 					// The worst error over all points is compared in absorption units, and
 					// anything above 0.1 fails the run. With no points, max_error stays 0 and the
@@ -676,11 +676,11 @@ namespace AutoGasApp
 
 						if (max_error > (float)0.1)
 						{
-							smokecalib_data.status = SmokeCalibResult.SMOKECALIB_FAIL;
+							smokecalib_data.status = SmokeCalibResult.Failed;
 						}
 						else
 						{
-							smokecalib_data.status = SmokeCalibResult.SMOKECALIB_PASS;
+							smokecalib_data.status = SmokeCalibResult.Pass;
 						}
 						proc.Increment();
 					}
@@ -692,7 +692,7 @@ namespace AutoGasApp
 				// device clock, the calibration date is set to the anniversary. For example, 15
 				// days late keeps the yearly cycle; 40 days late, or not yet due, leaves it
 				// unwritten here.
-				case SmokeCalibStepType.SMOKECALIB_SAVE:
+				case SmokeCalibStepType.ApplyCalibration:
 					if (GasCode.GAS_SUCCESS == gasMeter.ReqSetSmokeCalib(smokecalib_data, true))
 					{
 						//Calc Nxt calib date
@@ -728,7 +728,7 @@ namespace AutoGasApp
 
 					break;
 
-				case SmokeCalibStepType.SMOKECALIB_COMPLETE:
+				case SmokeCalibStepType.PrintReport:
 
 					// The State guard shows the certificate only once. Setting Cancel lets Start
 					// begin a new run.

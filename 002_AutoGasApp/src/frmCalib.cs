@@ -478,7 +478,7 @@ namespace AutoGasApp
                 GasLibVb.CComStream commObj = gMeter.GetCommStream();
                 if (commObj != null)
                 {
-                    if (commObj.GetCurrentChannel() == Channels.CHANNEL_SIMULATOR)
+                    if (commObj.GetCurrentChannel() == Channels.SIMULATOR)
                     {
                         simObj = commObj.GetSimulator();
                         if (this.frmSimulator == null || this.frmSimulator.IsDisposed)
@@ -596,13 +596,13 @@ namespace AutoGasApp
             this.txtGasBenchVer.Text = this.gasMeter.GasBenchInfo.VersionNo + " (" + this.gasMeter.GasBenchInfo.BuildDate + ")";
             this.Refresh();
 
-			// Combo index 1 is petrol, 2 is diesel, and any other model is index 0.
+			// Combo index 1 is 4 gas, 2 is 5 gas (with NOx), and any other model is index 0.
 			AutoGasLib.DEV_MODELTYPE dModelType = this.gasMeter.DevModelType;
-			if (dModelType == AutoGasLib.DEV_MODELTYPE.MODEL_G3_PETROL)
+			if (dModelType == AutoGasLib.DEV_MODELTYPE.FOURGAS)
 			{
 				this.cbModelType.SelectedIndex = 1;
 			}
-			else if (dModelType == AutoGasLib.DEV_MODELTYPE.MODEL_NX4100_DIESEL)
+			else if (dModelType == AutoGasLib.DEV_MODELTYPE.FIVEGAS)
 			{
 				this.cbModelType.SelectedIndex = 2;
 			}
@@ -638,29 +638,29 @@ namespace AutoGasApp
 
             // RPM source
             rType = this.gasMeter.ReqInfoRPMChannel();
-            // Combo order is spark plug, pickup coil, inductive sensor, OBD. btnRPMSet_Click
+            // Combo order is battery, inductive pickup, accelerometer, OBD. btnRPMSet_Click
             // depends on the same order. An unknown type leaves nothing selected.
             switch (rType)
             {
-                case AutoGasLib.GTRpmType.SPARK_PLUG:
+                case AutoGasLib.GTRpmType.Battery:
                     {
                         this.cbRpmSource.SelectedIndex = 0;
                         break;
                     }
 
-                case AutoGasLib.GTRpmType.PICKUP_COIL:
+                case AutoGasLib.GTRpmType.InductivePickup:
                     {
                         this.cbRpmSource.SelectedIndex = 1;
                         break;
                     }
 
-                case AutoGasLib.GTRpmType.INDUCTIVE_SENSOR:
+                case AutoGasLib.GTRpmType.Accelerometer:
                     {
                         this.cbRpmSource.SelectedIndex = 2;
                         break;
                     }
 
-                case AutoGasLib.GTRpmType.OBD:
+                case AutoGasLib.GTRpmType.OBD_Engine:
                     {
                         this.cbRpmSource.SelectedIndex = 3;
                         break;
@@ -803,10 +803,10 @@ namespace AutoGasApp
                 return;
             }
 
-            lblMeasuredCo.Text = AutoGasLib.GasTestType.PrintGas(AutoGasLib.GasFields.Co, this.gasMeter.GasData.Co);
-            lblMeasuredCO2.Text = AutoGasLib.GasTestType.PrintGas(AutoGasLib.GasFields.Co2, this.gasMeter.GasData.Co2);
+            lblMeasuredCo.Text = AutoGasLib.GasTestType.PrintGas(AutoGasLib.GasFields.CO, this.gasMeter.GasData.Co);
+            lblMeasuredCO2.Text = AutoGasLib.GasTestType.PrintGas(AutoGasLib.GasFields.CO2, this.gasMeter.GasData.Co2);
             // HC is divided by 0.523 before printing, so a reading of 52.3 shows as 100.
-            lblMeasuredHC.Text = AutoGasLib.GasTestType.PrintGas(AutoGasLib.GasFields.Hc, this.gasMeter.GasData.Hc / 0.523f);
+            lblMeasuredHC.Text = AutoGasLib.GasTestType.PrintGas(AutoGasLib.GasFields.HC, this.gasMeter.GasData.Hc / 0.523f);
             lblMeasuredO2.Text = AutoGasLib.GasTestType.PrintGas(AutoGasLib.GasFields.O2, this.gasMeter.GasData.O2);
             // Vacuum is only read while its label is visible.
             if (lblMeasuredVacuum.Visible)
@@ -930,37 +930,37 @@ namespace AutoGasApp
                 return;
             }
 
-            // An index of -1 (nothing selected) matches no case and sends SPARK_PLUG, the default
+            // An index of -1 (nothing selected) matches no case and sends Battery, the default
             // below.
             int rSource = this.cbRpmSource.SelectedIndex;
-            AutoGasLib.GTRpmType rType = AutoGasLib.GTRpmType.SPARK_PLUG;
+            AutoGasLib.GTRpmType rType = AutoGasLib.GTRpmType.Battery;
             switch (rSource)
             {
                 case 0:
                     {
-                        // spark plug
-                        rType = AutoGasLib.GTRpmType.SPARK_PLUG;
+                        // battery
+                        rType = AutoGasLib.GTRpmType.Battery;
                         break;
                     }
 
                 case 1:
                     {
-                        // pickup coil
-                        rType = AutoGasLib.GTRpmType.PICKUP_COIL;
+                        // inductive pickup
+                        rType = AutoGasLib.GTRpmType.InductivePickup;
                         break;
                     }
 
                 case 2:
                     {
-                        // inductive sensor
-                        rType = AutoGasLib.GTRpmType.INDUCTIVE_SENSOR;
+                        // accelerometer
+                        rType = AutoGasLib.GTRpmType.Accelerometer;
                         break;
                     }
 
                 case 3:
                     {
                         // OBD
-                        rType = AutoGasLib.GTRpmType.OBD;
+                        rType = AutoGasLib.GTRpmType.OBD_Engine;
                         break;
                     }
             }

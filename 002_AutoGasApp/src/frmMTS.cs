@@ -304,7 +304,7 @@ namespace AutoGasApp
             }
 
             // BET always reports DEFAULT limits, regardless of the manufacturer lookup.
-            if (this.test.Procedure == AutoGasLib.GTProcedure.BET)
+            if (this.test.Procedure == AutoGasLib.GTProcedure.BasicEmissionTest)
             {
                 PageReport.RootBET root = new PageReport.RootBET();
                 PageReport.emissionsTestResult emissionsTest = new PageReport.emissionsTestResult();
@@ -362,7 +362,7 @@ namespace AutoGasApp
                 // running it twice would not change the result.
                 payload = payload.Replace("emissionTestResult", "emissionsTestResult");
             }
-            else if (this.test.Procedure == AutoGasLib.GTProcedure.CAT)
+            else if (this.test.Procedure == AutoGasLib.GTProcedure.Catalyst)
             {
                 PageReport.RootCAT root = new PageReport.RootCAT();
                 PageReport.emissionTestResultCAT emissionsTest = new PageReport.emissionTestResultCAT();
@@ -378,7 +378,7 @@ namespace AutoGasApp
 
                 // Any temperature check method other than None reports NOT_MEASURED. The oil value
                 // is only compared when the method is None.
-                if (this.test.TempCheckMethod != AutoGasLib.GTTempCheckType.GTTempCheck_None)
+                if (this.test.TempCheckMethod != AutoGasLib.GTTempCheckType.UNDEF)
                 {
                     emissionsTest.engineTempTestResult = pass_fail_not_meas[2];
                 }
@@ -443,7 +443,7 @@ namespace AutoGasApp
                 payload = Newtonsoft.Json.JsonConvert.SerializeObject(root);
                 payload = payload.Replace("emissionTestResultCAT", "emissionsTestResult");
             }
-            else if (this.test.Procedure == AutoGasLib.GTProcedure.NON_CAT)
+            else if (this.test.Procedure == AutoGasLib.GTProcedure.NonCatalyst)
             {
                 PageReport.RootNonCAT root = new PageReport.RootNonCAT();
                 PageReport.emissionTestResultNonCAT emissionsTest = new PageReport.emissionTestResultNonCAT();
@@ -497,7 +497,7 @@ namespace AutoGasApp
                 payload = payload.Replace("emissionTestResultNonCAT", "emissionsTestResult");
                 payload = payload.Replace("sparkTestResultNonCAT", "sparkTestResult");
             }
-            else if (this.test.Procedure == AutoGasLib.GTProcedure.FAST_PASS)
+            else if (this.test.Procedure == AutoGasLib.GTProcedure.SmokeFastPass)
             {
                 PageReport.RootFastPass root = new PageReport.RootFastPass();
                 PageReport.emissionTestResultFastPass emissionsTest = new PageReport.emissionTestResultFastPass();
@@ -575,7 +575,7 @@ namespace AutoGasApp
                 payload = payload.Replace("emissionTestResultFastPass", "emissionsTestResult");
                 payload = payload.Replace("compressionTestResultFastPass", "compressionTestResult");
             }
-            else if (this.test.Procedure == AutoGasLib.GTProcedure.TURBO || this.test.Procedure == AutoGasLib.GTProcedure.NON_TURBO)
+            else if (this.test.Procedure == AutoGasLib.GTProcedure.SmokeTurbo || this.test.Procedure == AutoGasLib.GTProcedure.SmokeNonTurbo)
             {
                 PageReport.RootTurbo root = new PageReport.RootTurbo();
                 PageReport.emissionTestResultTurbo emissionsTest = new PageReport.emissionTestResultTurbo();
@@ -607,7 +607,7 @@ namespace AutoGasApp
                     emissionsTest.overallTestResult = pass_fail2[1];
                 }
 
-                if (this.test.Procedure == AutoGasLib.GTProcedure.TURBO)
+                if (this.test.Procedure == AutoGasLib.GTProcedure.SmokeTurbo)
                 {
                     compressionTest.testType = test_type[4];
                 }

@@ -93,7 +93,8 @@ Public Class CComStream
 
         PacketBufferResetSig = False
         Dim GetBtrReady As Integer = 0
-        While True
+        ' Close clears thProcessing; Abort alone does not end a loop under On Error Resume Next.
+        While thProcessing IsNot Nothing
 
             System.Threading.Thread.Sleep(1) 'Throttle the loop to avoid a sort of Cpu lock
 

@@ -402,7 +402,7 @@ OpenDB:
          Dim itr As Integer
 
          If itrStart < 0 Then itrStart = 0
-         Dim itrMax As Integer = itrStart + MAX_SAMPLES
+         Dim itrMax As Integer = itrStart + MAX_SAMPLES - 1
          ' Both ends are inclusive. The number of blocks written must equal the number
          ' ReadRecord's sample loop reads.
          For itr = itrStart To itrMax
@@ -666,7 +666,7 @@ WriteErr:
          ' scratch, so old samples do not remain.
          Dim max As Integer = MAX_SAMPLES
          Dim iVal As Integer
-         For iVal = 0 To max
+         For iVal = 0 To max - 1
             Dim gd As New GTGasData
             ReadGasData(bsReader, gd)
             .Meas.Samples.Add(gd)

@@ -17,6 +17,7 @@ namespace AutoGasLib.Tests
         [Fact]
         public void PetrolIdleTestChecksLeaksAndSamplesIdle_DieselSmokeTestCyclesAccelerations()
         {
+            TestSettings.Install();
             GasSettings settings = new GasSettings(true);
 
             TestProcedure petrol = TestProcedure.GenerateProcedure(settings, NewTest(GTMethod.AustralianBasic, GTFuelType.PETROL));

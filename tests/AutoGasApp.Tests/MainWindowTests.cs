@@ -1,0 +1,42 @@
+using System.Windows.Forms;
+using AutoGasApp;
+using AutoGasLib;
+using Xunit;
+
+namespace AutoGasApp.Tests
+{
+    public class MainWindowTests
+    {
+        [Fact]
+        public void PagesSwitchAndTheSimulatorConnectsThroughCGlobal()
+        {
+            AutoGasLib.Tests.TestSettings.Install();
+            using (frmMainNew main = new frmMainNew())
+            {
+                TabControl tabs = (TabControl)main.pageHome.Parent;
+                main.UIShowPage(main.pageConnection);
+                Assert.Same(main.pageConnection, tabs.SelectedTab);
+                main.UIShowPage(main.pageAbout);
+                Assert.Same(main.pageAbout, tabs.SelectedTab);
+                main.UIShowHome();
+                Assert.Same(main.pageHome, tabs.SelectedTab);
+
+                CGlobal global = main.getGlobalModule();
+                GasSettings settings = main.getSettings();
+                settings.connectionType = Channels.SIMULATOR;
+                settings.isGasAnalyser = true;
+                try
+                {
+                    Assert.True(global.EstablishConnection(settings, false, false));
+                    Assert.True(global.IsDeviceConnected());
+                    Assert.Equal("SIM00001", global.gGasMeter.DeviceSerialNo);
+                }
+                finally
+                {
+                    global.Disconnect();
+                }
+                Assert.False(global.IsDeviceConnected());
+            }
+        }
+    }
+}

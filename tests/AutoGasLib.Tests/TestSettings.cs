@@ -1,0 +1,23 @@
+using System;
+using System.IO;
+
+namespace AutoGasLib.Tests
+{
+    /// <summary>
+    /// GasSettings keeps config.dat in ..\ProgramData\Gas Analyser AU WiFi\ beside the current
+    /// folder and copies it from the program folder on first run. The test host is not the
+    /// program folder, so the shipped file is put in place first, at the path GasSettings forms.
+    /// </summary>
+    internal static class TestSettings
+    {
+        public static void Install()
+        {
+            string dataDir = Directory.GetParent(Environment.CurrentDirectory).FullName + @"\ProgramData\Gas Analyser AU WiFi\";
+            if (!File.Exists(dataDir + "config.dat"))
+            {
+                Directory.CreateDirectory(dataDir);
+                File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "config.dat"), dataDir + "config.dat");
+            }
+        }
+    }
+}
