@@ -106,7 +106,7 @@ namespace AutoGasLib
             {
                 try
                 {
-                    Port.ReadExisting();
+                    Port.DiscardInBuffer();
                     state = true;
                 }
                 catch

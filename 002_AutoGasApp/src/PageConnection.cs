@@ -1818,18 +1818,6 @@ namespace AutoGasApp
         }
 
         /// <summary>
-        /// Closing without having chosen to connect or go offline leaves the session marked
-        /// offline.
-        /// </summary>
-        private void frmLogin_FormClosing(object sender, FormClosingEventArgs e)
-        {
-            if (enableExit == false)
-            {
-                globalMod.gIsOffline = true;
-            }
-        }
-
-        /// <summary>
         /// One button with three roles. While connecting it cancels. While a device is connected it
         /// disconnects. Otherwise it validates the form, saves settings, joins WiFi if needed and
         /// starts the worker. The order of those checks matters because the caption alone is not

@@ -2428,7 +2428,7 @@ namespace AutoGasApp
             // that directory at the time of the click; btnOptMTSKeysInstall_Click changes it.
             string path1 =
                 new DirectoryInfo(Environment.CurrentDirectory).Parent.FullName +
-                "\\ProgramData\\Gas Analyser UK WiFi\\" + "EmissionDb.dat";
+                "\\ProgramData\\Gas Analyser AU WiFi\\" + "EmissionDb.dat";
 
             mainForm.OpenFileDialog1.Filter = "Dat Files| *.dat*| All Files | *.*";
             if (mainForm.OpenFileDialog1.ShowDialog() == DialogResult.OK)

@@ -379,10 +379,14 @@ namespace AutoGasApp
                             RSAParameters param = new PemReader(keyReader.BaseStream).ReadRsaKey();
                             RSA rsa = RSA.Create();
                             rsa.ImportParameters(param);
-                            // CopyWithPrivateKey returns a new certificate carrying the RSA key.
-                            // The certificate built from the DER bytes alone has no private key.
-                            certWithKey = new X509Certificate2(certDERbytes)
-                                .CopyWithPrivateKey(rsa);
+                            // The certificate from the DER bytes alone has no private key. Mono's
+                            // CopyWithPrivateKey returns it still without the key; a PKCS#12 of
+                            // the certificate and the key carries both.
+                            var pfxStore = new Org.BouncyCastle.Pkcs.Pkcs12StoreBuilder().Build();
+                            pfxStore.SetKeyEntry("mts", new Org.BouncyCastle.Pkcs.AsymmetricKeyEntry(Org.BouncyCastle.Security.DotNetUtilities.GetRsaKeyPair(rsa).Private), new[] { new Org.BouncyCastle.Pkcs.X509CertificateEntry(new Org.BouncyCastle.X509.X509CertificateParser().ReadCertificate(certDERbytes)) });
+                            MemoryStream pfx = new MemoryStream();
+                            pfxStore.Save(pfx, "mts".ToCharArray(), new Org.BouncyCastle.Security.SecureRandom());
+                            certWithKey = new X509Certificate2(pfx.ToArray(), "mts");
 
                             //Populate rest of the certificate parameters and pass it to MTS module
                             new frmMTS(globalMod.gGasTest.Vehicle.rego, certParamStr, certWithKey, globalMod.gGasTest, mainForm.getEmissionDb(), mainForm.getDatabase());
@@ -832,7 +836,10 @@ namespace AutoGasApp
 
                 try
                 {
-                    mainForm.pbRptSnap.Image.Save(VehiclePhotoFile, ImageFormat.Jpeg);
+                    using (FileStream fs = new FileStream(VehiclePhotoFile, FileMode.Create))
+                    {
+                        mainForm.pbRptSnap.Image.Save(fs, ImageFormat.Jpeg);
+                    }
                 }
                 catch (Exception saveEx)
                 {
@@ -990,7 +997,11 @@ namespace AutoGasApp
 
                 try
                 {
-                    bitMap.Save(filepath);
+                    // Through a FileStream, so the path is opened as the report file's is
+                    using (FileStream fs = new FileStream(filepath, FileMode.Create))
+                    {
+                        bitMap.Save(fs, ImageFormat.Png);
+                    }
                 }
                 catch (Exception exSG)
                 {

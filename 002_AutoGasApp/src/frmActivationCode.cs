@@ -56,6 +56,14 @@ namespace AutoGasApp
             CancelButton = btnCancel;
 
             btnOk.Click += btnOk_Click;
+            btnCancel.Click += btnCancel_Click;
+        }
+
+        // DialogResult closes the form only when it is shown as a dialog; on its own (the
+        // LicenserCodeGen build) it is the main form, which the button closes here.
+        private void btnCancel_Click(object sender, EventArgs e)
+        {
+            Close();
         }
 
         private void btnOk_Click(object sender, EventArgs e)

@@ -78,7 +78,7 @@ namespace AutoGasApp
                 .WithTcpServer(this.certificateProperties[0])
                 .WithClientId(certificateProperties[1])
                 .WithTlsOptions(
-                     new MQTTnet.Client.MqttClientTlsOptionsBuilder().WithClientCertificates(new List<System.Security.Cryptography.X509Certificates.X509Certificate2> { new System.Security.Cryptography.X509Certificates.X509Certificate2(cert.Export(System.Security.Cryptography.X509Certificates.X509ContentType.Pfx)) })
+                     new MQTTnet.Client.MqttClientTlsOptionsBuilder().WithClientCertificates(new List<System.Security.Cryptography.X509Certificates.X509Certificate2> { cert })
                      .Build()
                 )
                 .Build();

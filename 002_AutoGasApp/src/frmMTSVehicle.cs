@@ -13,14 +13,14 @@ namespace AutoGasApp
     /// does (topic "[5]/in/[4]"; the client certificate is used as given, with its key), lists the open work orders that
     /// arrive, and hands the chosen one's vehicle to PageNewTest.ContinueWithMTSData with the
     /// limits the emissions database holds for its make, model and series.
-    /// A work order is JSON: "testNumber", "workOrderState" (anything but "complete" is open) and
-    /// "vehicle", an object with "vrm", "vin", "category" ("4" car, "7" light commercial),
-    /// "fuelType" (petrol, lpg, cng, ...), "make", "model" and "series". Missing vehicle fields
-    /// are taken as empty.
+    /// A work order is JSON as PageReport.Root describes it: "testNumber", "workOrderState"
+    /// (anything but "complete" is open) and "vehicle", an object with "vrm", "vin",
+    /// "vehicleClass" ("4" car, "7" light commercial), "fuelType" (petrol, lpg, cng, ...), "make",
+    /// "model", and "series" for the emissions database. Missing vehicle fields are taken as empty.
     /// </summary>
     public class frmMTSVehicle : Form
     {
-        private static readonly string[] VEHICLE_FIELDS = { "vrm", "vin", "category", "fuelType", "make", "model", "series" };
+        private static readonly string[] VEHICLE_FIELDS = { "vrm", "vin", "vehicleClass", "fuelType", "make", "model", "series" };
 
         private List<string> certificateProperties;
         private EmissionsDb.EmissionsDatabase emissionDb;

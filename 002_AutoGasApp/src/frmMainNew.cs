@@ -47,7 +47,7 @@ namespace AutoGasApp
         private PageOptions optionsPage;
         private PageAbout aboutPage;
         /// <summary>
-        /// The page that runs a test, shown on pageTestProc. Null until its class exists.
+        /// The page that runs a test, shown on pageTestProc.
         /// </summary>
         public MainPage testProcPage;
 
@@ -110,7 +110,7 @@ namespace AutoGasApp
             indexPage = new PageIndex("Test Reports", this, pageIndex);
             optionsPage = new PageOptions("Options", this, pageOptions);
             aboutPage = new PageAbout("About", this, pageAbout);
-            testProcPage = null;
+            testProcPage = new PageTestProc("Test Procedure", this, pageTestProc);
 
             UICreateSideBar();
             UICreateHomeIcons();
@@ -217,6 +217,11 @@ namespace AutoGasApp
         public MotSmokeServer getSmokeServer()
         {
             return motSmokeServer;
+        }
+
+        public MotGasServer getGasServer()
+        {
+            return motGasServer;
         }
 
         /// <summary>

@@ -100,6 +100,7 @@ namespace AutoGasApp
             AddNumber("Leak rate (mbar/s)", 0, 1000, 1, () => sim.LeakRate, v => sim.LeakRate = v);
             AddFlag("Leak-check stopper on probe", () => sim.ProbeSealed, v => sim.ProbeSealed = v);
             AddFlag("On battery", () => sim.OnBattery, v => sim.OnBattery = v);
+            AddFlag("Smoke meter connected", () => sim.SmokeMeterConnected, v => sim.SmokeMeterConnected = v);
             AddErrors();
 
             this.ClientSize = new Size(312, top + 4);

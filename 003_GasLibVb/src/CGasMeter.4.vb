@@ -130,7 +130,7 @@ Partial Public Class CGasMeter
                 ' AssignNewMAC is sent inside the mode byte along with the mode. It is also
                 ' overwritten by every successful read.
                 If AssignNewMAC Then
-                    theMacAddMode = (CLng(Hex(CByte(.mode))) Or 16).ToString("00")
+                    theMacAddMode = (CLng(Hex(CByte(.mode))) + 10).ToString("00")
                 Else
                     theMacAddMode = (CLng(Hex(CByte(.mode))) Or 0).ToString("00")
                 End If

@@ -31,6 +31,10 @@ Public Class Simulator
     Public AmbientPressure As Single = 1013 ' mbar
     Public WarmUpSeconds As Single = 0      ' warm-up time left; counts down while above 0
     Public OnBattery As Boolean = False
+    ' A smoke meter paired through the analyser (its serial number) is reported connected.
+    Public SmokeMeterConnected As Boolean = False
+    Public SmokeSerialNo As UInt32 = 0
+    Public Obd2Connected As Boolean = False ' OBD2 link to the vehicle, started and stopped by the program
     Public ExtraErrors As UInt32 = 0        ' further GasErrorCode bits to report
     ' What the bench reads on the calibration-gas port.
     Public CalGasCo As Single = 3.5F
@@ -39,7 +43,7 @@ Public Class Simulator
     Public ZeroAirHc As Single = 0          ' ppm HC in the zero air; zeroing fails from 20 ppm
 
     '--- Sampling line ---
-    Public ProbeSealed As Boolean = False   ' leak-check stopper fitted on the probe
+    Public ProbeSealed As Boolean = True    ' leak-check stopper fitted on the probe when the leak test asks for it
     Public LeakRate As Single = 2           ' mbar/s that leak into the sealed line
     Public PumpVacuum As Single = 350       ' mbar the pump pulls a sealed line down to
     Public HcResidue As Single = 5          ' ppm HC hang-up in the line; the HC test fails from 20 ppm
@@ -48,7 +52,7 @@ Public Class Simulator
     Public Inlet As GasInletType = GasInletType.ExhaustGas
 
     '--- Device records ---
-    Public SerialNo As String = "SIM00001"
+    Public SerialNo As String = "00001"
     Public Manufacturer As String = "AutoGas"
     Public ProductName As String = "Gas Analyser"
     Public ModelName As String = "Simulator"
@@ -65,8 +69,8 @@ Public Class Simulator
     Public ClockOffset As TimeSpan = TimeSpan.Zero
     Public GasCalibDate As DateTime = DateTime.Now.Date.AddDays(-30)
     Public SmokeCalibDate As DateTime = DateTime.Now.Date.AddDays(-30)
-    Public GasCalibPeriod As Byte = 180     ' days
-    Public SmokeCalibPeriod As Byte = 180   ' days
+    Public GasCalibPeriod As Byte = 6       ' months
+    Public SmokeCalibPeriod As Byte = 6     ' months
     Public StationName As String = "Simulated Test Station"
     Public StationAddress As String = ""
     Public StationNumber As String = "SIM001"
@@ -95,8 +99,17 @@ Public Class Simulator
     Private InBuffer As New List(Of Byte)
     Private OutFrames As New Queue(Of Byte())
     Private LastUpdate As DateTime = DateTime.Now
+    Private LastFrameOut As DateTime = DateTime.Now
 
     Private Settings As New Dictionary(Of Integer, Byte())
+
+    ' Firmware and database uploads: the last database taken, and the upload under way.
+    Public EmissionDb() As Byte
+    Private Const EMISSIONDB_SIGNATURE As UShort = 21625
+    Private UploadCmd, UploadKey, UploadLastId As Byte
+    Private UploadSize As Integer
+    Private UploadData As List(Of Byte)
+    Private UploadLastReply() As Byte
     Private SelectedTest As Integer = -1
 
     Private Proc As Integer = PROC_NONE
@@ -187,10 +200,14 @@ Public Class Simulator
     ''' </summary>
     Public Function ReadBytes(ByRef buffer() As Byte, Ptr As Integer) As Integer
         SyncLock Lock
+            ' After half a second with nothing to send the device sends a ping, so the link's
+            ' watchdog (CComStream) keeps the line open while the program does not poll.
+            If IsOpen AndAlso OutFrames.Count = 0 AndAlso (DateTime.Now - LastFrameOut).TotalMilliseconds > 500 Then OutFrames.Enqueue(MakeFrame(GasCommand.CMD_PING, New Byte() {}))
             If Not IsOpen OrElse OutFrames.Count = 0 Then Return 0
             Dim frame() As Byte = OutFrames.Peek()
             If Ptr + frame.Length > buffer.Length Then Return 0
             OutFrames.Dequeue()
+            LastFrameOut = DateTime.Now
             Array.Copy(frame, 0, buffer, Ptr, frame.Length)
             Return frame.Length
         End SyncLock
@@ -429,21 +446,118 @@ Public Class Simulator
                 Settings.Remove(If(cmd = GasCommand.REMOTE_CMD_WIFI_DEFAULT_GA, GasCommand.REMOTE_CMD_WIFI_TCPIP_GA, GasCommand.REMOTE_CMD_WIFI_TCPIP_SM))
                 Return Ack()
 
+            Case GasCommand.CMD_SMOKEMETER_SERIAL_ACCESS
+                ' 1, access, serial as UInt32. Writing a serial (to the analyser's cache or the smoke
+                ' meter) pairs the smoke meter. Reply: 1, access, serial.
+                If data.Length >= 6 AndAlso (data(1) = SMOKEMETER_SERIALNO.WRITE_TO_GA_CACHE OrElse data(1) = SMOKEMETER_SERIALNO.WRITE_TO_SMOKE_METER) Then
+                    SmokeSerialNo = BitConverter.ToUInt32(data, 2)
+                    SmokeMeterConnected = True
+                End If
+                ms = New MemoryStream : w = New BinaryWriter(ms)
+                w.Write(CByte(1)) : w.Write(If(data.Length > 1, data(1), CByte(0))) : w.Write(SmokeSerialNo)
+                Return ms.ToArray()
+            Case GasCommand.REMOTE_CMD_RPM_BTOBD2
+                ' 1, then 1 starts the OBD2 link and 0 stops it.
+                If IsWrite(data) Then Obd2Connected = (data(1) <> 0)
+                Return Ack()
+            Case GasCommand.REMOTE_CMD_SMOKEMETER_REQ_CMD
+                ' 1, smoke meter command. Reply: accepted, then the smoke meter's own answer.
+                Return New Byte() {COMMAND_ACCEPTED, CByte(If(SmokeMeterConnected, SmokemeterRtn.SM_RTN_OK, SmokemeterRtn.SM_RTN_DEVICE_NOT_CONNECTED))}
             Case GasCommand.REMOTE_CMD_ICAL_INSTALL_NEW_O2_SENSOR, GasCommand.REMOTE_CMD_ICAL_INSTALL_NEW_NOX_SENSOR,
                  GasCommand.REMOTE_CMD_ICAL_RESTORE_EEPROM_DEFAULT
                 ' The check byte sent is echoed before the return code.
                 Return New Byte() {1, If(data.Length > 1, data(1), CByte(0)), COMMAND_ACCEPTED}
+            Case GasCommand.REMOTE_CMD_LAUNCH_BOOTLOADER
+                ' 1, &HA starts the bootloader; the reply is 1.
+                If data.Length >= 2 AndAlso data(0) = 1 AndAlso data(1) = &HA Then Return New Byte() {1}
+                Return Nak(GAReturnCode.RC_ERROR)
+            Case GasCommand.CMD_FIRMWARE_UPLOAD, GasCommand.CMD_DATABASE_UPLOAD
+                Return Upload(cmd, data)
+            Case GasCommand.REMOTE_CMD_RPM_INITDATA
+                Return RpmSpectrum(0)
+            Case GasCommand.REMOTE_CMD_RPM_FFTDATA
+                Return RpmSpectrum(1)
             Case GasCommand.REMOTE_CMD_WEEKLY_CHECK_RUN, GasCommand.REMOTE_CMD_ZEROSMOKE_RUN,
                  GasCommand.REMOTE_CMD_RPM_CALIBRATE, GasCommand.REMOTE_CMD_PRINT_LINE,
-                 GasCommand.REMOTE_CMD_RPM_BTOBD2, GasCommand.REMOTE_CMD_WIFI_RESTART_GA,
+                 GasCommand.REMOTE_CMD_WIFI_RESTART_GA,
                  GasCommand.REMOTE_CMD_WIFI_RESTART_SM, GasCommand.REMOTE_CMD_SMOKEMETER_REQ_CALREAD,
                  GasCommand.REMOTE_CMD_SMOKEMETER_REQ_CALFLUSH, GasCommand.REMOTE_CMD_CHANGE_BAUDRATE,
                  GasCommand.REMOTE_CMD_UI_SETENTRY
                 Return Ack()
         End Select
-        ' Anything else (bootloader, firmware and database upload, smoke meter pass-through, remote
-        ' UI messages) is not supported here: the device's negative answer.
+        ' Anything else (smoke meter pass-through, remote UI messages) is not supported here: the
+        ' device's negative answer.
         Return Nak(GAReturnCode.RC_ERROR)
+    End Function
+
+    ''' <summary>
+    ''' Firmware (60-byte chunks) and emissions database (70) uploads. The opening request is 0, 1, the
+    ''' XOR key, the size as text and 0, answered 1. Each data packet is its id (1 to 254, then 1 again)
+    ''' and the bytes XORed with the key, answered 1, id; a repeated id gets the same answer again
+    ''' without its bytes being kept twice, and id 255 stops the upload. When all bytes are in, a
+    ''' firmware image's version text (such as "v2.06") becomes the version reported; a database must
+    ''' open with the signature EmissionsDatabase writes, else its last packet is refused.
+    ''' </summary>
+    Private Function Upload(cmd As Byte, data() As Byte) As Byte()
+        If data.Length >= 3 AndAlso data(0) = 0 AndAlso data(1) = 1 Then
+            If Not Integer.TryParse(ZeroText(data, 3), UploadSize) OrElse UploadSize < 0 Then Return Nak(GAReturnCode.RC_ERROR)
+            UploadCmd = cmd
+            UploadKey = data(2)
+            UploadLastId = 0
+            UploadData = New List(Of Byte)
+            Return New Byte() {1}
+        End If
+        If UploadData Is Nothing OrElse cmd <> UploadCmd OrElse data.Length < 1 Then Return Nak(GAReturnCode.RC_ERROR)
+        Dim id As Byte = data(0)
+        If id = 255 Then
+            UploadData = Nothing
+            Return New Byte() {1, id}
+        End If
+        If id = UploadLastId Then Return UploadLastReply
+        If id <> If(UploadLastId >= 254, 1, UploadLastId + 1) Then Return Nak(GAReturnCode.RC_ERROR)
+        UploadLastId = id
+        UploadLastReply = New Byte() {1, id}
+        For i As Integer = 1 To data.Length - 1
+            UploadData.Add(data(i) Xor UploadKey)
+        Next
+        If UploadData.Count > UploadSize Then
+            UploadLastReply = Nak(GAReturnCode.RC_ERROR)
+        ElseIf UploadData.Count = UploadSize Then
+            Dim image() As Byte = UploadData.ToArray()
+            If cmd = GasCommand.CMD_DATABASE_UPLOAD Then
+                If image.Length < 13 OrElse BitConverter.ToUInt16(image, 0) <> EMISSIONDB_SIGNATURE Then
+                    UploadLastReply = Nak(GAReturnCode.RC_CRC_ERROR)
+                Else
+                    EmissionDb = image
+                End If
+            Else
+                Dim m As Text.RegularExpressions.Match = Text.RegularExpressions.Regex.Match(System.Text.Encoding.GetEncoding(1252).GetString(image), "v\d+\.\d+")
+                If m.Success Then FirmwareVersion = m.Value
+            End If
+        End If
+        Return UploadLastReply
+    End Function
+
+    ''' <summary>
+    ''' RPM spectrum: 1, type (0 initial, 1 current), channel, cylinders, stroke, noise level, sample
+    ''' count, sampling frequency and rpm as Int16, peak count, then magnitude and frequency (Singles)
+    ''' of each peak: the firing frequency of Rpm with the cylinders and stroke set, and its harmonics.
+    ''' </summary>
+    Private Function RpmSpectrum(type As Byte) As Byte()
+        Const PEAKS As Integer = 12
+        Dim chan As Byte = Setting(GasCommand.REMOTE_CMD_RPM_SETCHANNEL, New Byte() {1, CByte(GTRpmType.InductivePickup)})(1)
+        Dim cyl As Byte = Setting(GasCommand.REMOTE_CMD_RPM_CYLINDERS, New Byte() {1, 4})(1)
+        Dim stroke As Byte = Setting(GasCommand.REMOTE_CMD_RPM_STROKE, New Byte() {1, 4})(1)
+        ' Each cylinder fires once every stroke / 2 turns.
+        Dim fire As Single = CSng(Rpm / 60 * cyl * 2 / Math.Max(CInt(stroke), 2))
+        Dim ms As New MemoryStream
+        Dim w As New BinaryWriter(ms)
+        w.Write(New Byte() {1, type, chan, cyl, stroke, 3, 128})
+        w.Write(CShort(2000)) : w.Write(CShort(Rpm)) : w.Write(CByte(PEAKS))
+        For k As Integer = 1 To PEAKS
+            w.Write(CSng(60 / k)) : w.Write(fire * k)
+        Next
+        Return ms.ToArray()
     End Function
 
     ''' <summary>
@@ -495,7 +609,8 @@ Public Class Simulator
 
     Private Function TcpIpSettings(cmd As Byte, data() As Byte) As Byte()
         ' Reply: 1, three addresses of 4 bytes (gas: ip, mask, gateway; smoke: ip, gateway, mask),
-        ' port as UInt16. The gas write ends with the port as a length-prefixed string.
+        ' port as UInt16. The gas write ends with the port as a length-prefixed string. Until one is
+        ' written, the address a device has in direct mode: 10.10.10.10, mask 255.255.255.0.
         If data.Length >= 15 AndAlso data(0) = 1 Then
             Dim r(14) As Byte
             Array.Copy(data, 0, r, 0, 13)
@@ -510,9 +625,9 @@ Public Class Simulator
             Settings(cmd) = r
         End If
         If cmd = GasCommand.REMOTE_CMD_WIFI_TCPIP_GA Then
-            Return Setting(cmd, New Byte() {1, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, &HC9, &HB})
+            Return Setting(cmd, New Byte() {1, 10, 10, 10, 10, 255, 255, 255, 0, 10, 10, 10, 10, &HC9, &HB})
         End If
-        Return Setting(cmd, New Byte() {1, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, 0, &HC8, &HB})
+        Return Setting(cmd, New Byte() {1, 10, 10, 10, 10, 10, 10, 10, 10, 255, 255, 255, 0, &HC8, &HB})
     End Function
 
     Private Function SensorTemperature(data() As Byte) As Byte()
@@ -699,12 +814,12 @@ Public Class Simulator
         r(29) = 100                                                ' initial zero progress
         r(30) = 1                                                  ' new gas data
         r(31) = 1                                                  ' new RPM data
-        r(35) = 1                                                  ' smoke meter disconnected
+        r(35) = If(SmokeMeterConnected, CByte(0), CByte(1))        ' smoke meter disconnected
         Return r
     End Function
 
     Private Function CalibExpired() As Boolean
-        Return DeviceTime() > GasCalibDate.AddDays(GasCalibPeriod)
+        Return DeviceTime() > GasCalibDate.AddMonths(GasCalibPeriod)
     End Function
 
 #End Region
@@ -862,7 +977,9 @@ Public Class Simulator
         If TestComplete Then st = st Or GasStatusCode.TEST_COMPLETE
         If TestPassed Then st = st Or GasStatusCode.TEST_PASSED
         If PumpOn Then st = st Or GasStatusCode.PUMP
-        If OnBattery Then st = st Or GasStatusCode.POWERMODE
+        If Not OnBattery Then st = st Or GasStatusCode.POWERMODE  ' set on mains power
+        If SmokeMeterConnected Then st = st Or GasStatusCode.SMOKEMETER_CONNECTED
+        If Obd2Connected Then st = st Or GasStatusCode.OBD2_CONNECTED
         Dim er As UInt32 = ExtraErrors
         If CalibExpired() Then er = er Or GasErrorCode.CALEXPIRED
         If LeakFailed Then er = er Or GasErrorCode.LEAKTEST
@@ -930,7 +1047,7 @@ Public Class Simulator
         Dim w As New BinaryWriter(ms)
         w.Write(CByte(1)) : w.Write(CByte(0))
         WriteDate(w, GasCalibDate, True)
-        WriteDate(w, GasCalibDate.AddDays(GasCalibPeriod), False)
+        WriteDate(w, GasCalibDate.AddMonths(GasCalibPeriod), False)
         w.Write(CByte(ModelType))
         WriteNum(w, CertRef(0), "0.00") : WriteNum(w, CertRef(1), "0.00") : WriteNum(w, CertRef(2), "0")
         For Each v() As Single In New Single()() {CertBefore, CertAfter}
@@ -961,7 +1078,7 @@ Public Class Simulator
         Dim w As New BinaryWriter(ms)
         w.Write(CByte(2)) : w.Write(CByte(0))
         WriteDate(w, SmokeCalibDate, True)
-        WriteDate(w, SmokeCalibDate.AddDays(SmokeCalibPeriod), False)
+        WriteDate(w, SmokeCalibDate.AddMonths(SmokeCalibPeriod), False)
         For Each s As String In New String() {"Smoke Meter", "Simulator", "1.00", "1"}
             w.Write(Text1252(s)) : w.Write(CByte(0))
         Next

@@ -29,11 +29,12 @@ namespace AutoGasApp.Tests
                 {
                     Assert.True(global.EstablishConnection(settings, false, false));
                     Assert.True(global.IsDeviceConnected());
-                    Assert.Equal("SIM00001", global.gGasMeter.DeviceSerialNo);
+                    Assert.Equal("00001", global.gGasMeter.DeviceSerialNo);
                 }
                 finally
                 {
                     global.Disconnect();
+                    main.gasDb.Close();
                 }
                 Assert.False(global.IsDeviceConnected());
             }

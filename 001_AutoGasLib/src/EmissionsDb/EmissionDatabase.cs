@@ -152,7 +152,7 @@ namespace EmissionsDb
 		}
 		/// <summary>
 		/// Fixed 20-byte record: nine little-endian Int16 values, then two bytes. CO and lambda are
-		/// scaled by 1000 and truncated, so a CO limit of 0.15 is stored as 150; scaled values must
+		/// scaled by 1000 and rounded, so a lambda limit of 1.03 is stored as 1030; scaled values must
 		/// stay within -32768..32767, and oil and ATQ within 0..255.
 		/// </summary>
 		public byte[] ToBytes() {
@@ -160,14 +160,14 @@ namespace EmissionsDb
 
             System.IO.BinaryWriter bw = new System.IO.BinaryWriter(ms);
 
-            bw.Write( (Int16)(idle.Co.MaxLimit * 1000.0) );
+            bw.Write( (Int16)Math.Round(idle.Co.MaxLimit * 1000.0) );
 			bw.Write( (Int16)idle.Rpm.MinLimit);
 			bw.Write( (Int16)idle.Rpm.MaxLimit);
 
-			bw.Write((Int16)(fastIdle.Co.MaxLimit * 1000.0));
+			bw.Write((Int16)Math.Round(fastIdle.Co.MaxLimit * 1000.0));
 			bw.Write( (Int16)fastIdle.Hc.MaxLimit);
-			bw.Write( (Int16)(fastIdle.Lambda.MinLimit * 1000.0));
-			bw.Write( (Int16)(fastIdle.Lambda.MaxLimit * 1000.0));
+			bw.Write( (Int16)Math.Round(fastIdle.Lambda.MinLimit * 1000.0));
+			bw.Write( (Int16)Math.Round(fastIdle.Lambda.MaxLimit * 1000.0));
 			bw.Write( (Int16)fastIdle.Rpm.MinLimit);
 			bw.Write( (Int16)fastIdle.Rpm.MaxLimit);
 

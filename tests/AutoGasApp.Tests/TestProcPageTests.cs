@@ -1,0 +1,159 @@
+using System;
+using System.Diagnostics;
+using System.Windows.Forms;
+using AutoGasApp;
+using AutoGasLib;
+using GasLibVb;
+using Xunit;
+
+// Main windows share the data folder's files (the test database is opened for writing by each
+// frmMainNew), so the tests that build one run one at a time.
+[assembly: CollectionBehavior(DisableTestParallelization = true)]
+
+namespace AutoGasApp.Tests
+{
+    /// <summary>
+    /// Runs a short idle test through the test-procedure page against the Simulator: prompts are
+    /// answered with Next, the engine speed follows the step, and the saved record is read back.
+    /// </summary>
+    public class TestProcPageTests
+    {
+        private static GasTestType PetrolIdleTest(CGlobal global, string rego)
+        {
+            GasTestType test = global.gGasTest;
+            test.Method = GTMethod.Idle;
+            test.Procedure = GTProcedure.AUBasic;
+            test.RpmSource = GTRpmType.InductivePickup;
+            test.Vehicle = new GTVehicleType();
+            test.Vehicle.rego = rego;
+            test.Vehicle.make = "FORD";
+            test.Vehicle.model = "FOCUS";
+            test.Vehicle.fuel = GTFuelType.PETROL;
+            test.Vehicle.year = 2000;
+            test.Vehicle.month = 1;
+            test.Limits.Idle = new GTGasDataLimit();
+            test.Limits.Idle.Co.MaxLimit = 0.3f;
+            test.Limits.Idle.Hc.MaxLimit = 100;
+            test.Limits.Idle.Rpm.MinLimit = 450;
+            test.Limits.Idle.Rpm.MaxLimit = 1500;
+            test.Limits.FastIdle = new GTGasDataLimit();
+            test.Limits.FastIdle.Co.MaxLimit = 0.2f;
+            test.Limits.FastIdle.Hc.MaxLimit = 200;
+            test.Limits.FastIdle.Rpm.MinLimit = 2500;
+            test.Limits.FastIdle.Rpm.MaxLimit = 3000;
+            return test;
+        }
+
+        /// <summary>
+        /// Shows the page and drives it until it leaves (report or home), at most 40 s; the
+        /// device's own zero and leak procedures and the thermal print-outs are left out to keep
+        /// it short.
+        /// </summary>
+        private static void RunPage(frmMainNew main, Simulator sim, Func<TestStep, bool> cancelAt)
+        {
+            TabControl tabs = (TabControl)main.pageTestProc.Parent;
+            main.UIShowPage(main.pageTestProc);
+            PageTestProc page = (PageTestProc)main.testProcPage;
+            Assert.Same(main.pageTestProc, tabs.SelectedTab);
+            page.Procedure.RemoveStep(TestStepType.Zeroing);
+            page.Procedure.RemoveStep(TestStepType.LeakCheck);
+            page.Procedure.RemoveStep(TestStepType.PrintThermalOfficial);
+            page.Procedure.RemoveStep(TestStepType.PrintThermalClient);
+
+            Stopwatch sw = Stopwatch.StartNew();
+            while (tabs.SelectedTab == main.pageTestProc && sw.Elapsed.TotalSeconds < 40)
+            {
+                Application.DoEvents();
+                System.Threading.Thread.Sleep(20);
+                TestStep step = page.Procedure != null ? page.Procedure.Current : null;
+                if (step == null)
+                    continue;
+                sim.Rpm = (step.Value == TestStepType.SecondPrelude || step.Value == TestStepType.FastIdleTest) ? 2700 : 900;
+                if (cancelAt(step))
+                    page.onButtonCancel();
+                else if (step.Value == TestStepType.RunEngine || step.Value == TestStepType.InsertGasProbe ||
+                         step.Value == TestStepType.PrintThermalPromptMore)
+                    page.onButtonNext();
+            }
+        }
+
+        private static void Run(Action<frmMainNew, CGlobal, Simulator> body)
+        {
+            AutoGasLib.Tests.TestSettings.Install();
+            using (frmMainNew main = new frmMainNew())
+            {
+                CGlobal global = main.getGlobalModule();
+                GasSettings settings = main.getSettings();
+                settings.connectionType = Channels.SIMULATOR;
+                settings.isGasAnalyser = true;
+                settings.testParamSkipOilTempCheck = true;
+                settings.testParamAverageOrPeak = 0;
+                settings.testParamPreludeTimeInitIdle = 0;
+                settings.testParamPreludeTimeFastIdle = 1;
+                settings.testResponseTimeInitIdle = 2;
+                settings.testResponseTimeFastIdle = 2;
+                Assert.True(global.EstablishConnection(settings, false, false));
+                try
+                {
+                    Simulator sim = global.gCommPort.GetSimulator();
+                    sim.Co = 0.25f;
+                    sim.Hc = 150;
+                    body(main, global, sim);
+                }
+                finally
+                {
+                    global.Disconnect();
+                    main.gasDb.Close();
+                }
+            }
+        }
+
+        [Fact]
+        public void IdleTestIsJudgedFromTheReadingsSavedAndReported()
+        {
+            Run((main, global, sim) =>
+            {
+                int before = main.gasDb.TotalRecords;
+                PetrolIdleTest(global, "TST001");
+
+                RunPage(main, sim, step => false);
+
+                Assert.Same(main.pageReport, ((TabControl)main.pageReport.Parent).SelectedTab);
+                Assert.Equal(before + 1, main.gasDb.TotalRecords);
+                GasTestType rec = new GasTestType();
+                Assert.True(main.gasDb.ReadRecord(ref rec, main.gasDb.TotalRecords, true) > 0);
+                Assert.Equal("TST001", rec.Vehicle.rego);
+                Assert.Equal(GTTestStatus.COMPLETE, rec.TestStatus);
+                Assert.Equal(150.0, rec.Meas.InitData.Hc, 1);
+                Assert.Equal(2700.0, rec.Meas.FastIdle1Data.Rpm, 0);
+                // Idle: CO 0.25 within 0.3, HC 150 over 100; fast idle: CO over 0.2, HC within 200
+                Assert.Equal(GTResult.PASS, rec.Results.Idle.Co);
+                Assert.Equal(GTResult.FAIL, rec.Results.Idle.Hc);
+                Assert.Equal(GTResult.PASS, rec.Results.Idle.Rpm);
+                Assert.Equal(GTResult.FAIL, rec.Results.FastIdle.Co);
+                Assert.Equal(GTResult.PASS, rec.Results.FastIdle.Hc);
+                Assert.Equal(GTResult.PASS, rec.Results.FastIdle.Rpm);
+                Assert.Equal(GTResult.FAIL, rec.Results.Overall);
+            });
+        }
+
+        [Fact]
+        public void CancelRecordsTheTestAsAborted()
+        {
+            Run((main, global, sim) =>
+            {
+                int before = main.gasDb.TotalRecords;
+                PetrolIdleTest(global, "TST002");
+
+                RunPage(main, sim, step => step.Value == TestStepType.InitIdleTest);
+
+                Assert.Equal(before + 1, main.gasDb.TotalRecords);
+                GasTestType rec = new GasTestType();
+                Assert.True(main.gasDb.ReadRecord(ref rec, main.gasDb.TotalRecords, true) > 0);
+                Assert.Equal("TST002", rec.Vehicle.rego);
+                Assert.Equal(GTTestStatus.ABORT, rec.TestStatus);
+                Assert.Equal(GTResult.ABORT, rec.Results.Overall);
+            });
+        }
+    }
+}
