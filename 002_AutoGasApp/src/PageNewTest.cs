@@ -378,19 +378,14 @@ namespace AutoGasApp
                     using (StreamReader privateKeyFile = new StreamReader(Misc.ApplicationRootPath() + "certs\\" + result[3]))
                     {
                         // The key file is read as a PEM RSA key and bound to the certificate in a
-                        // PKCS#12 (Mono's CopyWithPrivateKey returns the certificate without its
-                        // key). Both files are looked up in the certs folder
+                        // PKCS#12 (frmMTS.CertificateWithKey). Both files are looked up in the certs folder
                         // by the names in entries 2 and 3. If the key file is absent, the method
                         // ends without opening the form.
                         var pemReader = new PemUtils.PemReader(privateKeyFile.BaseStream, false);
                         var rosaParams = pemReader.ReadRsaKey();
                         var rsa = System.Security.Cryptography.RSA.Create();
                         rsa.ImportParameters(rosaParams);
-                        var pfxStore = new Org.BouncyCastle.Pkcs.Pkcs12StoreBuilder().Build();
-                        pfxStore.SetKeyEntry("mts", new Org.BouncyCastle.Pkcs.AsymmetricKeyEntry(Org.BouncyCastle.Security.DotNetUtilities.GetRsaKeyPair(rsa).Private), new[] { new Org.BouncyCastle.Pkcs.X509CertificateEntry(new Org.BouncyCastle.X509.X509CertificateParser().ReadCertificate(certBuffer)) });
-                        var pfx = new MemoryStream();
-                        pfxStore.Save(pfx, "mts".ToCharArray(), new Org.BouncyCastle.Security.SecureRandom());
-                        certificate = new System.Security.Cryptography.X509Certificates.X509Certificate2(pfx.ToArray(), "mts");
+                        certificate = frmMTS.CertificateWithKey(certBuffer, rsa);
                         // frmMTSVehicle receives the seven values, the certificate with its key,
                         // the emissions database and this page.
                         var x = new frmMTSVehicle(result, certificate, mainForm.getEmissionDb(), this);

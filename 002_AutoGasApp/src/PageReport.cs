@@ -379,14 +379,8 @@ namespace AutoGasApp
                             RSAParameters param = new PemReader(keyReader.BaseStream).ReadRsaKey();
                             RSA rsa = RSA.Create();
                             rsa.ImportParameters(param);
-                            // The certificate from the DER bytes alone has no private key. Mono's
-                            // CopyWithPrivateKey returns it still without the key; a PKCS#12 of
-                            // the certificate and the key carries both.
-                            var pfxStore = new Org.BouncyCastle.Pkcs.Pkcs12StoreBuilder().Build();
-                            pfxStore.SetKeyEntry("mts", new Org.BouncyCastle.Pkcs.AsymmetricKeyEntry(Org.BouncyCastle.Security.DotNetUtilities.GetRsaKeyPair(rsa).Private), new[] { new Org.BouncyCastle.Pkcs.X509CertificateEntry(new Org.BouncyCastle.X509.X509CertificateParser().ReadCertificate(certDERbytes)) });
-                            MemoryStream pfx = new MemoryStream();
-                            pfxStore.Save(pfx, "mts".ToCharArray(), new Org.BouncyCastle.Security.SecureRandom());
-                            certWithKey = new X509Certificate2(pfx.ToArray(), "mts");
+                            // The certificate from the DER bytes alone has no private key.
+                            certWithKey = frmMTS.CertificateWithKey(certDERbytes, rsa);
 
                             //Populate rest of the certificate parameters and pass it to MTS module
                             new frmMTS(globalMod.gGasTest.Vehicle.rego, certParamStr, certWithKey, globalMod.gGasTest, mainForm.getEmissionDb(), mainForm.getDatabase());

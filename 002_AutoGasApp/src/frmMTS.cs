@@ -19,6 +19,20 @@ namespace AutoGasApp
 
         private MQTTnet.Client.IMqttClient mqttClient;
 
+        /// <summary>
+        /// The client certificate with its private key, as the MTS connection needs it. Mono's
+        /// CopyWithPrivateKey returns the certificate without the key; a PKCS#12 of the
+        /// certificate and the key carries both.
+        /// </summary>
+        public static System.Security.Cryptography.X509Certificates.X509Certificate2 CertificateWithKey(byte[] certificate, System.Security.Cryptography.RSA key)
+        {
+            var pfxStore = new Org.BouncyCastle.Pkcs.Pkcs12StoreBuilder().Build();
+            pfxStore.SetKeyEntry("mts", new Org.BouncyCastle.Pkcs.AsymmetricKeyEntry(Org.BouncyCastle.Security.DotNetUtilities.GetRsaKeyPair(key).Private), new[] { new Org.BouncyCastle.Pkcs.X509CertificateEntry(new Org.BouncyCastle.X509.X509CertificateParser().ReadCertificate(certificate)) });
+            var pfx = new System.IO.MemoryStream();
+            pfxStore.Save(pfx, "mts".ToCharArray(), new Org.BouncyCastle.Security.SecureRandom());
+            return new System.Security.Cryptography.X509Certificates.X509Certificate2(pfx.ToArray(), "mts");
+        }
+
         private MQTTnet.MqttFactory mqttFactory = new MQTTnet.MqttFactory();
 
         /// <summary>
