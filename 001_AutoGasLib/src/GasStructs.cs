@@ -209,7 +209,7 @@ namespace AutoGasLib
         /// </summary>
         SmokeVisual = 40,
         Unknown = 0xFF,
-        Idle = NonCatalyst, BspokeVin = SmokeNonTurbo, SmokeDiesel = SmokeVisual
+        Idle = NonCatalyst, BspokeVin = SmokeNonTurbo, SmokeDiesel = SmokeVisual, MtecDieselSmoke = PCBased
     };
 
     /// <summary>

@@ -1848,14 +1848,15 @@ namespace AutoGasLib
                     unitStr = " rpm"; break;
                 case GasFields.SMOKEOPACITY:
                 case GasFields.DPM_OPACITY:
+                case GasFields.OPACITY_MEAN:
                     strValue = value.ToString("0.0");
                     unitStr = " %"; break;
                 case GasFields.SMOKEABSORPTION:
                 case GasFields.DPM_ABSORP:
+                case GasFields.ABSORPT_MEAN:
                     strValue = value.ToString("0.00");
                     unitStr = " m" + '\u207B' + '\u00B9'; break;
-                // Fields with no format here, such as the mean fields, print N/A. That is why
-                // callers pass ABSORPT_MEAN or OPACITY_MEAN only through paths that format them.
+                // Fields with no format here print N/A.
                 default:
                     strValue = "N/A"; break;
             }

@@ -1372,7 +1372,7 @@ namespace AutoGasApp
             // WINV1-4239 and #117 -- AU only supports "MTEC Diesel Smoke"
             if (AutoGasLib.Config.IsBuildAU())
             {
-                test.Procedure = GTProcedure.AUBasic;
+                test.Procedure = GTProcedure.MtecDieselSmoke;
             }
 
             // Correlation mode

@@ -99,6 +99,15 @@ namespace AutoGasApp
             testStart = DateTime.Now;
 
             procedure = TestProcedure.GenerateProcedure(settings, test);
+            // A smoke test is judged, reported and sent to MTS against the Absorption and Opacity
+            // limits: the manufacturer's plate value when entered, else the procedure's own limit
+            if (test.Method == GTMethod.SmokeTest)
+            {
+                float absorption = (test.Vehicle.mfgPlateSmokeLimit > 0) ? test.Vehicle.mfgPlateSmokeLimit
+                                 : (float)Units.GetAbsorption(test.Limits.FastIdle.SmokeOpacity.MaxLimit, Units.EOPL_215_UNFILTERED);
+                test.Limits.FastIdle.Absorption.MaxLimit = absorption;
+                test.Limits.FastIdle.Opacity.MaxLimit = (float)Units.GetOpacity(absorption, Units.EOPL_215_UNFILTERED);
+            }
             test.procedureManager = procedure;
             procedure.OnStepChange += procedure_OnStepChange;
             procedure.OnTestCancel += procedure_OnTestCancel;
@@ -397,6 +406,12 @@ namespace AutoGasApp
                     test.Meas.OilTempFinalValue = data.Oil;
                     test.Meas.FinalData = new GTGasData(data);
                     test.Meas.SmokeData.StopSampling();
+                    // A smoke test is judged on its readings' means, copied into the fields Calculate reads
+                    if (test.Method == GTMethod.SmokeTest)
+                    {
+                        test.Meas.SmokeData.Calculate();
+                        test.MapSmokeDataToGasVars();
+                    }
                     test.Calculate(settings);
                     procedure.Increment();
                     break;
@@ -412,6 +427,9 @@ namespace AutoGasApp
                     // The VOSA gas interface offers the last gas test to the MOT computer
                     if (mainForm.getGasServer() != null && test.Method != GTMethod.Smoke)
                         mainForm.getGasServer().SetNewTest(test);
+                    // and the VOSA smoke interface sends a finished smoke test's results to it
+                    if (mainForm.getSmokeServer() != null && test.Method == GTMethod.Smoke)
+                        mainForm.getSmokeServer().SendTestData(test);
                     procedure.Increment();
                     break;
 

@@ -607,6 +607,7 @@ namespace AutoGasApp
             // pageAbout
             // 
             this.pageAbout.Controls.Add(this.panAbtMain);
+            this.pageAbout.ContextMenuStrip = this.menuLicense;
             this.pageAbout.Name = "pageAbout";
             this.pageAbout.Padding = new System.Windows.Forms.Padding(3);
             this.pageAbout.Size = new System.Drawing.Size(892, 600);
@@ -3816,7 +3817,6 @@ namespace AutoGasApp
             this.lvAbtDevices.View = System.Windows.Forms.View.Details;
             this.lvAbtDevices.Location = new System.Drawing.Point(10, 22);
             this.lvAbtDevices.Name = "lvAbtDevices";
-            this.lvAbtDevices.ContextMenuStrip = this.menuLicense;
             this.lvAbtDevices.Size = new System.Drawing.Size(560, 170);
             this.lvAbtDevices.TabIndex = 0;
             // 

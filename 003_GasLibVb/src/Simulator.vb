@@ -329,9 +329,9 @@ Public Class Simulator
                 End Try
                 Return Ack()
             Case GasCommand.REMOTE_CMD_CONF_BOARD_VERSION
-                ' 1, main board and RPM board as Int16. The reply puts the EEPROM version first.
-                If IsWrite(data) AndAlso data.Length >= 5 Then Settings(cmd) = New Byte() {1, data(1), data(2), data(3), data(4)}
-                Return Setting(cmd, New Byte() {1, 2, 0, 0, 0})
+                ' 1, main board and RPM board as Int16. The reply puts the EEPROM version (2) first.
+                If IsWrite(data) AndAlso data.Length >= 5 Then Settings(cmd) = New Byte() {1, 2, data(1), data(2), data(3), data(4)}
+                Return Setting(cmd, New Byte() {1, 2, 1, 0, 1, 0})
 
             Case GasCommand.REMOTE_CMD_INFO_CALIBRATION
                 If data.Length > 1 AndAlso data(1) = 2 Then Return SmokeCertificate()

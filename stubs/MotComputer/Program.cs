@@ -133,7 +133,18 @@ namespace MotComputer
                 }
                 else if (command == 'W')
                 {
-                    Console.WriteLine("test result: " + BitConverter.ToString(data));
+                    // [type][registration 12][1][result][procedure][8 spaces][expiry 3][VTS 10][model 5]
+                    // [date and time 6][minutes][sensor][oil][six readings][mean][zero] (m-1 x 100, LE)
+                    StringBuilder readings = new StringBuilder();
+                    for (int i = 0; i < 6 && 52 + 2 * i < data.Length; i++)
+                    {
+                        int word = data[51 + 2 * i] | data[52 + 2 * i] << 8;
+                        readings.Append(word == 0xFFFF ? " -" : " " + word / 100.0);
+                    }
+                    Console.WriteLine("test result of " + Text.GetString(data, 1, 12).TrimEnd('\0')
+                        + ": result " + (data[14] == 1 ? "PASS" : data[14] == 0 ? "FAIL" : data[14].ToString())
+                        + ", readings" + readings + ", mean " + (data[63] | data[64] << 8) / 100.0
+                        + " (" + BitConverter.ToString(data) + ")");
                     WriteSmokeFrame(port, CardPresent, new byte[0]);
                 }
                 else

@@ -22,7 +22,7 @@ namespace AutoGasApp.Tests
         {
             GasTestType test = global.gGasTest;
             test.Method = GTMethod.Idle;
-            test.Procedure = GTProcedure.AUBasic;
+            test.Procedure = GTProcedure.MtecDieselSmoke; // as PageNewTest sets it in AU builds
             test.RpmSource = GTRpmType.InductivePickup;
             test.Vehicle = new GTVehicleType();
             test.Vehicle.rego = rego;
@@ -45,9 +45,9 @@ namespace AutoGasApp.Tests
         }
 
         /// <summary>
-        /// Shows the page and drives it until it leaves (report or home), at most 40 s; the
-        /// device's own zero and leak procedures and the thermal print-outs are left out to keep
-        /// it short.
+        /// Shows the page and drives it until it leaves (report or home), at most 60 s; the
+        /// device's own zero and leak procedures and the thermal print-outs are left out and the
+        /// countdowns cut to 1 s to keep it short.
         /// </summary>
         private static void RunPage(frmMainNew main, Simulator sim, Func<TestStep, bool> cancelAt)
         {
@@ -59,9 +59,11 @@ namespace AutoGasApp.Tests
             page.Procedure.RemoveStep(TestStepType.LeakCheck);
             page.Procedure.RemoveStep(TestStepType.PrintThermalOfficial);
             page.Procedure.RemoveStep(TestStepType.PrintThermalClient);
+            foreach (TestStep s in page.Procedure.Steps)
+                s.Countdown.maxValue = Math.Min(s.Countdown.maxValue, 1);
 
             Stopwatch sw = Stopwatch.StartNew();
-            while (tabs.SelectedTab == main.pageTestProc && sw.Elapsed.TotalSeconds < 40)
+            while (tabs.SelectedTab == main.pageTestProc && sw.Elapsed.TotalSeconds < 60)
             {
                 Application.DoEvents();
                 System.Threading.Thread.Sleep(20);
@@ -72,7 +74,8 @@ namespace AutoGasApp.Tests
                 if (cancelAt(step))
                     page.onButtonCancel();
                 else if (step.Value == TestStepType.RunEngine || step.Value == TestStepType.InsertGasProbe ||
-                         step.Value == TestStepType.PrintThermalPromptMore)
+                         step.Value == TestStepType.PrintThermalPromptMore || step.Value == TestStepType.EuInsertSmokeProbe ||
+                         step.Value == TestStepType.EuSmokeFasTest || step.Value == TestStepType.EuSmokeZeroDrift)
                     page.onButtonNext();
             }
         }
@@ -134,6 +137,35 @@ namespace AutoGasApp.Tests
                 Assert.Equal(GTResult.PASS, rec.Results.FastIdle.Hc);
                 Assert.Equal(GTResult.PASS, rec.Results.FastIdle.Rpm);
                 Assert.Equal(GTResult.FAIL, rec.Results.Overall);
+                string gasReport = "", smokeReport = "";
+                Assert.Contains("0.250 %", rec.GenerateHtmlReport(main.getSettings(), ref gasReport, ref smokeReport) + gasReport);
+            });
+        }
+
+        /// <summary>
+        /// A smoke test's mean absorption against the procedure's 2.5 m-1 (41.6 % opacity).
+        /// </summary>
+        [Theory]
+        [InlineData(5f, GTResult.PASS)]
+        [InlineData(80f, GTResult.FAIL)]
+        public void SmokeTestIsJudgedFromItsMeanAgainstTheProcedureLimit(float opacity, GTResult verdict)
+        {
+            Run((main, global, sim) =>
+            {
+                PetrolIdleTest(global, "TST003").Method = GTMethod.SmokeTest;
+                global.gGasTest.Vehicle.fuel = GTFuelType.DIESEL;
+                sim.SmokeOpacity = opacity;
+
+                RunPage(main, sim, step => false);
+
+                GasTestType rec = new GasTestType();
+                Assert.True(main.gasDb.ReadRecord(ref rec, main.gasDb.TotalRecords, true) > 0);
+                Assert.Equal("TST003", rec.Vehicle.rego);
+                Assert.Equal(verdict, rec.Results.Overall);
+                string gasReport = "", smokeReport = "";
+                string report = rec.GenerateHtmlReport(main.getSettings(), ref gasReport, ref smokeReport);
+                Assert.Contains(GasTestType.PrintGas(GasFields.OPACITY_MEAN, rec.Meas.SmokeOpacity.MeanSmoke, true), report);
+                Assert.Contains("41.6 %", report);
             });
         }
 

@@ -7,11 +7,14 @@ namespace AutoGasLib.Tests
     /// GasSettings keeps config.dat in ..\ProgramData\Gas Analyser AU WiFi\ beside the current
     /// folder and copies it from the program folder on first run. The test host is not the
     /// program folder, so the shipped file is put in place first, at the path GasSettings forms.
+    /// GasSettings also needs the program folder as it names it (with a trailing backslash, which
+    /// without MONO_IOMAP is part of a folder's name), else it keeps that folder as the data folder.
     /// </summary>
     internal static class TestSettings
     {
         public static void Install()
         {
+            Directory.CreateDirectory(Misc.ApplicationRootPath());
             string dataDir = Directory.GetParent(Environment.CurrentDirectory).FullName + @"\ProgramData\Gas Analyser AU WiFi\";
             if (!File.Exists(dataDir + "config.dat"))
             {
