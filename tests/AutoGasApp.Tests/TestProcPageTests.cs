@@ -1,5 +1,8 @@
 using System;
+using System.Collections.Generic;
 using System.Diagnostics;
+using System.IO;
+using System.Text;
 using System.Windows.Forms;
 using AutoGasApp;
 using AutoGasLib;
@@ -156,7 +159,46 @@ namespace AutoGasApp.Tests
                 global.gGasTest.Vehicle.fuel = GTFuelType.DIESEL;
                 sim.SmokeOpacity = opacity;
 
-                RunPage(main, sim, step => false);
+                // The VOSA smoke interface on a pseudo-terminal pair (socat; Mono's SerialPort
+                // needs ptymodem.so preloaded, as .ci/run does); the MOT computer's end acks frames
+                string ports = Path.Combine(Path.GetTempPath(), "vosa" + Guid.NewGuid().ToString("N"));
+                Process socat = Process.Start("socat", "pty,raw,echo=0,link=" + ports + "-tester pty,raw,echo=0,link=" + ports + "-mot");
+                List<byte> received = new List<byte>();
+                try
+                {
+                    while (!File.Exists(ports + "-mot"))
+                        System.Threading.Thread.Sleep(20);
+                    main.getSettings().VosaSmokeEnabled = true;
+                    main.getSettings().VosaSmokePort = ports + "-tester";
+                    main.UpdateMotServer();
+                    FileStream mot = new FileStream(ports + "-mot", FileMode.Open, FileAccess.ReadWrite, FileShare.ReadWrite, 1);
+                    new System.Threading.Thread(() =>
+                    {
+                        try
+                        {
+                            for (int b, last = 0; (b = mot.ReadByte()) >= 0; last = b)
+                            {
+                                lock (received) received.Add((byte)b);
+                                if (last == 0x10 && b == 0x03)
+                                    mot.Write(new byte[] { 0x10, 0x02, 0x01, 0x00, 0x01, 0x10, 0x03 }, 0, 7);
+                            }
+                        }
+                        catch (IOException)
+                        {
+                        }
+                    }) { IsBackground = true }.Start();
+
+                    RunPage(main, sim, step => false);
+                }
+                finally
+                {
+                    main.getSettings().VosaSmokeEnabled = false;
+                    main.UpdateMotServer();
+                    socat.Kill();
+                }
+                // The results frame: DLE STX 'W', its length, the equipment type, the registration
+                lock (received)
+                    Assert.Contains("\x10\x02W\x47\x03TST003", Encoding.GetEncoding(1252).GetString(received.ToArray()));
 
                 GasTestType rec = new GasTestType();
                 Assert.True(main.gasDb.ReadRecord(ref rec, main.gasDb.TotalRecords, true) > 0);
