@@ -1938,7 +1938,7 @@ namespace AutoGasApp
             this.lTestProcInstruction.Font = new System.Drawing.Font("Microsoft Sans Serif", 14F, System.Drawing.FontStyle.Bold);
             this.lTestProcInstruction.Location = new System.Drawing.Point(10, 10);
             this.lTestProcInstruction.Name = "lTestProcInstruction";
-            this.lTestProcInstruction.Size = new System.Drawing.Size(700, 60);
+            this.lTestProcInstruction.Size = new System.Drawing.Size(700, 90);
             this.lTestProcInstruction.TabIndex = 0;
             this.lTestProcInstruction.Text = "";
             // 
@@ -1948,27 +1948,27 @@ namespace AutoGasApp
             this.lTestProcCountDown.Location = new System.Drawing.Point(720, 10);
             this.lTestProcCountDown.Name = "lTestProcCountDown";
             this.lTestProcCountDown.TextAlign = System.Drawing.ContentAlignment.MiddleCenter;
-            this.lTestProcCountDown.Size = new System.Drawing.Size(160, 60);
+            this.lTestProcCountDown.Size = new System.Drawing.Size(160, 90);
             this.lTestProcCountDown.TabIndex = 1;
             this.lTestProcCountDown.Text = "";
             // 
             // lbTestProcOverview
             // 
-            this.lbTestProcOverview.Location = new System.Drawing.Point(10, 80);
+            this.lbTestProcOverview.Location = new System.Drawing.Point(10, 110);
             this.lbTestProcOverview.Name = "lbTestProcOverview";
             this.lbTestProcOverview.Size = new System.Drawing.Size(250, 400);
             this.lbTestProcOverview.TabIndex = 2;
             // 
             // panTestProcGraphs
             // 
-            this.panTestProcGraphs.Location = new System.Drawing.Point(270, 80);
+            this.panTestProcGraphs.Location = new System.Drawing.Point(270, 110);
             this.panTestProcGraphs.Name = "panTestProcGraphs";
             this.panTestProcGraphs.Size = new System.Drawing.Size(610, 400);
             this.panTestProcGraphs.TabIndex = 3;
             // 
             // panTestProcSmokeData
             // 
-            this.panTestProcSmokeData.Location = new System.Drawing.Point(270, 80);
+            this.panTestProcSmokeData.Location = new System.Drawing.Point(270, 110);
             this.panTestProcSmokeData.Name = "panTestProcSmokeData";
             this.panTestProcSmokeData.Visible = false;
             this.panTestProcSmokeData.Size = new System.Drawing.Size(610, 400);
