@@ -2171,7 +2171,10 @@ namespace AutoGasApp
         private void btnNtTtCombo_Click(System.Object sender, System.EventArgs e)
         {
             testInfo.testType = TestType.Combo;
-            ShowTab(mainForm.tabNtFuelType);
+            if (this.checkExaminer())
+            {
+                ShowTab(mainForm.tabNtFuelType);
+            }
         }
 
         /// <summary>

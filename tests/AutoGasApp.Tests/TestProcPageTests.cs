@@ -211,6 +211,40 @@ namespace AutoGasApp.Tests
             });
         }
 
+        /// <summary>
+        /// Gas + Smoke from a freshly shown New Test page goes straight to the fuel type; the test
+        /// it begins names the examiner that the wizard's list preselects.
+        /// </summary>
+        [Fact]
+        public void GasAndSmokeTestFromTheWizardCarriesTheExaminer()
+        {
+            Run((main, global, sim) =>
+            {
+                main.getExaminers().Add(new Examiner() { firstName = "Ann", lastName = "Lee", id = "E22" });
+                main.getSettings().lastExaminerId = "E22";
+                main.Show();
+                try
+                {
+                    main.UIShowPage(main.pageTestNew);
+                    main.btnNtTtCombo.PerformClick();
+                    main.btnNtFtDiesel.PerformClick();
+                    main.btnNtEtNonturbo.PerformClick();
+                    main.btnNtRtManual.PerformClick();
+                    main.txtNtVdRego.Text = "TST004";
+                    main.btnNtVdBegin.PerformClick();
+
+                    Assert.Same(main.pageTestProc, ((TabControl)main.pageTestProc.Parent).SelectedTab);
+                    Assert.Equal("E22", global.gGasTest.Examiner.IdentificationNo);
+                    Assert.Equal("TST004", global.gGasTest.Vehicle.rego);
+                    main.testProcPage.onButtonCancel();
+                }
+                finally
+                {
+                    main.getExaminers().RemoveAt(main.getExaminers().Count - 1);
+                }
+            });
+        }
+
         [Fact]
         public void CancelRecordsTheTestAsAborted()
         {
