@@ -14,12 +14,16 @@ namespace AutoGasLib.Tests
     {
         public static void Install()
         {
-            Directory.CreateDirectory(Misc.ApplicationRootPath());
-            string dataDir = Directory.GetParent(Environment.CurrentDirectory).FullName + @"\ProgramData\Gas Analyser AU WiFi\";
-            if (!File.Exists(dataDir + "config.dat"))
+            // Test classes run in parallel; the first two must not both copy the file.
+            lock (typeof(TestSettings))
             {
-                Directory.CreateDirectory(dataDir);
-                File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "config.dat"), dataDir + "config.dat");
+                Directory.CreateDirectory(Misc.ApplicationRootPath());
+                string dataDir = Directory.GetParent(Environment.CurrentDirectory).FullName + @"\ProgramData\Gas Analyser AU WiFi\";
+                if (!File.Exists(dataDir + "config.dat"))
+                {
+                    Directory.CreateDirectory(dataDir);
+                    File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "config.dat"), dataDir + "config.dat");
+                }
             }
         }
     }
