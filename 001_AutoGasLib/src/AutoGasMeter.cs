@@ -730,7 +730,8 @@ namespace AutoGasLib
                     this.incrementSize = br.ReadSingle();
                     this.minValue = br.ReadSingle();
                     this.maxValue = br.ReadSingle();
-                    this.decimalPoints = (int)br.ReadByte();
+                    if (strm.Position < strm.Length)
+                        this.decimalPoints = (int)br.ReadByte();
                 }
                 strm.Close();
                 br.Close();
