@@ -715,7 +715,7 @@ namespace AutoGasLib {
             try {
                 bsCert.Write(file_signature);
                 bsCert.Write(file_version_smoke);
-                WriteString(bsCert, certificate.serialNo);
+                WriteString(bsCert, certificate.benchSerialNo);
                 WriteString(bsCert, certificate.deviceInfo.serialNo);
                 WriteString(bsCert, certificate.deviceInfo.buildDate);
                 WriteString(bsCert, certificate.deviceInfo.calibDate);

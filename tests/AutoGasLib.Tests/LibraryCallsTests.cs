@@ -43,6 +43,23 @@ namespace AutoGasLib.Tests
         }
 
         [Fact]
+        public void SmokeCertificateSavedAndOpenedKeepsItsSerialNumbers()
+        {
+            SmokeCalibCert cert = new SmokeCalibCert();
+            cert.benchSerialNo = "B0042";
+            cert.deviceInfo.serialNo = "00042";
+            cert.points.Add(new SmokeCalibCertPoint(50f, 50.2f, 50f));
+            string file = Path.Combine(Path.GetTempPath(), Guid.NewGuid() + ".cert");
+            Assert.Equal(CalibrationDb.CalibDbReturnCodes.OK, CalibrationDb.SaveCertificate(cert, false, out file, file));
+
+            SmokeCalibCert opened = new SmokeCalibCert();
+            Assert.Equal(CalibrationDb.CalibDbReturnCodes.OK, new CalibrationDb().OpenCertificate(file, opened));
+            File.Delete(file);
+            Assert.Equal("B0042", opened.benchSerialNo);
+            Assert.Equal("00042", opened.deviceInfo.serialNo);
+        }
+
+        [Fact]
         public void MacAddresses()
         {
             Assert.Equal(new byte[] { 0x00, 0x1A, 0x2B, 0x3C, 0x4D, 0x5E }, MacAddressInfo.MacStringToBytes("001A2B3C4D5E"));
