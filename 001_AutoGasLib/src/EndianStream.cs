@@ -7,7 +7,8 @@ namespace AutoGasLib
     /// <summary>
     /// Wraps a stream and reads or writes bytes, integers, floats and fixed or zero-terminated
     /// strings in the chosen byte order. Reads and writes that reach the end of the stream wrap
-    /// back to position 0 instead of failing.
+    /// back to position 0 instead of failing; writes to the stream made for a missing file make it
+    /// grow instead.
     /// </summary>
     public class EndianStream
     {
@@ -20,6 +21,7 @@ namespace AutoGasLib
         private MemoryStream mStreamMemory;
         private ENDIANTYPE mEndian;
         private int mBytesRead;
+        private bool mGrowable;
 
         public EndianStream(Stream x, ENDIANTYPE endian)
         {
@@ -67,6 +69,7 @@ namespace AutoGasLib
                 mStreamMemory = new MemoryStream();
                 mStream = mStreamMemory;
                 mBytesRead = 0;
+                mGrowable = true;
             }
         }
 
@@ -143,7 +146,7 @@ namespace AutoGasLib
         /// </summary>
         private byte writeChar(byte newbyte)
         {
-            if (mStream.Position == mStream.Length)
+            if (!mGrowable && mStream.Position == mStream.Length)
             {
                 mStream.Position = 0;
             }
@@ -153,7 +156,7 @@ namespace AutoGasLib
             }
             mBytesRead++;
 
-            if (mStream.Position >= mStream.Length)
+            if (!mGrowable && mStream.Position >= mStream.Length)
             {
                 mStream.Position = 0;
             }
@@ -171,9 +174,9 @@ namespace AutoGasLib
         }
         private int writeChars(byte[] buffer, int offset, int length)
         {
-            for (; offset < length; offset++)
+            for (int i = 0; i < length; i++)
             {
-                writeChar(buffer[offset]);
+                writeChar(buffer[offset + i]);
             }
             return length;
         }
