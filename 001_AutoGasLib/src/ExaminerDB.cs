@@ -55,6 +55,7 @@ namespace AutoGasLib
 
         public void Edit(int index, Examiner value)
         {
+            this.items[index] = value;
             this.isRequiredSave = true;
             this.Refresh();
         }
