@@ -227,7 +227,9 @@ namespace AutoGasLib
             {
                 m_has_error = true;
             } else {
-                string dataDir  = Directory.GetParent( Environment.CurrentDirectory ).FullName + @"\ProgramData"
+                DirectoryInfo appParent = new DirectoryInfo( m_settingsPath ).Parent;
+                string baseDir  = (appParent != null) ? appParent.FullName : Path.GetPathRoot( Path.GetFullPath( m_settingsPath ) );
+                string dataDir  = baseDir.TrimEnd( '\\' ) + @"\ProgramData"
                                     + (isGasAnalyserApp ? SUBDIR_GASANALYSER : SUBDIR_GASCALIBRATOR);
                 string dataFile = dataDir + FILE_SETTINGS;
 

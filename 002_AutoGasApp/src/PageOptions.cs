@@ -2416,18 +2416,17 @@ namespace AutoGasApp
 
         /// <summary>
         /// Imports a vehicle database file chosen by the user. The file is first checked with
-        /// CorrectCsv, then copied over EmissionDb.dat in a folder under the parent of the current
-        /// directory. Custom series from the database currently in memory are appended to the copy,
+        /// CorrectCsv, then copied over EmissionDb.dat in a folder under the parent of the program
+        /// folder. Custom series from the database currently in memory are appended to the copy,
         /// and the database is then reloaded from it. If the dialog is cancelled, tmpFile stays
         /// empty and nothing happens.
         /// </summary>
         private void btnOptUpdateVehicleDb_Click(object sender, EventArgs e)
         {
             string tmpFile = "";
-            // The path is built from the parent of the current working directory, so it depends on
-            // that directory at the time of the click; btnOptMTSKeysInstall_Click changes it.
+            // The path is built from the parent of the program folder, as GasSettings forms it.
             string path1 =
-                new DirectoryInfo(Environment.CurrentDirectory).Parent.FullName +
+                new DirectoryInfo(Misc.ApplicationRootPath()).Parent.FullName +
                 "\\ProgramData\\Gas Analyser AU WiFi\\" + "EmissionDb.dat";
 
             mainForm.OpenFileDialog1.Filter = "Dat Files| *.dat*| All Files | *.*";
