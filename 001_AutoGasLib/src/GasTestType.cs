@@ -463,9 +463,9 @@ namespace AutoGasLib
                 drift[i] = reading.ZeroDrift.val;
                 sum += drift[i];
             }
-            // Count is set from the full list length, and the drift mean is only computed when
-            // there is at least one reading. With none, it stays 0.
-            n = zeroList.Count;
+            // Count is the number of readings kept in the arrays, and the drift mean is only
+            // computed when there is at least one reading. With none, it stays 0.
+            n = Math.Min(zeroList.Count, opacity.Length);
             if (n > 0)
             {
                 sum = sum / n;
@@ -2044,12 +2044,13 @@ namespace AutoGasLib
                 }
                 if (settings.reportShowLambda)
                 {
+                    lambda_result = null;
                     sResult += GenHtmlFieldCode(GasFields.LAMBDA, idleData, this.Limits.Idle);
 
                     // lambda_result is a static field set by GenFieldValues during the
-                    // GenHtmlFieldCode call just above. It must be read after that call. It keeps
-                    // its value from any earlier call when the current lambda limits are
-                    // undefined.
+                    // GenHtmlFieldCode call just above. It must be read after that call. It is
+                    // cleared before that call, so it stays null when the current lambda limits
+                    // are undefined.
                     if (lambda_result != null)
                     {
                         lambdaResult = lambda_result.ToString();
@@ -2093,6 +2094,7 @@ namespace AutoGasLib
                 }
                 if (settings.reportShowLambda)
                 {
+                    lambda_result = null;
                     sResult += GenHtmlFieldCode(GasFields.LAMBDA, Meas.FastIdle1Data, this.Limits.FastIdle);
                     if (lambda_result != null)
                     {
@@ -2152,9 +2154,14 @@ namespace AutoGasLib
                 ATQNumber = atq_value.ToString("0.0");
                 sFormatLimit = atq_value.ToString("0.0");
                 // The comparison is strict, so a value equal to the limit fails. When the limit is
-                // UNDEFINED, the result set here is overwritten to UNKNOWN further down, but only
-                // if the ATQ row is shown.
-                if (atq_value < atq_limit) // pass
+                // UNDEFINED, the result is UNKNOWN.
+                if (atq_limit == GTLimit.UNDEFINED)
+                {
+                    this.ATQResult = GTResult.UNKNOWN;
+                    this.Results.Idle.ATQ = GTResult.UNKNOWN;
+                    this.Results.FastIdle.ATQ = GTResult.UNKNOWN;
+                }
+                else if (atq_value < atq_limit) // pass
                 {
                     tickBox = "Pass";
                     this.ATQResult = GTResult.PASS;
@@ -2449,7 +2456,13 @@ namespace AutoGasLib
                     atq_value = (2.1489361702127659574468085106383 * Meas.SmokeOpacity.MeanSmoke)
                             + 0.4595744680851063829787234042553;
                     ATQNumber = atq_value.ToString("0.0");
-                    if (atq_value < atq_limit) // pass
+                    if (atq_limit == GTLimit.UNDEFINED)
+                    {
+                        this.ATQResult = GTResult.UNKNOWN;
+                        this.Results.Idle.ATQ = GTResult.UNKNOWN;
+                        this.Results.FastIdle.ATQ = GTResult.UNKNOWN;
+                    }
+                    else if (atq_value < atq_limit) // pass
                     {
 
                         tickBox = "Pass";
@@ -3240,9 +3253,15 @@ namespace AutoGasLib
                 atq = (2.1489361702127659574468085106383 * Meas.SmokeOpacity.MeanSmoke)
                 + 0.4595744680851063829787234042553;
                 ATQNumber = atq.ToString("0.0");
-                // An undefined limit still gets a verdict here, but the printout shows "No limits
-                // defined" instead of it.
-                if (atq < atqLimit) // pass
+                // An undefined limit gives an UNKNOWN verdict, and the printout shows "No limits
+                // defined".
+                if (atqLimit == GTLimit.UNDEFINED)
+                {
+                    this.ATQResult = GTResult.UNKNOWN;
+                    this.Results.Idle.ATQ = GTResult.UNKNOWN;
+                    this.Results.FastIdle.ATQ = GTResult.UNKNOWN;
+                }
+                else if (atq < atqLimit) // pass
                 {
                     this.ATQResult = GTResult.PASS;
                     this.Results.Idle.ATQ = GTResult.PASS;
@@ -3724,9 +3743,8 @@ namespace AutoGasLib
 
                     prn.Append("RPM:        ");
                     prn.Append(PrintGas(GasFields.RPM, this.Meas.FastIdle2Data.Rpm, true));
-                    // The second fast idle lines show the first fast idle verdicts, because no
-                    // separate per-gas results exist for run 2 here.
-                    prn.AppendRight(GasTypes.ToString(this.Results.FastIdle.Rpm));
+                    // The second fast idle lines show the verdicts of the second fast idle run.
+                    prn.AppendRight(GasTypes.ToString(this.Results.FastIdle2.Rpm));
                     prn.AppendNextLine();
                 }
 
@@ -3735,12 +3753,12 @@ namespace AutoGasLib
                 prn.Append("-");
                 prn.Append(PrintGas(GasFields.RPM, this.Limits.FastIdle.Rpm.MaxLimit, true));
                 prn.AppendNextLine();
-                if (this.Results.FastIdle.Rpm == GTResult.FAIL && !this.IsRpmManual())
+                if (this.Results.FastIdle2.Rpm == GTResult.FAIL && !this.IsRpmManual())
                     prn.AppendLine("The engine speed is constrained in the test, and this is considered to be a pass because of the 2s out limit buffer time.");
 
                 prn.Append("CO:         ");
                 prn.Append(PrintGas(GasFields.CO, this.Meas.FastIdle2Data.Co, true));
-                prn.AppendRight(GasTypes.ToString(this.Results.FastIdle.Co));
+                prn.AppendRight(GasTypes.ToString(this.Results.FastIdle2.Co));
                 prn.AppendNextLine();
 
                 prn.Append("CO Limit: <= ");
@@ -3749,7 +3767,7 @@ namespace AutoGasLib
 
                 prn.Append("HC:         ");
                 prn.Append(PrintGas(GasFields.HC, this.Meas.FastIdle2Data.Hc, true));
-                prn.AppendRight(GasTypes.ToString(this.Results.FastIdle.Hc));
+                prn.AppendRight(GasTypes.ToString(this.Results.FastIdle2.Hc));
                 prn.AppendNextLine();
 
                 prn.Append("HC Limit: <= ");
@@ -3758,7 +3776,7 @@ namespace AutoGasLib
 
                 prn.Append("Lambda:     ");
                 prn.Append(PrintGas(GasFields.LAMBDA, this.Meas.FastIdle2Data.Lambda, true));
-                prn.AppendRight(GasTypes.ToString(this.Results.FastIdle.Lambda));
+                prn.AppendRight(GasTypes.ToString(this.Results.FastIdle2.Lambda));
                 prn.AppendNextLine();
                 prn.Append("Lambda Limit:");
                 prn.Append(PrintGas(GasFields.LAMBDA, this.Limits.FastIdle.Lambda.MinLimit));

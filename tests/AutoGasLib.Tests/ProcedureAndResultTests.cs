@@ -75,6 +75,34 @@ namespace AutoGasLib.Tests
         }
 
         [Fact]
+        public void GasReportJudgesLambdaOnlyAgainstTheTestsOwnLimits()
+        {
+            TestSettings.Install();
+            GasSettings settings = new GasSettings(true);
+            settings.reportShowLambda = true;
+            string gasReport = "", smokeReport = "";
+
+            GasTestType rich = NewTest(GTMethod.AustralianBasic, GTFuelType.PETROL);
+            rich.Procedure = GTProcedure.PCBased;
+            rich.Limits.Idle = new GTGasDataLimit();
+            rich.Limits.Idle.Lambda.MinLimit = 0.97f;
+            rich.Limits.Idle.Lambda.MaxLimit = 1.03f;
+            rich.Meas.InitData.Lambda = 1.2f;
+            rich.Meas.IdleData.Lambda = 1.2f;
+            rich.Results.Overall = GTResult.PASS;
+            rich.GenerateHtmlReport(settings, ref gasReport, ref smokeReport);
+            Assert.Equal(GTResult.FAIL, rich.Results.Overall);
+
+            GasTestType next = NewTest(GTMethod.AustralianBasic, GTFuelType.PETROL);
+            next.Procedure = GTProcedure.PCBased;
+            next.Limits.Idle = new GTGasDataLimit();
+            next.Limits.FastIdle = new GTGasDataLimit();
+            next.Results.Overall = GTResult.PASS;
+            next.GenerateHtmlReport(settings, ref gasReport, ref smokeReport);
+            Assert.Equal(GTResult.PASS, next.Results.Overall);
+        }
+
+        [Fact]
         public void ResultItemAndTestStationSurviveWriteThenRead()
         {
             // A record is written into a buffer of its exact size.
