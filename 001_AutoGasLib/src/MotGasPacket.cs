@@ -74,7 +74,7 @@ namespace AutoGasLib
                 int cmd = buffer[1];
                 // Only the first len bytes are used and any trailing bytes are ignored. This
                 // matters because the listener passes in its whole 512-byte buffer.
-                if (buffer.Length >= len)
+                if (len >= 4 && buffer.Length >= len)
                 {
                     // First byte is length. We assume receipt of a single message will be atomic,
                     // so receiving a length byte that requires more than the number of bytes in the
