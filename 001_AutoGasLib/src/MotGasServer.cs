@@ -167,7 +167,8 @@ namespace AutoGasLib
                             remainingChars = 0;
                             inPtr = 0;
                         }
-                        msgStartTime = tickTime;
+                        if (inPtr < buffer.Length)
+                            msgStartTime = tickTime;
 
                         // stop reading more characters if our inbuffer is almost full
                         if (inPtr < buffer.Length)
@@ -235,6 +236,8 @@ namespace AutoGasLib
                                     {
                                         statusCode = statusCode | MotStatusCode.CHECKSUM_ERR;
                                     }
+                                    inPtr = 0;
+                                    remainingChars = 0;
                                 }
                             }
                         }
