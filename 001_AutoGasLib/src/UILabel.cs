@@ -103,7 +103,8 @@ namespace AutoGasLib
 
                 while (true)
                 {
-                    // A new Font is created on every pass of the loop and is never disposed.
+                    // A new Font is created on every pass of the loop, and each one is disposed once
+                    // it is no longer used.
                     drawing_font = new Font(font.Name, (float)drawing_fontsize, font.Style);
                     // center it
                     frame = new RectangleF((float)rect.X, (float)rect.Y, (float)rect.Width, (float)rect.Height);
@@ -119,6 +120,7 @@ namespace AutoGasLib
 
                     if (drawing_fontsize <= 6)
                         break;
+                    drawing_font.Dispose();
                     drawing_fontsize -= 2;
                 }
 
@@ -139,6 +141,10 @@ namespace AutoGasLib
                 catch
                 {
                     // http://msdn.microsoft.com/en-us/library/system.overflowexception.aspx
+                }
+                finally
+                {
+                    drawing_font.Dispose();
                 }
             }
         }
