@@ -348,7 +348,10 @@ namespace AutoGasLib
 						if (isDle != 0)
 						{
 							if (nextByte == 0x03)
+							{
+								step = 3;
 								break;
+							}
 							else
 								isDle = 0;
 						}
@@ -397,8 +400,8 @@ namespace AutoGasLib
 					}
 				}
 			}
-			// Only DLE was seen with no STX, which counts as a NAK.
-			if (step > 0 && step < 2)
+			// A reply that did not end with DLE ETX counts as a NAK.
+			if (step < 3)
 				response.isNak = true;
 			return response;
 		}
