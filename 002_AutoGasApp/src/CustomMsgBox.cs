@@ -66,9 +66,9 @@ namespace AutoGasApp
 
         private void LoadScaling()
         {
-            // VirtualScreen spans all monitors, so side-by-side screens add their widths and can
-            // select a larger scale.
-            int screenWidth = System.Windows.Forms.SystemInformation.VirtualScreen.Width;
+            // Use the width of the single monitor the dialog is centred on, not the span of all
+            // monitors.
+            int screenWidth = Screen.FromPoint(Cursor.Position).Bounds.Width;
 
             if (screenWidth >= 1920)
             {
