@@ -2128,7 +2128,7 @@ namespace AutoGasApp
                 if (mainForm.cbConDevice.SelectedIndex == 0)
                 {
                     settings.rs232Port = (string)mainForm.cbConRS232.SelectedItem;
-                    settings.ipaddrsmoke = mainForm.IPAddr2_1.Text + "." + mainForm.IPAddr2_2.Text + "." + mainForm.IPAddr2_3.Text + "." + mainForm.IPAddr2_4.Text;
+                    settings.ipaddrsmoke = mainForm.IPAddr1.Text + "." + mainForm.IPAddr2.Text + "." + mainForm.IPAddr3.Text + "." + mainForm.IPAddr4.Text;
                 }
                 else
                 {
@@ -2240,7 +2240,7 @@ namespace AutoGasApp
             {
                 //If the selected network is not connectable, this process would help connect the selected network automatically
 
-                if (settings.connectionType == Channels.chWiFi && mainForm.cbConWiFiMode.SelectedIndex == 0 && Config.IsSimulator() == false)
+                if ((settings.connectionType == Channels.chWiFi || settings.connectionType2 == Channels.chWiFi) && mainForm.cbConWiFiMode.SelectedIndex == 0 && Config.IsSimulator() == false)
                 {
                     Wifi wifi = new Wifi();
                     string selectedNetwork = null;
@@ -2414,6 +2414,8 @@ namespace AutoGasApp
                 // Cleared only after the network join succeeded. Every failure path above leaves
                 // the page offline.
                 globalMod.gIsOffline = false;
+                isConnected = false;
+                isConnecting = true;
 
                 try
                 {
