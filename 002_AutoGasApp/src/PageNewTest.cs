@@ -477,6 +477,10 @@ namespace AutoGasApp
                 }
                 else
                 {
+                    mtsVehicle[0] = string.Empty;
+                    mtsVehicle[1] = string.Empty;
+                    mtsVehicle[2] = string.Empty;
+
                     cbNtVdMake.SelectedIndex = -1;
                     cbNtVdModel.SelectedIndex = -1;
                     cbNtVdSeries.SelectedIndex = -1;
@@ -1015,8 +1019,10 @@ namespace AutoGasApp
                 settings.isChanged = true;
                 settings.SaveSettings();
 
-                this.updateTestObject();
-                launchTestProcedure();
+                if (this.updateTestObject())
+                {
+                    launchTestProcedure();
+                }
             }  // if ( mainForm != null )
         }
 
