@@ -391,6 +391,7 @@ namespace AutoGasApp
                 Misc.MsgBox("Plug leak-check stopper onto gas sampling probe.\nHold it shut until further prompt (up to 40 seconds).", MsgBoxStyle.Information);
                 // The interval is 1000 ms with AutoReset on, so the handler runs every second
                 // until it disables the timer.
+                globalMod = mainForm.getGlobalModule();
                 leakTestTimer = new Timer();
                 leakTestTimer.Interval = 1000;
                 leakTestTimer.Elapsed += onLeakTestTimedEvent;
@@ -408,9 +409,9 @@ namespace AutoGasApp
         /// </summary>
         private void onLeakTestTimedEvent(Object source, ElapsedEventArgs e)
         {
-            // This reads the globalMod field, which SaveSettings and the WiFi handlers assign. The
-            // locals in onPageInit and tabsOption_SelectedIndexChanged do not assign it. While the
-            // field is null, each tick does nothing.
+            // This reads the globalMod field, which btnOptLeakTest_Click, SaveSettings and the WiFi
+            // handlers assign. The locals in onPageInit and tabsOption_SelectedIndexChanged do not
+            // assign it. While the field is null, each tick does nothing.
             if (globalMod != null)
             {
                 CGasMeter meter = globalMod.gGasMeter;
@@ -1382,9 +1383,7 @@ namespace AutoGasApp
             // index 0 is Celsius and index 1 is Fahrenheit. An index of -1 becomes 255 under this
             // cast.
             settings.units = (UnitType)(byte)mainForm.cbOptGenUnits.SelectedIndex;
-            mainForm.cbOptGenUnitOdometer.SelectedIndex = 1;
             settings.unitOdometer = (OdometerUnit)(byte)mainForm.cbOptGenUnitOdometer.SelectedIndex;
-            mainForm.chkOptGenCoAsPPM.Checked = false;
             settings.coAsPpm = mainForm.chkOptGenCoAsPPM.Checked;
             settings.templateFile_Test = mainForm.txtOptGenTemplateFileTest.Text;
             mainForm.ckOptReportVIN.Checked = true;
@@ -2034,8 +2033,8 @@ namespace AutoGasApp
                     }
                     else
                     {
-                        mainForm.cbWCWiFiMode.SelectedIndex = 1;
-                        mainForm.cbWCSSID.Enabled = false;
+                        mainForm.cbSmokeWiFiMode.SelectedIndex = 1;
+                        mainForm.cbSmokeSSID.Enabled = false;
                         if (globalMod != null && globalMod.IsDeviceConnected())
                         {
                             mainForm.cbSmokeSSID.Text = "AUTOSMOKE" + globalMod.gGasMeter2.DeviceSerialNo;
@@ -2552,12 +2551,22 @@ namespace AutoGasApp
         {
             System.String location = Path.Combine((Misc.ApplicationRootPath() + SUBDIR_CERTS) );
             ProcessStartInfo process = new ProcessStartInfo();
-            Directory.SetCurrentDirectory(location);
-            process.FileName = "AmazonAutomationV2.exe";
-            process.UseShellExecute = true;
-            process.Verb = "runas";
-            Process Process = System.Diagnostics.Process.Start(process);
-            Directory.SetCurrentDirectory(Misc.ApplicationRootPath());
+            try
+            {
+                Directory.SetCurrentDirectory(location);
+                process.FileName = "AmazonAutomationV2.exe";
+                process.UseShellExecute = true;
+                process.Verb = "runas";
+                Process Process = System.Diagnostics.Process.Start(process);
+            }
+            catch (Exception ex)
+            {
+                Misc.DisplayErrorMsg("Installation file error:", ex);
+            }
+            finally
+            {
+                Directory.SetCurrentDirectory(Misc.ApplicationRootPath());
+            }
         }
 
         private void cbWCWiFiMode_SelectedIndexChanged(object sender, EventArgs e)

@@ -39,5 +39,33 @@ namespace AutoGasApp.Tests
                 Assert.False(global.IsDeviceConnected());
             }
         }
+
+        [Fact]
+        public void OptionsPageKeepsTheOdometerAndCoUnitsChosenOnIt()
+        {
+            AutoGasLib.Tests.TestSettings.Install();
+            using (frmMainNew main = new frmMainNew())
+            {
+                GasSettings settings = main.getSettings();
+                OdometerUnit odometer = settings.unitOdometer;
+                bool coAsPpm = settings.coAsPpm;
+                try
+                {
+                    main.UIShowPage(main.pageOptions);
+                    main.cbOptGenUnitOdometer.SelectedIndex = 2;
+                    main.chkOptGenCoAsPPM.Checked = true;
+                    main.UIShowHome();
+                    Assert.Equal(OdometerUnit.HOURS, settings.unitOdometer);
+                    Assert.True(settings.coAsPpm);
+                }
+                finally
+                {
+                    settings.unitOdometer = odometer;
+                    settings.coAsPpm = coAsPpm;
+                    settings.SaveSettings();
+                    main.gasDb.Close();
+                }
+            }
+        }
     }
 }
