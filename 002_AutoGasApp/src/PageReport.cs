@@ -845,7 +845,8 @@ namespace AutoGasApp
 
             try
             {
-                vehiclePhotoTag = "<img src=\"" + VehiclePhotoFile + "\" border=0 width=250>";
+                if (test.Vehicle.photo != null)
+                    vehiclePhotoTag = "<img src=\"" + VehiclePhotoFile + "\" border=0 width=250>";
             }
             catch
             {
