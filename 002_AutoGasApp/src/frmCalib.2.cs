@@ -502,7 +502,7 @@ namespace AutoGasApp
                         catch (Exception x)
                         {
                             Misc.DisplayErrorMsg("Could not set gas calibration date and time.", x);
-                            continue;
+                            return;
                         }
 
                         break;
