@@ -718,6 +718,7 @@ namespace AutoGasApp
 									catch (Exception ex)
 									{
 										Misc.DisplayErrorMsg("Could not set smoke calibration date and time.", ex);
+										break;
 									}
 								} while (true);
 							}
