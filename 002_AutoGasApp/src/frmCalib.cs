@@ -712,7 +712,14 @@ namespace AutoGasApp
 
                 // get smoke calibration cert
                 tDate = this.gasMeter.SmokeCalibrationDate;
-                this.dtCalibDateSmoke.Value = tDate;
+                try
+                {
+                    this.dtCalibDateSmoke.Value = tDate;
+                }
+                catch
+                {
+                    this.dtCalibDateSmoke.Value = DateTime.Now;
+                }
                 uint ctr = 0;
                 uint noSerialNo = 0;
                 // Reads the serial number at most four times, 10 ms apart, and stops early on a
