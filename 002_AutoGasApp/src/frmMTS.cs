@@ -162,7 +162,7 @@ namespace AutoGasApp
             string workOrderPayload = string.Empty;
             for(int i = 0; i < e.ApplicationMessage.PayloadSegment.Count; i++)
             {
-                workOrderPayload += (char)e.ApplicationMessage.PayloadSegment.Array[i];
+                workOrderPayload += (char)e.ApplicationMessage.PayloadSegment.Array[e.ApplicationMessage.PayloadSegment.Offset + i];
             }
             Console.WriteLine(workOrderPayload);
 
