@@ -142,6 +142,7 @@ namespace GasMeterTasks
 
             if (killed)
             {
+                meter.Pump = false;
                 message = "Leak test failed";
                 state = GasEventType.EVENT_ABORTED;
             }
