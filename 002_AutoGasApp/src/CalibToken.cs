@@ -4,7 +4,7 @@ using System.Text;
 namespace AutoGasApp
 {
     /// <summary>
-    /// Outcome of a calibration token check (frmCalib.2.cs).
+    /// Outcome of a calibration token check (frmCalib.GasCalibration.cs).
     /// </summary>
     public enum calib_token_error_t
     {

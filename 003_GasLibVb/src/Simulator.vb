@@ -89,7 +89,7 @@ Public Class Simulator
     Private Const LEAK_MAX_RISE As Single = 160          ' mbar rise that fails the hold
     Private Const HC_LIMIT As Single = 20                ' ppm
 
-    ' Return codes the program looks for (CGasMeter.2.vb): login granted, command accepted.
+    ' Return codes the program looks for (CGasMeter.Requests.vb): login granted, command accepted.
     Private Const ACCESS_GRANTED As Byte = GAReturnCode.rcAckAccessGranted
     Private Const COMMAND_ACCEPTED As Byte = GAReturnCode.rcAckCommandAccepted
 
