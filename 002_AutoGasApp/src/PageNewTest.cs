@@ -752,7 +752,7 @@ namespace AutoGasApp
         private void btnNtVdBegin_Click(System.Object sender, System.EventArgs e)
         {
             // Manufacture's plate available ?
-            // WINHELP-618 :Questions reworded In order to make it clear
+            // Questions reworded in order to make them clear
             // that the user is to choose either the manufacture's plate data or the full allowable standard data
 
             if (mainForm != null)
@@ -797,7 +797,6 @@ namespace AutoGasApp
                 }
                 else
                 {
-                    // WINV1-4242;WINV1-4243;WINV-4239
                     veh.make = mtsVehicle[0];
                     veh.model = mtsVehicle[1];
                     veh.series = mtsVehicle[2];
@@ -1252,7 +1251,7 @@ namespace AutoGasApp
             test.RpmSource = testInfo.rpmType;
 
             test.IdleSpeedCheck = GTIdleSpeedCheck.UNDEF;     // Initial check by default
-            test.SmokeType = GTSmokeType.UNDEF;         // Set by default; WINV1-4295 updated on SmokeTestProc()
+            test.SmokeType = GTSmokeType.UNDEF;         // Set by default; updated in SmokeTestProc()
             test.TempCheckMethod = GTTempCheckType.None;
             if (Config.IsBuildAU()){
                 test.TempCheckMethod = GTTempCheckType.SENSOR; // Initialize the default value for YD Range
@@ -1375,7 +1374,7 @@ namespace AutoGasApp
                     }
                 }
             }
-            // WINV1-4239 and #117 -- AU only supports "MTEC Diesel Smoke"
+            // AU only supports "MTEC Diesel Smoke"
             if (AutoGasLib.Config.IsBuildAU())
             {
                 test.Procedure = GTProcedure.MtecDieselSmoke;
@@ -1436,7 +1435,7 @@ namespace AutoGasApp
             
             test.Meas.Samples = new List<GTGasData>();
 
-            // WINV1-4242 - MTS only applicable to the UK build
+            // MTS only applicable to the UK build
             if (Config.IsBuildUK() && (test.Method == GTMethod.Smoke)  && settings.VosaSmokeEnabled)
             {
                 MotSmokeServer server = mainForm.getSmokeServer();
@@ -1471,7 +1470,6 @@ namespace AutoGasApp
                         MotSmokeTestParam testParam = server.ReadTestParam(test.Vehicle.rego.ToUpper().Trim());
                         if (testParam != null)
                         {
-                            // WINV1-4242/WINV1-4243/WINV1-4244
                             // Smoke test procedure might be changed by MTS
                             test.vosaSmokeTestParam = testParam;
                             GTProcedure proc = (GTProcedure)testParam.testType;
@@ -1860,7 +1858,7 @@ namespace AutoGasApp
                 else
                 {
                     // Make all of them visible for processing gas and combo tests. 
-                    // All of them will be invisible for WINV1-4239 if it's a UK smoke
+                    // All of them will be invisible if it's a UK smoke
                     btnNtRtInductive.Visible = true;
                     btnNtRtBatt.Visible = true;
                     btnNtRtAccel.Visible = true;
@@ -2253,7 +2251,7 @@ namespace AutoGasApp
                 testInfo.vehicleType = VehicleType.HeavyVehicle;
                 if ((testInfo.testType == TestType.SmokeTest) && (AutoGasLib.Config.IsBuildUK()))
                 {
-                    // WINV1-4239 -- never asks for fuel choices in the UK, assumes diesel until further notice
+                    // Never asks for fuel choices in the UK, assumes diesel until further notice
                     // Because the forthcoming predetermineMotProcedure() will have "testInfo.fuelType"
                     testInfo.fuelType = GTFuelType.DIESEL;
                     selectNextTabAfterFuel();
@@ -2277,7 +2275,7 @@ namespace AutoGasApp
                 testInfo.vehicleType = VehicleType.LightVehicle;
                 if ((testInfo.testType == TestType.SmokeTest) && (AutoGasLib.Config.IsBuildUK()))
                 {
-                    // WINV1-4239 -- never asks for fuel choices in the UK, assumes diesel until further notice
+                    // Never asks for fuel choices in the UK, assumes diesel until further notice
                     // Because the forthcoming predetermineMotProcedure() will have "testInfo.fuelType"
                     testInfo.fuelType = GTFuelType.DIESEL;
                     selectNextTabAfterFuel();
@@ -2380,13 +2378,13 @@ namespace AutoGasApp
             }
             if (AutoGasLib.Config.IsBuildUK()){
                 bool isUKSmoke = (testInfo.testType == TestType.SmokeTest);
-                cbMfgPlate.Visible = isUKSmoke;                 // WINV1-4227
+                cbMfgPlate.Visible = isUKSmoke;
                 mainForm.labelMfgPlate.Visible = isUKSmoke;
                 txtMfgPlateValue.Visible = isUKSmoke;
                 mainForm.labelMfgPlateValue.Visible = isUKSmoke;
                 cbPrintOutMsg.Visible = isUKSmoke;
                 mainForm.labelPrintOutMsg.Visible = isUKSmoke;
-                predetermineMotProcedure(); //WINV1-4239
+                predetermineMotProcedure();
             }
             ShowTab(mainForm.tabNtVehicleDetail);
             btnNtVdBegin.Focus();
