@@ -2136,7 +2136,6 @@ namespace AutoGasLib
 
                 if (atq_limit == GTLimit.UNDEFINED)
                 {
-                    Results.Idle.ATQ = GTResult.UNKNOWN;
                     tickBox = "No limits defined";
                 }
             
@@ -2185,7 +2184,7 @@ namespace AutoGasLib
                     sFormatLimit = sFormatLimit + " mg/m³";
                 }
 
-                // if atq_limit is undefined then set to abort and make it N/A 
+                // With no ATQ limit the row says that no limit is defined.
                 if (settings.reportShowATQ)
                 {
                     if (atq_limit == GTLimit.UNDEFINED)
@@ -2193,9 +2192,6 @@ namespace AutoGasLib
                         sResult = sResult + "<tr><td><b>ATQ Number</b></td> <td></td> <td align=center>" +
                             "No limit defined" +
                             "</td> <td align=center>" + sFormatLimit + "</td> <td align=center>" + "No limit defined" + "</td></tr>\r\n";
-                        this.ATQResult = GTResult.UNKNOWN;
-                        this.Results.Idle.ATQ = GTResult.UNKNOWN;
-                        this.Results.FastIdle.ATQ = GTResult.UNKNOWN;
                     }
                     else
                     {
