@@ -841,16 +841,7 @@ namespace AutoGasApp
                 }
                 tempGraph.Dispose();
                 tempGraph = null;
-            }
-
-            try
-            {
-                if (test.Vehicle.photo != null)
-                    vehiclePhotoTag = "<img src=\"" + VehiclePhotoFile + "\" border=0 width=250>";
-            }
-            catch
-            {
-                vehiclePhotoTag = "";
+                vehiclePhotoTag = "<img src=\"" + VehiclePhotoFile + "\" border=0 width=250>";
             }
 
             tempData = tempData.Replace("$WEBCAMPHOTO$", vehiclePhotoTag);
