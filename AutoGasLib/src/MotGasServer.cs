@@ -159,20 +159,19 @@ namespace AutoGasLib
                     {
                         long tickTime = DateTime.Now.Ticks;
                         double elapsedMs = ((tickTime - msgStartTime) / 10000.0);
-                        // msgStartTime is updated on every byte, so this measures the gap between
-                        // bytes. A gap of 50 ms or more throws away any partial frame and starts a
-                        // new one.
+                        // msgStartTime is updated on every byte read, so this measures the gap
+                        // between bytes. A gap of 50 ms or more throws away any partial frame and
+                        // starts a new one.
                         if (elapsedMs >= 50.0)
                         {
                             remainingChars = 0;
                             inPtr = 0;
                         }
-                        if (inPtr < buffer.Length)
-                            msgStartTime = tickTime;
 
                         // stop reading more characters if our inbuffer is almost full
                         if (inPtr < buffer.Length)
                         {
+                            msgStartTime = tickTime;
                             bool byteRead = true;
                             try
                             {
