@@ -169,7 +169,7 @@ OpenDB:
 
       If fsDatabase IsNot Nothing Then
          bsReader = New IO.BinaryReader(fsDatabase)
-         ' bsWriter stays Nothing in read-only mode; ReadRecord and UpdateRecord return 0 on that.
+         ' bsWriter stays Nothing in read-only mode; UpdateRecord returns 0 on that.
          If Not IsDatabaseReadOnly Then bsWriter = New IO.BinaryWriter(fsDatabase)
 
          ' A read-only empty file gets no header written.
@@ -524,12 +524,9 @@ WriteErr:
       'method doesn't fire if database is not successfully connected/created when class was intialized!
       If IsDatabaseConnected = False Then Return 0
 
-      'read-only database can not be written into
-      If IsDatabaseReadOnly = True Then Return -1
-
-      ' Reading is refused with -1 on a read-only database as well. Test numbers start at 1.
+      ' Test numbers start at 1.
       If TestNumber < 1 Then Return 0
-      If bsWriter Is Nothing Then Return 0
+      If bsReader Is Nothing Then Return 0
 
       On Error Resume Next
       ' Example: test 3 starts at 2 * 186671 + 8 = 373350.
@@ -541,8 +538,8 @@ WriteErr:
       End If
 
       '------------------------------------------------------------------------
-      bsWriter.BaseStream.Position = pos
-      ' Setting the position through bsWriter also moves bsReader, since both wrap fsDatabase.
+      bsReader.BaseStream.Position = pos
+      ' Setting the position through bsReader also moves bsWriter, since both wrap fsDatabase.
       Dim fsStr As IO.MemoryStream = Nothing
 
       With Test
@@ -681,7 +678,9 @@ WriteErr:
          fsStr = New IO.MemoryStream(bt)
          On Error GoTo NoPhoto
          ' A photo that cannot be decoded jumps to NoPhoto instead of failing the read.
-         .Vehicle.photo = New Bitmap(fsStr)
+         Dim srcPhoto As New Bitmap(fsStr)
+         .Vehicle.photo = New Bitmap(srcPhoto)
+         srcPhoto.Dispose()
          fsStr.Close()
 
 
@@ -963,8 +962,8 @@ errHandler:
 
    ''' <summary>
    ''' Encodes Photo as BMP into bytes, trimmed to the encoded length. A missing photo is replaced
-   ''' by a blank one, and any other size is redrawn at 300 x 200 24-bit. Photo is ByRef, so the
-   ''' caller sees the replacement.
+   ''' by a blank one, and any other size or format is redrawn at 300 x 200 24-bit. Photo is ByRef,
+   ''' so the caller sees the replacement.
    ''' </summary>
    Public Sub BitmapToBytes(ByRef bytes() As Byte, ByRef Photo As Bitmap)
       Dim memStr As IO.MemoryStream = Nothing
@@ -984,7 +983,7 @@ DoRetry:
       If Photo Is Nothing Then
          Photo = GetBlankPhoto()
          If Photo Is Nothing Then GoTo exitFunction
-      ElseIf Photo.Width <> PHOTO_WIDTH Or Photo.Height <> PHOTO_HEIGHT Then
+      ElseIf Photo.Width <> PHOTO_WIDTH Or Photo.Height <> PHOTO_HEIGHT Or Photo.PixelFormat <> Imaging.PixelFormat.Format24bppRgb Then
          Dim b As Bitmap
          Try
             b = New Bitmap(PHOTO_WIDTH, PHOTO_HEIGHT, Imaging.PixelFormat.Format24bppRgb)
@@ -994,12 +993,15 @@ DoRetry:
          End Try
 
          Dim g As Graphics = Graphics.FromImage(b)
+         Dim labelFont As New Font("Tahoma", 10, FontStyle.Bold)
          g.FillRectangle(Brushes.White, 0, 0, PHOTO_WIDTH, PHOTO_HEIGHT)
-         g.DrawString(DEFAULT_PHOTO_LABEL, New Font("Tahoma", 10, FontStyle.Bold), Brushes.Black, 1, 1)
+         g.DrawString(DEFAULT_PHOTO_LABEL, labelFont, Brushes.Black, 1, 1)
          g.DrawImage(Photo, 0, 0, PHOTO_WIDTH, PHOTO_HEIGHT)
          g.Dispose()
+         labelFont.Dispose()
          ' A clone is stored, so the caller gets a new Bitmap rather than b itself.
          Photo = b.Clone
+         b.Dispose()
       End If
 
 
@@ -1047,10 +1049,13 @@ exitFunction:
          Return Nothing
       End Try
       Dim g As Graphics = Graphics.FromImage(b2)
+      Dim labelFont As New Font("Tahoma", 10, FontStyle.Bold)
       g.FillRectangle(Brushes.White, 0, 0, PHOTO_WIDTH, PHOTO_HEIGHT)
-      g.DrawString(DEFAULT_PHOTO_LABEL, New Font("Tahoma", 10, FontStyle.Bold), Brushes.Black, 1, 1)
+      g.DrawString(DEFAULT_PHOTO_LABEL, labelFont, Brushes.Black, 1, 1)
       g.Dispose()
-      Return b2.Clone
+      labelFont.Dispose()
+      GetBlankPhoto = b2.Clone
+      b2.Dispose()
    End Function
 
 End Class

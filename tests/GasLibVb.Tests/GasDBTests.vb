@@ -35,7 +35,11 @@ Public Class GasDBTests
             Dim db As New CGasDB(file)
             Assert.True(db.IsDatabaseConnected)
             Assert.Equal(1, db.WriteRecord(NewTest(11, "AB12 CDE")))
-            Assert.Equal(2, db.WriteRecord(NewTest(12, "XY34 ZZZ")))
+            ' Test 2 has a 32-bit photo of the stored size, as a camera frame would be.
+            Dim second As GasTestType = NewTest(12, "XY34 ZZZ")
+            second.Vehicle.photo = New Bitmap(300, 200, Imaging.PixelFormat.Format32bppArgb)
+            Graphics.FromImage(second.Vehicle.photo).Clear(Color.Blue)
+            Assert.Equal(2, db.WriteRecord(second))
 
             Dim t As New GasTestType
             Assert.Equal(2, db.ReadRecord(t, 2))
@@ -48,6 +52,7 @@ Public Class GasDBTests
             Assert.Equal(GTResult.PASS, t.Results.Overall)
             Assert.Equal(0.12F, t.Meas.IdleData.Co)
             Assert.Equal(0.3F, t.Limits.Idle.Co.MaxLimit)
+            Assert.Equal(Color.Blue.ToArgb(), t.Vehicle.photo.GetPixel(150, 100).ToArgb())
 
             Assert.Equal(1, db.UpdateRecord(t, 1, "VRM", "NEW 1", GTTestStatus.COMPLETE))
             Assert.Equal(1, db.UpdateRecord(t, 1, "TEST_STATUS", "", GTTestStatus.ABORT))
