@@ -234,6 +234,7 @@ resend:
         rcode = SendCommand(AutoGasLib.GasCommand.REMOTE_CMD_MEMORY_FORMAT, Outbuff, 1, resp)
         If (rcode = AutoGasLib.GasCode.MessagesWaiting) Then GoTo resend
         If (rcode = AutoGasLib.GasCode.Success) Then
+            rcode = AutoGasLib.GasCode.Failed
             If (IsValidResponse(resp) = True) Then
                 If (resp.DataLen > 0) Then
                     If (resp.Data(0) = 1) Then
@@ -277,6 +278,7 @@ resend:
         instrB = Encoding.ASCII.GetBytes(instrCO)
         mlen = instrB.Length
         If (mlen <> 5) Then
+            Me.BusyFlag = False
             Throw New System.Exception("Invalid CO value!")
             Return 0
         End If
@@ -291,6 +293,7 @@ resend:
         instrB = Encoding.ASCII.GetBytes(instrCO2)
         mlen = instrB.Length
         If (mlen <> 5) Then
+            Me.BusyFlag = False
             Throw New System.Exception("Invalid CO2 value!")
             Return 0
         End If
@@ -305,6 +308,7 @@ resend:
         instrB = Encoding.ASCII.GetBytes(instrHC)
         mlen = instrB.Length
         If (mlen <> 5) Then
+            Me.BusyFlag = False
             Throw New System.Exception("Invalid HC value!")
             Return 0
         End If
@@ -420,6 +424,7 @@ IncrementResendCount:
         resendCount = resendCount + 1
         If (resendCount < 5) Then GoTo Resend
         'ReqTestDataDetailed Failure
+        If (rcode = AutoGasLib.GasCode.Success) Then rcode = AutoGasLib.GasCode.Failed
         Me.BusyFlag = False
         Return rcode
 
@@ -961,7 +966,7 @@ resend:
         outbuff(2) = &H4
         outBuffLen = 3
         'Copy line...
-        If ((outBuffLen + lineSize) >= 200) Then lineSize = (200)
+        If ((outBuffLen + lineSize) >= 200) Then lineSize = Math.Min(lineSize, 200)
         For lenCpy = 0 To lineSize - 1
             outbuff(outBuffLen) = ascBytes(lenCpy)
             outBuffLen = outBuffLen + 1

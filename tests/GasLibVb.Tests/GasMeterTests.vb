@@ -55,6 +55,24 @@ Public Class GasMeterTests
     End Sub
 
     ''' <summary>
+    ''' Gas calibration with the values the calibrator takes from its boxes. A CO value too wide for
+    ''' its five characters fails the call, and the background poll goes on afterwards.
+    ''' </summary>
+    <Fact>
+    Public Sub GasCalibrationRunsAndAValueTooWideLeavesThePollRunning()
+        Dim comm As CComStream = Nothing
+        Dim meter As CGasMeter = Connect(comm)
+        Try
+            Assert.Equal(GasCode.Success, meter.ReqRunCalibration(3.5F, 14, 2000))
+            Assert.Equal(GasCode.Failure, meter.ReqRunCalibration(100, 14, 2000))
+            comm.GetSimulator().Hc = 345
+            Assert.True(WaitFor(Function() meter.GasData.Hc = 345, 5), "the poll stopped")
+        Finally
+            Disconnect(meter, comm)
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' Runs the analyser's own leak test as the program does: start it, wait for the device to clear
     ''' its leak-test status bit, then take the result from the leak-test error bit.
     ''' </summary>
