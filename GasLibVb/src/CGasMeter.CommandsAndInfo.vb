@@ -179,8 +179,9 @@ SndAgain:
                             ' An ack is accepted only when byte 0 is 1 and byte 1 echoes msgID.
                             If (PacketResp.Data(0) = 1) Then
                                 PacketResp.Data(0) = 0
-                                ' When the echoed id differs from msgID the ack is not accepted,
-                                ' and the same chunk is sent again while attempts remain.
+                                ' When the echoed id differs from msgID, the next queued reply
+                                ' must hold the ack; without it the same chunk is sent again
+                                ' while attempts remain.
                                 If msgID <> PacketResp.Data(1) Then
                                     Dim index As Integer = Me.CommObj.GetNextPacket
                                     Threading.Thread.Sleep(10)
@@ -190,7 +191,7 @@ SndAgain:
                                     If index >= 0 And index < Me.CommObj.PacketHistory.Length Then
                                         With Me.CommObj.PacketHistory(index)
                                             If .DataLen > 1 Then
-                                                If (PacketResp.Data(0) = 1 And PacketResp.Data(1) = msgID) Then
+                                                If (.Data(0) = 1 And .Data(1) = msgID) Then
                                                     ' supportted
                                                 Else
                                                     Continue While
@@ -585,8 +586,8 @@ Snd_Again:
                             .new_rpm_data = g.ReadByte
                             .lamp_error = g.ReadByte
                             .lambda_range = g.ReadByte
-                            .afr_range = g.ReadByte
-                            .smoke_disconnected = g.ReadByte
+                            If tmp.DataLen > 34 Then .afr_range = g.ReadByte
+                            If tmp.DataLen > 35 Then .smoke_disconnected = g.ReadByte
                         End With
 
                         g.Close()
@@ -825,6 +826,7 @@ Snd_Again:
                     Exit Property
                 End If
                 If index >= 1 Then
+                    On Error GoTo 0
                     Throw New ArgumentException("Connection Failure. Could not process request.")
                 End If
                 index += 1
