@@ -765,10 +765,9 @@ Partial Public Class CGasMeter
                     myStream.Close()
                     ' Check the cooking!
                     cksum = 0
-                    ' The XOR covers every reply byte except the last, while the byte it is
-                    ' compared with is read at offset 25. The two are the same byte only when
-                    ' DataLen is 26, the smallest length the guard allows.
-                    For i = 0 To (pkt.DataLen - 2)
+                    ' The XOR covers bytes 0 to 24, the bytes before the checksum read at
+                    ' offset 25, whatever the reply length.
+                    For i = 0 To 24
                         cksum = CByte(pkt.Data(i) Xor cksum)
                     Next
                     If (cksum = mycookier) Then
