@@ -265,7 +265,7 @@ gdt_end:
     ''' currState False. Example: bits 4, values 5 and 6, currState True gives True; values 5 and 2
     ''' give False.
     ''' </summary>
-    Private Function MatchBits(ByVal value1 As Integer, ByVal value2 As Integer, _
+    Private Function MatchBits(ByVal value1 As UInteger, ByVal value2 As UInteger, _
                                           ByVal bits As Integer, ByVal currState As Boolean) As Boolean
         On Error Resume Next
 

@@ -32,7 +32,7 @@ Partial Public Class CGasMeter
             Loop
             If moduleCode = GasCode.COMMS_OK Then
                 'need to check first byte of data. If dataLength is zero then something is wrong
-                If MyPacket.DataLen > 0 Then
+                If MyPacket.DataLen >= 172 Then
                     'if first byte is not 1 then data is invalid
                     If MyPacket.Data(0) <> 1 Then
                         ReqInfoGasCalibration = False
@@ -236,7 +236,7 @@ Partial Public Class CGasMeter
             Loop
             If moduleCode = GasCode.COMMS_OK Then
                 'need to check first byte of data. If dataLength is zero then something is wrong
-                If MyPacket.DataLen > 0 Then
+                If MyPacket.DataLen >= 101 Then
                     'first byte holds the version (1 or 2), anything else means invalid data
                     If MyPacket.Data(0) < 1 Or MyPacket.Data(0) > 2 Then
                         ReqInfoSmokeCalibration = False
@@ -407,8 +407,8 @@ Partial Public Class CGasMeter
             Exit Function
         End If
 
-        ' At least 7 bytes are needed for the status, error and sequence words. Data(7) is then
-        ' read for the power mode.
+        ' At least 7 bytes are needed for the status, error and sequence words. Data(7), when
+        ' present, is read for the power mode.
         If Me.IsValidResponse(MyPacket) = False Or MyPacket.DataLen <= 6 Then
             ProcessMessages = moduleCode
             Exit Function
@@ -430,7 +430,7 @@ Partial Public Class CGasMeter
         Dim tempTestSeq As UInt16 = MyPacket.Data(5)
         tempTestSeq = tempTestSeq Or (CUShort(MyPacket.Data(6)) << 8)
         ' Any nonzero byte counts as True.
-        current_powerMode = MyPacket.Data(7)
+        current_powerMode = MyPacket.DataLen > 7 AndAlso MyPacket.Data(7) <> 0
         If MyPacket.DataLen > 11 Then
             ' new field for extended error reporting
             tempTestStatus = tempTestStatus Or (CUInt(MyPacket.Data(8)) << 16)
@@ -498,7 +498,7 @@ Partial Public Class CGasMeter
                 RaiseEvent PrintEvent(GasEventType.CLEAR)
             End If
         End If
-        If MatchBits(CInt(tempTestStatus), CInt(gasmeter_teststatus), &H200, GasStatus.PowerMode) = False Then
+        If MatchBits(tempTestStatus, gasmeter_teststatus, &H200, GasStatus.PowerMode) = False Then
             ' The new power-mode flag is passed, not GET or CLEAR.
             RaiseEvent PowerModeEvent(GasStatus.PowerMode)
         End If
