@@ -304,12 +304,12 @@ gdt_end:
 
     End Function
     ''' <summary>
-    ''' Reads a little-endian 32-bit value. It returns 0 unless the array holds at least Index + 5
+    ''' Reads a little-endian 32-bit value. It returns 0 unless the array holds at least Index + 4
     ''' bytes. Example: 0, 1, 0, 0 gives 256.
     ''' </summary>
     Public Shared Function bytesToUInt32(ByRef bytes() As Byte, ByVal Index As Integer) As UInt32
         On Error Resume Next
-        If Index + 4 >= bytes.Length Then Return 0
+        If Index + 4 > bytes.Length Then Return 0
         Dim res As UInt32 = bytes(Index)
         res = res Or (CType(bytes(Index + 1), UInt32) << 8)
         res = res Or (CType(bytes(Index + 2), UInt32) << 16)
