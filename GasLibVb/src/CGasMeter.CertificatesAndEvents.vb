@@ -241,6 +241,7 @@ Partial Public Class CGasMeter
             writer.Write(CByte(0))
 
             rc = SendCommand(GasCommand.GAS_BENCH_OFFSET_FORMULA, ms.GetBuffer, 1, tx)
+            If rc = GasCode.GC_OK AndAlso tx.DataLen < 1 + 5 * 8 Then rc = GasCode.GC_COMMERR
             If rc = GasCode.GC_OK Then
                 'process response
                 Dim idx As Integer
@@ -292,6 +293,7 @@ Partial Public Class CGasMeter
             'Send packet to get data
             bytes = ms.GetBuffer()
             rc = SendCommand(GasCommand.GAS_BENCH_OTHER_SETTINGS, bytes, 1, tx)
+            If rc = GasCode.GC_OK AndAlso tx.DataLen < 1 + 4 * 4 Then rc = GasCode.GC_COMMERR
             If rc = GasCode.GC_OK Then
                 ' process response
                 GasBenchOtherSettings.o2VoltThresMin = BitConverter.ToSingle(tx.Data, 1)
