@@ -277,18 +277,20 @@ L0:
                 ' Set while the port is closed and reopened, so the status checks above report
                 ' busy or connected instead of closed.
                 isProcBusy = True
-                If ComPort.IsOpen Then
-                    ComPort.Close()
-                    Sleep(40)
-                    ComPort.BaudRate = value
-                    Sleep(40)
-                    ComPort.Open()
-                    Sleep(500)
-                Else
-                    ComPort.BaudRate = value
-                End If
-
-                isProcBusy = False
+                Try
+                    If ComPort.IsOpen Then
+                        ComPort.Close()
+                        Sleep(40)
+                        ComPort.BaudRate = value
+                        Sleep(40)
+                        ComPort.Open()
+                        Sleep(500)
+                    Else
+                        ComPort.BaudRate = value
+                    End If
+                Finally
+                    isProcBusy = False
+                End Try
             End If
         End Set
     End Property
