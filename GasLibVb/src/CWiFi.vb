@@ -48,6 +48,8 @@ Public Class CWiFi
     Dim HasNewData As Boolean
     Dim RecvBuffer As String
     Dim WifiInbox As String
+    Dim inboxLock As New Object
+    Dim recvLock As New Object
     Dim IsInboxReading As Boolean
     Dim WiFiOutbox As String
 
@@ -247,8 +249,10 @@ GetStream:
         If Reg_Accepted = True Then
             Try
                 'empty the stream
-                bytesRead = stream.Read(rxData, 0, rxData.Length)
-                response = AscEncoding.GetString(rxData, 0, bytesRead) ' convert bytes to string
+                If stream.DataAvailable Then
+                    bytesRead = stream.Read(rxData, 0, rxData.Length)
+                    response = AscEncoding.GetString(rxData, 0, bytesRead) ' convert bytes to string
+                End If
             Catch ex As Exception
                 'nothing
             End Try
@@ -286,19 +290,22 @@ InitReady:
                     ' Blocks until bytes arrive. Any read error ends the loop and stops the
                     ' connection.
                     bytesRead = stream.ReadAsync(rxData, 0, rxData.Length).Result
-                    response = Text.Encoding.Default.GetString(rxData, 0, bytesRead)
+                    If bytesRead = 0 Then Exit Do
+                    response = AscEncoding.GetString(rxData, 0, bytesRead)
                     response = StrToHex(response) 'convert to hex value
 
                 Catch ex As Exception
                     Exit Do
                 End Try
-                ' The chunk is appended only when ReadInbox is not in the middle of taking the
-                ' inbox.
-                If response.Length > 0 And IsInboxReading = False Then
-                    IsInboxReading = True
-                    TimeoutCounter = 0
-                    WifiInbox &= response
-                    IsInboxReading = False
+                ' The chunk is appended under the inbox lock, so it waits while ReadInbox takes
+                ' the inbox.
+                If response.Length > 0 Then
+                    SyncLock inboxLock
+                        IsInboxReading = True
+                        TimeoutCounter = 0
+                        WifiInbox &= response
+                        IsInboxReading = False
+                    End SyncLock
                 End If
             End If
             If IsRunning = False Then Exit Do
@@ -308,6 +315,11 @@ InitReady:
 
 EndListeningThread:
         IsRunning = False
+        Try
+            If stream IsNot Nothing Then stream.Close()
+            If client IsNot Nothing Then client.Close()
+        Catch ex As Exception
+        End Try
         Threading.Thread.CurrentThread.Abort()
 
     End Sub
@@ -319,12 +331,14 @@ EndListeningThread:
     ''' </summary>
     Private Function ReadInbox() As String
         If IsInboxReading = True Then Return ""
-        IsInboxReading = True
-        If WifiInbox Is Nothing Then WifiInbox = ""
-        Dim tmpStr As String = WifiInbox
-        WifiInbox = ""
-        IsInboxReading = False
-        Return tmpStr
+        SyncLock inboxLock
+            IsInboxReading = True
+            If WifiInbox Is Nothing Then WifiInbox = ""
+            Dim tmpStr As String = WifiInbox
+            WifiInbox = ""
+            IsInboxReading = False
+            Return tmpStr
+        End SyncLock
     End Function
 
 #Region " Process Thread "
@@ -337,7 +351,7 @@ EndListeningThread:
         Do While True
             If IsRunning = False Then Exit Do
 
-            Resp = ReadInbox()
+            Resp &= ReadInbox()
 
             Do While Resp.Length > 0
                 If Resp.Length < 2 Then Exit Do
@@ -345,7 +359,8 @@ EndListeningThread:
                 ' characters. A leading "06" marks a 12-character packet.
                 ValidLen = CInt("&H" & Resp.Substring(0, 2)) * 2
                 ' Only whole packets are taken. A tail shorter than its length byte stays in Resp
-                ' and is replaced by the next ReadInbox on the following pass.
+                ' and the next ReadInbox is appended to it on the following pass.
+                If ValidLen <= 0 Then Resp = ""
                 If ValidLen <= 0 OrElse ValidLen > Resp.Length Then Exit Do
                 ValidResponse = Resp.Substring(0, ValidLen)
                 Resp = Resp.Substring(ValidLen)
@@ -367,6 +382,7 @@ EndListeningThread:
                     If OutPacketSeqNo > 255 Then OutPacketSeqNo = 1
                     WiFiOutbox = ""
                     t_LastSentData = 0
+                    isDACKReceived = False
 
                 ElseIf Timer > (t_LastSentData + 1) Then
                     If tries < MAX_PACKET_RETRIES Then
@@ -718,15 +734,17 @@ ReleaseSema:
             If payload.Length = 0 Then Exit Sub
             If ISDEBUG Then DebugOut("Data:", payload.Replace(vbCr, "").Replace(vbLf, ""))
             If Not isDuplicate Then
+                Threading.Monitor.Enter(recvLock)
                 HasNewData = True
                 RecvBuffer &= payload
+                Threading.Monitor.Exit(recvLock)
             End If
         End If
     End Sub
 
     ''' <summary>
-    ''' Busy-waits on this thread until a handler slot is free, so no further packets are parsed
-    ''' meanwhile.
+    ''' Waits on this thread until the handler has finished, so no further packets are parsed
+    ''' meanwhile and payloads are appended in the order they arrived.
     ''' </summary>
     Private Sub HandleData(ByVal data As String)
         Dim freeIndex As Integer = -1
@@ -740,9 +758,10 @@ ReleaseSema:
                 End If
             Next
         Loop
-        If freeIndex >= 0 And freeIndex < 4 Then
+        If freeIndex >= 0 And freeIndex < threadDatas.Length Then
             threadDatas(freeIndex) = New Threading.Thread(AddressOf ThreadHandleMdai)
             threadDatas(freeIndex).Start(data)
+            threadDatas(freeIndex).Join()
         End If
     End Sub
 
@@ -786,6 +805,7 @@ ReleaseSema:
             Return False
         End Try
 
+        i = 0
         startTime = CSng(Timer)
         Do
             If stream.DataAvailable Then
@@ -795,9 +815,9 @@ ReleaseSema:
                 Catch
                 End Try
             End If
-        Loop Until startTime > startTime + 0.1
+        Loop Until Timer > startTime + 0.1
 
-        If startTime > startTime + 0.1 Then
+        If i <= 0 Then
             Return False
         Else
             respStr = AscEncoding.GetString(rxData)
@@ -914,8 +934,11 @@ ReleaseSema:
     ''' </summary>
     Private Sub WriteNetStream(ByVal msg() As Byte)
         If semaWritePort.WaitOne(30) Then
-            stream.Write(msg, 0, msg.Length)
-            semaWritePort.Release()
+            Try
+                stream.Write(msg, 0, msg.Length)
+            Finally
+                semaWritePort.Release()
+            End Try
         End If
     End Sub
 
@@ -983,13 +1006,16 @@ ReleaseSema:
         Do
             If HasNewData Then
                 HoldReception = True
+                Threading.Monitor.Enter(recvLock)
                 If RecvBuffer.Length > 0 Then
                     GetData = RecvBuffer
                     RecvBuffer = ""
                     HasNewData = False
                     HoldReception = False
+                    Threading.Monitor.Exit(recvLock)
                     Exit Do
                 End If
+                Threading.Monitor.Exit(recvLock)
                 HoldReception = False
             End If
             counter += 1
