@@ -36,7 +36,9 @@ Public Class CZigBee
     Private LastResponseData As String
     Private HasNewData As Boolean
     Private RecvBuffer As String
+    Private RecvLock As New Object
     Private ZigBeeInbox As String
+    Private InboxLock As New Object
     Private IsInboxReading As Boolean
     Private IsClearBufferFlagged As Boolean = False
     Private TimeoutCounter As Integer
@@ -193,7 +195,9 @@ Public Class CZigBee
                         ' and are stripped in ProcessResponse.
                         rawData = buffer.Substring(0, Ptr - 1) 'from start to the last CRLF
                         buffer = buffer.Substring(Ptr + 1) 'from CR+LF onwards 
-                        ZigBeeInbox += rawData 'processed bytes
+                        SyncLock InboxLock
+                            ZigBeeInbox += rawData 'processed bytes
+                        End SyncLock
                     Else
                         'no <CR><LF> found. try finding the last '+'
                         Ptr = InStrRev(buffer, "+")
@@ -223,8 +227,10 @@ ThreadExit:
         End If
         IsInboxReading = True
         If ZigBeeInbox Is Nothing Then ZigBeeInbox = ""
-        ReadInbox = ZigBeeInbox 'grab content
-        ZigBeeInbox = "" 'empty the inbox for next writes
+        SyncLock InboxLock
+            ReadInbox = ZigBeeInbox 'grab content
+            ZigBeeInbox = "" 'empty the inbox for next writes
+        End SyncLock
         IsInboxReading = False
     End Function
 
@@ -358,6 +364,7 @@ ExitWithError:
         ' This local hides the field of the same name that ListeningThread uses.
         Dim TimeoutCounter As Integer
         Dim AttemptNo As Integer
+        Dim IsAcked As Boolean
 
         RetVal = 0 'Timeout
 
@@ -401,11 +408,12 @@ ExitWithError:
                 If TimeoutCounter > 1000 Then Exit Do
                 System.Threading.Thread.Sleep(1)
             Loop
-        Loop While AckResponseTag.Length > 0 AndAlso Not WaitUntilReceived(AckResponseTag) AndAlso AttemptNo < 4
+            IsAcked = AckResponseTag.Length = 0 OrElse WaitUntilReceived(AckResponseTag)
+        Loop While Not IsAcked AndAlso AttemptNo < 4
 
-        ' Returns 1 on success, -2 after four sends, -1 if the port write throws, and 0 when not
-        ' running or there is no port.
-        If AttemptNo >= 4 Then
+        ' Returns 1 on success, -2 when four sends got no reply, -1 if the port write throws, and 0
+        ' when not running or there is no port.
+        If Not IsAcked Then
             RetVal = -2
         Else
             RetVal = 1
@@ -709,6 +717,7 @@ WFR_Continue:  'leave loop if timed out
         Dim PayLoad As String = HexToStr(PayLoadCRCLQI)
 
         'check for duplicates
+        Dim PrevRecvPacketId As Integer = LastRecvPacketId
         If PayLoad.Length > 0 Then
             Dim ThisRecvPacketId As Integer = -1
             ThisRecvPacketId = CInt("&H" & LQI)
@@ -743,14 +752,17 @@ WFR_Continue:  'leave loop if timed out
                 End If
                 ' On a CRC mismatch no acknowledgement is sent, so the sender gets no reply for
                 ' this packet.
+                LastRecvPacketId = PrevRecvPacketId
                 Exit Sub 'leave the mesage because of CRC error. To be detected in descriptor record reading loop
             Else
                 ' An empty payload, like the frames SendAck builds, is neither buffered nor
                 ' acknowledged.
                 If PayLoad.Length = 0 Then Exit Sub
                 DebugOut("Data:", PayLoad.Replace(vbCr, "").Replace(vbLf, ""))
+                System.Threading.Monitor.Enter(RecvLock)
                 HasNewData = True
                 RecvBuffer += PayLoad 'cue in the payload
+                System.Threading.Monitor.Exit(RecvLock)
             End If
         End If
 
@@ -1079,8 +1091,11 @@ AckMessage:
         ' If the port lock is not free within 30 ms, the message is dropped without an exception,
         ' so callers see no write error.
         If semaWritePort.WaitOne(30) Then
-            ComPort.Write(msg)
-            semaWritePort.Release()
+            Try
+                ComPort.Write(msg)
+            Finally
+                semaWritePort.Release()
+            End Try
         End If
     End Sub
     Private Sub SendAck(PackID As Integer, crc16Value As String)
@@ -1162,9 +1177,11 @@ AckMessage:
                 HoldReception = True
 
                 If RecvBuffer.Length > 0 Then
+                    System.Threading.Monitor.Enter(RecvLock)
                     GetData = RecvBuffer
                     RecvBuffer = ""
                     HasNewData = False
+                    System.Threading.Monitor.Exit(RecvLock)
                     HoldReception = False
                     Exit Do
                 End If
