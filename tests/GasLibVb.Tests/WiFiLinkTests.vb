@@ -79,6 +79,8 @@ Public Class WiFiLinkTests
     Public Sub PacketAfterAnAcknowledgedOneIsResentUntilItsOwnAcknowledgement()
         Dim sends As Integer = RunWithDevice(Function(s)
                                                  Dim seen As String = ""
+                                                 ' "B" with sequence 2, as often as it was sent.
+                                                 Dim sendsOfB As Func(Of Integer) = Function() (seen.Length - seen.Replace("0542024900", "").Length) \ 10
                                                  Dim buffer(255) As Byte
                                                  Dim until As DateTime = DateTime.Now.AddSeconds(4)
                                                  s.ReadTimeout = 2500
@@ -92,10 +94,9 @@ Public Class WiFiLinkTests
                                                      seen &= BitConverter.ToString(buffer, 0, n).Replace("-", "")
                                                      ' "A" with sequence 1 is acknowledged: 04, the sequence, the sum 0x05.
                                                      If seen = "0541014700" Then s.Write(New Byte() {&H4, &H1, &H5, &H0}, 0, 4)
-                                                     If (seen.Length - seen.Replace("0542024900", "").Length) \ 10 >= 2 Then Exit Do
+                                                     If sendsOfB() >= 2 Then Exit Do
                                                  Loop
-                                                 ' "B" with sequence 2, as often as it was sent.
-                                                 Return (seen.Length - seen.Replace("0542024900", "").Length) \ 10
+                                                 Return sendsOfB()
                                              End Function,
                                              Sub(wifi)
                                                  wifi.Write("A")
