@@ -210,6 +210,8 @@ Public Class CComStream
                     End If
                 End With
 
+                ' Under the same semaphore as GetNextPacket, which reads both counters.
+                semaNextPacket.WaitOne()
                 PacketSeqNo += 1
                 PacketPtr += 1
                 PacketCount += 1
@@ -217,6 +219,7 @@ Public Class CComStream
                 If PacketPtr >= GASPACKET_MAX Then
                     PacketPtr = 0
                 End If
+                semaNextPacket.Release()
             End If
         End If
 
@@ -964,7 +967,7 @@ ERR:
 
         If Not IsClientConnected() Then
             DebugOut("OBD Connection", "Not connected")
-        ElseIf Not IsCarrierConnected() Then
+        ElseIf Bluetooth Is Nothing OrElse Not IsCarrierConnected() Then
             DebugOut("OBD Connection", "OBD adapter has disconnected")
         ElseIf OBDSendBusy Then
             DebugOut("OBD Connection", "OBD BT Busy")

@@ -78,7 +78,7 @@ Partial Public Class CGasMeter
         Dim returncode As GasCode = ReqCommand(GasCommand.REMOTE_CMD_INFO_DATETIME, ResponsePacket)
 
         If returncode = GasCode.SUCCESS Then
-            If ResponsePacket.DataLen > 0 Then
+            If ResponsePacket.DataLen >= 7 AndAlso ResponsePacket.Data(0) = 1 Then
                 ' Byte 0 of the reply is the ack. Bytes 1-6 are year offset from 2000, month,
                 ' day, hour, minute, second. For example, 24 means 2024.
                 Dim AdStrYear As Integer = ResponsePacket.Data(1)
@@ -171,7 +171,8 @@ Partial Public Class CGasMeter
 
         If retCode = GasCode.SUCCESS Then
             retCode = GasCode.FAILURE
-            If ResponsePacket.DataLen >= 0 Then
+            ' The shortest full reply is 6 bytes: ack, mode, auth, two empty strings, channel.
+            If ResponsePacket.DataLen >= 6 Then
                 If ResponsePacket.Data(0) = 1 Then 'this means success on device
                     Dim br As BinaryReader
                     Dim ms As New MemoryStream(ResponsePacket.Data)
@@ -223,6 +224,8 @@ Partial Public Class CGasMeter
         On Error Resume Next
         ReDim DataBuffer(-1)
         If IsWrite Then
+            ' An address or port that does not parse fails the call before anything is sent.
+            On Error GoTo InvalidSetting
             Dim ms As New MemoryStream
             Dim bw As New BinaryWriter(ms)
 
@@ -246,10 +249,11 @@ Partial Public Class CGasMeter
                         tempByteValue = IpString(ipnr)
                         bw.Write(CByte(tempByteValue))
                     Next
+                    ' The port is the fixed one the program connects on, a UInt16 as in the reply.
                     If isGas Then
-                        bw.Write("3017")
+                        bw.Write(CUShort(3017))
                     Else
-                        bw.Write("3016")
+                        bw.Write(CUShort(3016))
                     End If
 
                 End With
@@ -281,6 +285,7 @@ Partial Public Class CGasMeter
             Array.Copy(tempdata, DataBuffer, DataBuffer.Length)
             bw.Close()
             ms.Close()
+            On Error Resume Next
 
         End If
 
@@ -345,6 +350,9 @@ Partial Public Class CGasMeter
         End If
 
         Return retCode
+
+InvalidSetting:
+        Return GasCode.FAILURE
 
     End Function
 

@@ -895,11 +895,14 @@ ReleaseSema:
         If IsResending Then
             packet = PayLoad
         Else
-            ' The first packet after a reset gets sequence 1.
+            ' The first packet after a reset gets sequence 1. A packet written while an earlier
+            ' one waits for its acknowledgement takes the next number.
             If OutPacketSeqNo = 0 Then
                 OutPacketSeqNo += 1
             ElseIf OutPacketSeqNo > 255 Then
                 OutPacketSeqNo = 1
+            ElseIf t_LastSentData > 0 Then
+                OutPacketSeqNo = OutPacketSeqNo Mod 255 + 1
             End If
             lenHex = IntToHex(PayLoad.Length + 4, 2)
             body = StrToHex(PayLoad)

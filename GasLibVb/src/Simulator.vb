@@ -608,20 +608,12 @@ Public Class Simulator
     End Function
 
     Private Function TcpIpSettings(cmd As Byte, data() As Byte) As Byte()
-        ' Reply: 1, three addresses of 4 bytes (gas: ip, mask, gateway; smoke: ip, gateway, mask),
-        ' port as UInt16. The gas write ends with the port as a length-prefixed string. Until one is
-        ' written, the address a device has in direct mode: 10.10.10.10, mask 255.255.255.0.
+        ' Write and reply: 1, three addresses of 4 bytes (gas: ip, mask, gateway; smoke: ip,
+        ' gateway, mask), port as UInt16. Until one is written, the address a device has in direct
+        ' mode: 10.10.10.10, mask 255.255.255.0.
         If data.Length >= 15 AndAlso data(0) = 1 Then
             Dim r(14) As Byte
-            Array.Copy(data, 0, r, 0, 13)
-            Dim port As UShort
-            If cmd = GasCommand.REMOTE_CMD_WIFI_TCPIP_GA Then
-                UShort.TryParse(System.Text.Encoding.ASCII.GetString(data, 14, Math.Min(data(13), data.Length - 14)), port)
-            Else
-                port = CUShort(data(13) Or (CInt(data(14)) << 8))
-            End If
-            r(13) = CByte(port And &HFF)
-            r(14) = CByte(port >> 8)
+            Array.Copy(data, 0, r, 0, 15)
             Settings(cmd) = r
         End If
         If cmd = GasCommand.REMOTE_CMD_WIFI_TCPIP_GA Then

@@ -36,6 +36,12 @@ Public Class DeviceWiFiTests
             Assert.Equal("10.1.0.1", readTcp.gw)
             Assert.Equal("3017", readTcp.port)
 
+            ' An address with a part missing is refused, and the device keeps the one it has.
+            tcp.ip = "10.1.2"
+            Assert.Equal(GasCode.Failure, meter.ReqGATCPIPSettings(tcp, True, True))
+            Assert.Equal(GasCode.Success, meter.ReqGATCPIPSettings(readTcp, True))
+            Assert.Equal("10.1.2.3", readTcp.ip)
+
             Assert.Equal(GasCode.Success, meter.ReqResetWiFiSettings(True))
             Assert.Equal(GasCode.Success, meter.ReqGAWiFiSettings(readWifi, True))
             Assert.Equal(GasCode.Success, meter.ReqGATCPIPSettings(readTcp, True))

@@ -104,4 +104,27 @@ Public Class GasMeterTests
         Assert.True(DeviceLeakTestFails(50))
     End Sub
 
+    ''' <summary>
+    ''' An OBD request on the RS232 channel with its carrier up (a pseudo-terminal pair made by
+    ''' socat; ptymodem.so preloaded) and no Bluetooth port: it is not sent, and the next request is
+    ''' not refused as busy.
+    ''' </summary>
+    <Fact>
+    Public Sub ObdRequestWithoutABluetoothPortIsNotSentAndLeavesOBDFree()
+        Dim ports As String = IO.Path.Combine(IO.Path.GetTempPath(), "obd" & Guid.NewGuid().ToString("N"))
+        Dim socat As Process = Process.Start("socat", "pty,raw,echo=0,link=" & ports & "-pc pty,raw,echo=0,link=" & ports & "-dev")
+        Dim comm As CComStream = Nothing
+        Try
+            Assert.True(WaitFor(Function() IO.File.Exists(ports & "-pc"), 5))
+            comm = New CComStream(ports & "-pc", 115200, Nothing, Nothing, Nothing, Nothing, Nothing, 0)
+            Assert.Equal(1, comm.Open(Channels.RS232))
+            Assert.True(comm.IsCarrierConnected())
+            Assert.Equal("", comm.SendOBDCommand("010C"))
+            Assert.False(comm.OBDSendBusy)
+        Finally
+            If comm IsNot Nothing Then comm.Close()
+            socat.Kill()
+        End Try
+    End Sub
+
 End Class

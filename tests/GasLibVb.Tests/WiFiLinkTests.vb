@@ -52,6 +52,20 @@ Public Class WiFiLinkTests
         End Try
     End Function
 
+    ''' <summary>
+    ''' What the host sent in one read, as hex; empty when nothing came within 2.5 s.
+    ''' </summary>
+    Private Shared Function ReadHex(s As NetworkStream) As String
+        Dim buffer(255) As Byte
+        Dim n As Integer = 0
+        s.ReadTimeout = 2500
+        Try
+            n = s.Read(buffer, 0, buffer.Length)
+        Catch ex As IO.IOException
+        End Try
+        Return BitConverter.ToString(buffer, 0, n).Replace("-", "")
+    End Function
+
     <Fact>
     Public Sub PacketSplitOverTwoReadsArrivesWhole()
         Dim received As String = ""
@@ -81,17 +95,11 @@ Public Class WiFiLinkTests
                                                  Dim seen As String = ""
                                                  ' "B" with sequence 2, as often as it was sent.
                                                  Dim sendsOfB As Func(Of Integer) = Function() (seen.Length - seen.Replace("0542024900", "").Length) \ 10
-                                                 Dim buffer(255) As Byte
                                                  Dim until As DateTime = DateTime.Now.AddSeconds(4)
-                                                 s.ReadTimeout = 2500
                                                  Do While DateTime.Now < until
-                                                     Dim n As Integer = 0
-                                                     Try
-                                                         n = s.Read(buffer, 0, buffer.Length)
-                                                     Catch ex As IO.IOException
-                                                     End Try
-                                                     If n = 0 Then Exit Do
-                                                     seen &= BitConverter.ToString(buffer, 0, n).Replace("-", "")
+                                                     Dim read As String = ReadHex(s)
+                                                     If read = "" Then Exit Do
+                                                     seen &= read
                                                      ' "A" with sequence 1 is acknowledged: 04, the sequence, the sum 0x05.
                                                      If seen = "0541014700" Then s.Write(New Byte() {&H4, &H1, &H5, &H0}, 0, 4)
                                                      If sendsOfB() >= 2 Then Exit Do
@@ -104,6 +112,29 @@ Public Class WiFiLinkTests
                                                  wifi.Write("B")
                                              End Sub)
         Assert.True(sends >= 2, "the second packet was taken as acknowledged and never sent again")
+    End Sub
+
+    ''' <summary>
+    ''' Two packets written before the first is acknowledged carry sequence numbers of their own, so
+    ''' the device does not take the second as a repeat of the first.
+    ''' </summary>
+    <Fact>
+    Public Sub PacketsWrittenBeforeAnAcknowledgementTakeTheirOwnSequenceNumbers()
+        Dim seen As String = RunWithDevice(Function(s)
+                                               Dim received As String = ""
+                                               ' "A" then "B": 05, the letter, the sequence, the sum low byte first.
+                                               Do While received.Length < 20
+                                                   Dim read As String = ReadHex(s)
+                                                   If read = "" Then Exit Do
+                                                   received &= read
+                                               Loop
+                                               Return received
+                                           End Function,
+                                           Sub(wifi)
+                                               wifi.Write("A")
+                                               wifi.Write("B")
+                                           End Sub)
+        Assert.Equal("05410147000542024900", seen.Substring(0, Math.Min(20, seen.Length)))
     End Sub
 
 End Class
